@@ -1,0 +1,1140 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Runtime.InteropServices;
+
+/********************************************************************************
+ * The FATScanner is used to scan for deleted files within a drive which uses a *
+ * FAT File System.                                                             *
+ ********************************************************************************/
+namespace DP5Engine
+{
+    public partial class FatScanner: FileSystemScanner
+    {
+
+    #region Declarations
+
+    private FatScanner(): base()
+        {
+        InitialiseBaseData();
+        EngineGlobals.FATType = TFileSystem.FAT_UNKNOWN;
+        clusHowDiff = TClusterDifferences.cdFAT_Exact;
+
+        fileConditions = new String[3];
+        fileConditions[0] = String.Empty;
+        fileConditions[1] = "GC_";
+        fileConditions[2] = "PC_";
+
+        // If accessing a drive as an image then set a default sector size
+        EngineGlobals.driveBytesPerSector = 512;
+        }
+
+
+    protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
+        {
+        if (disposing)
+            {
+            try
+                {
+                DisposeManagedObjects();
+                }
+            finally
+                {
+                base.Dispose(true);
+                }
+            }
+
+        else
+            {
+            base.Dispose(false);
+            }
+        }
+
+
+    public void SetFileTypes(SupportedFileTypeSet fileTypes)
+        {
+        _fileTypes = fileTypes;
+        }
+
+    #endregion
+
+
+    #region Construction
+
+    public static FatScanner Scanner
+        {
+        get
+            {
+            if (scanner == null)
+                {
+                scanner = new FatScanner();
+                }
+
+            return scanner;
+            }
+        }
+
+
+    /*
+     * TURBO SCANNING
+     * These methods are used to Turbo Scan the device following which a Deep Scan is
+     * performed on all areas except where a file has been found.
+     * NB. THIS REQUIRES THAT THE DEVICE HAS RECENT SUCCESSOR ARRAYS SO THAT FILES CAN
+     *     BE IDENTIFIED.
+     */
+    //------------------------------------------------------------------------------------
+    [return: MarshalAs(UnmanagedType.U1)]
+    private Boolean TurboScan()
+        {
+        MessageEventArgs msgData = null;
+        DateTime startTime = DateTime.Now;
+
+        Boolean result = false;
+        this.OnTurboScanStarting(new EventArgs());
+        if (ReadBootSector())
+            {
+            BootSectorAvailable = true;
+            // read the cluster chains for the file...
+            ReadClusterChains();
+
+            // Now check flag to see if we are still running
+            if (!CheckStop)
+                {
+                if (ReadFat())
+                    {
+                    OnTurboScanEnding(new EventArgs());
+                    OnTurboFilesFound(new FilesFoundEventArgs(FoundFileCount));
+                    result = true;
+                    }                        // Turbo scan of FAT File system
+                else
+                    {
+                    OnErrorMessage(new MessageEventArgs("Turbo scan: Unable to" +
+                                            " scan directory entries due to" +
+                                            " corruption."));
+                    }
+                }
+            }                                                 // If ReadBootSector()
+        else
+            {
+            BootSectorAvailable = false;
+            errorNumber         = 11;
+            OnErrorMessage(new MessageEventArgs("Turbo scan: Unable to read" +
+                                         " partition Boot Sector due to" +
+                                         " corruption."));
+            }
+
+        DateTime endTime = DateTime.Now;
+        TimeSpan elapsed = endTime.Subtract(startTime);
+        String sElapsed = String.Format("Turbo Scan elapsed time was {0}",
+                                        elapsed);
+        Int32 intDotLocation = sElapsed.LastIndexOf(".");
+        if (intDotLocation < 0)
+            {
+            intDotLocation = sElapsed.Length;
+            }
+        msgData = new MessageEventArgs(sElapsed.Substring(0, intDotLocation));
+        OnInfoMessage(msgData);
+
+        return result;
+        } // TurboScan()
+    //------------------------------------------------------------------------------------
+
+
+
+    #endregion
+
+    #region Methods for Scanning and Recovery
+
+
+    [return: MarshalAs(UnmanagedType.U1)]
+    private unsafe Boolean ReadClusterChains()
+        {
+        UInt32 blackLong;
+        UInt32 j, k;
+
+        EngineGlobals.fFATSec = 0;
+
+
+        // ----------------------------
+        // First check FAT Table 1...
+        // ----------------------------
+        clusterChains.FATlist1 = (UInt32 *) EngineGlobals.malloc(EngineGlobals.numClusters * 4);
+        clusterChains.FATlist1Count = EngineGlobals.numClusters;
+        // for each cluster...
+        for (j = 2; j < EngineGlobals.numClusters; j++)
+            {
+            blackLong = EngineGlobals.ReadFatEntry(j, 0);
+            if (errorNumber != 0)
+                {
+                blackLong = 0;
+                }
+
+            if (j >= clusterChains.FATlist1Count)
+                {
+                clusterChains.FATlist1 =
+                    (UInt32 *) EngineGlobals.realloc(clusterChains.FATlist1,
+                                       (j + 1) * 4);
+                clusterChains.FATlist1Count = j + 1;
+                }
+
+            *(clusterChains.FATlist1 + j) = blackLong;
+            OnTurboScanProgress(null);
+            }                                              // For j := 2 to NumClusters
+
+        // ----------------------------
+        // Next check FAT Table 2...
+        // ----------------------------
+        clusterChains.FATlist2 = (UInt32 *) EngineGlobals.malloc(EngineGlobals.numClusters * 4);
+        clusterChains.FATlist2Count = EngineGlobals.numClusters;
+        // for each cluster...
+        for (j = 2; j < EngineGlobals.numClusters; j++)
+            {
+            blackLong = EngineGlobals.ReadFatEntry(j, 1);
+            if (errorNumber != 0)
+                {
+                blackLong = 0;
+                }
+
+            if (j >= clusterChains.FATlist2Count)
+                {
+                clusterChains.FATlist2 =
+                    (UInt32 *) EngineGlobals.realloc(clusterChains.FATlist2,
+                                       (j + 1) * 4);
+                clusterChains.FATlist2Count = j + 1;
+                }
+
+            *(clusterChains.FATlist2 + j) = blackLong;
+            OnTurboScanProgress(null);
+            }                                              // For j := 2 to NumClusters
+
+        // Now check the clusterChains and determine if one is bigger than the
+        //    other
+        if (clusterChains.FATlist1Count > clusterChains.FATlist2Count)
+            {
+            clusHowDiff = TClusterDifferences.cdFAT1_Higher;
+            OnInfoMessage(new MessageEventArgs("FAT table 0 has more entries" +
+                                               " than FAT table 1"));
+            }
+        else if (clusterChains.FATlist1Count == clusterChains.FATlist2Count)
+            {
+            clusHowDiff = TClusterDifferences.cdFAT_Exact;
+            }
+        else
+            {
+            clusHowDiff = TClusterDifferences.cdFAT1_Lower;
+            OnInfoMessage(new MessageEventArgs("FAT table 1 has more entries" +
+                                               " than FAT table 0"));
+            }
+
+        clustersDiff = false;
+        if (clusHowDiff == TClusterDifferences.cdFAT_Exact)
+            {
+            for (k = 0; k < clusterChains.FATlist1Count; k++)
+                {
+                if (*(clusterChains.FATlist1 + k) !=
+                           *(clusterChains.FATlist2 + k))
+                    {
+                    clustersDiff = true;
+                    }
+
+                OnTurboScanProgress(null);
+                }
+
+            if (clustersDiff)
+                {
+                OnInfoMessage(new MessageEventArgs("FAT tables 0 and 1 are same" +
+                                              " length but have differences"));
+                }
+            }
+        return true;
+        }
+
+
+    [return: MarshalAs(UnmanagedType.U1)]
+    private Boolean ReadFat()
+        {
+        FindChildren(RootDirectory, rootCluster, firstDirSectorNum);
+
+        return true;
+
+        } // ReadFat()
+
+
+    [return: MarshalAs(UnmanagedType.U1)]
+    private unsafe Boolean RecoverFatFile(FileSystemFile fileSystemFile, String subDirectory, Int32 fileNumber)
+        {
+        UInt32 * fatfilelist;
+        UInt32 fatClus, i, k, n;
+        UInt32 lastCluster, sectorsWritten, sectorsToRead, bytesWritten, bytesToRead;
+        UInt32 lr, fileClusterSize, fileClusterSizeWithGaps, nextCluster;
+        Byte * pBuf;
+        Boolean timeOut, tmpBool, lResult;
+        Int16 countAttempts;
+
+        lastCluster             = 0;
+        lResult                 = false;
+        fileClusterSizeWithGaps = 0;
+
+        try
+            {
+            // Work back along the FAT to find the start of a corrupted chain
+            if (fileSystemFile.Corrupted)
+                {
+                Boolean startFound = false;
+                UInt32 startCluster = fileSystemFile.Cluster;
+                while (!startFound)
+                    {
+                    if ((startCluster == 0) || (startCluster > clusterChains.FATlist1Count))
+                        {
+                        startFound = true;
+                        }
+                    else
+                        {
+                        UInt32 previous = *(clusterChains.FATlist1 + (startCluster - 1));
+                        if ((previous == 0) || (previous > EngineGlobals.numClusters) ||
+                               (previous < startCluster - 1) || (previous > startCluster))
+                            {
+                            startFound = true;
+                            }
+                        else
+                            {
+                            startCluster = previous - 1;
+                            }
+                        }
+                    }
+
+                fileSystemFile.Cluster = startCluster;
+                }
+
+            fatClus        = fileSystemFile.Cluster;
+            lr             = 0;
+            sectorsWritten = 0;
+            fatfilelist    = (UInt32 *) EngineGlobals.malloc(4);
+
+            if (fatfilelist == null)
+                {
+                OnErrorMessage(new MessageEventArgs("RecoverFatFile: Failed to" +
+                                                         " allocate memory for" +
+                                                         " storing cluster data"));
+                return false;
+                }
+
+            *(fatfilelist + lr) = fatClus;
+            lr++;           // lr points past the last element of the fatfilelist array
+
+            Boolean chainIsCorrupt = (fileSystemFile.Condition == 1);
+
+            if (fileSystemFile.Size != 0)
+                {
+                UInt32 clcount = clusterChains.FATlist1Count;
+                sectorsWritten = sectorsWritten + EngineGlobals.sectorsPerCluster;
+
+                timeOut = false;
+                while (!timeOut && (fatClus < clcount))
+                    {
+                    // Get next cluster
+                    lastCluster = fatClus;
+                    fatClus     = *(clusterChains.FATlist1 + lastCluster);
+
+                    if (EngineGlobals.GetClusterState(EngineGlobals.FATType, fatClus) == 8)
+                        {
+                        timeOut = true;
+                        }
+                    else
+                        {
+                        // Some checks...
+                        if ((fatClus <= clcount) && (fatClus <= EngineGlobals.numClusters))
+                            {
+                            if ((fatClus == 0) && (chainIsCorrupt))
+                                {
+                                fatClus = lastCluster + 1;
+
+                                fatfilelist = (UInt32 *) EngineGlobals.realloc(fatfilelist,
+                                                                      (lr + 1)
+                                                                      * 4);
+
+                                if (fatfilelist == null)
+                                    {
+                                    OnErrorMessage(new MessageEventArgs("RecoverFatFile:" +
+                                                                             " Failed to" +
+                                                                             " allocate" +
+                                                                             " memory" +
+                                                                             " for" +
+                                                                             " storing" +
+                                                                             " cluster" +
+                                                                             " data"));
+                                    return false;
+                                    }
+
+                                *(fatfilelist + lr) = fatClus;
+                                lr = lr + 1;
+
+                                sectorsWritten = sectorsWritten + EngineGlobals.sectorsPerCluster;
+                                }
+                            else
+                                {
+                                if (chainIsCorrupt)
+                                    {
+                                    timeOut = true;
+                                    }
+
+                                // the second and third conditions here check for
+                                // non-fragmented files on devices where the FAT tables
+                                // are not well formed (as produced by some cameras etc.)
+                                if ((fatClus < lastCluster - 1) ||
+                                       (fatClus > lastCluster + 1))
+                                    {
+                                    fatfilelist = (UInt32 *) EngineGlobals.realloc(fatfilelist,
+                                                                          (lr + 1)
+                                                                          * 4);
+                                    if (fatfilelist == null)
+                                        {
+                                        OnErrorMessage(new MessageEventArgs("RecoverFatFile:" +
+                                                                                 " Failed to" +
+                                                                                 " allocate" +
+                                                                                 " memory" +
+                                                                                 " for" +
+                                                                                 " storing" +
+                                                                                 " cluster" +
+                                                                                 " data"));
+                                        return false;
+                                        }
+
+                                    if (fatClus == 0)
+                                        {
+                                        fatClus = lastCluster + 1;
+                                        }
+
+                                    *(fatfilelist + lr) = fatClus;
+                                    lr = lr + 1;
+
+                                    sectorsWritten = sectorsWritten + EngineGlobals.sectorsPerCluster;
+                                    }
+                                else
+                                    {
+                                    fatfilelist = (UInt32 *) EngineGlobals.realloc(fatfilelist,
+                                                                          (lr + 1)
+                                                                          * 4);
+
+                                    if (fatfilelist == null)
+                                        {
+                                        OnErrorMessage(new MessageEventArgs("RecoverFatFile:" +
+                                                                                 " Failed to" +
+                                                                                 " allocate" +
+                                                                                 " memory" +
+                                                                                 " for" +
+                                                                                 " storing" +
+                                                                                 " cluster" +
+                                                                                 " data"));
+                                        return false;
+                                        }
+
+                                    *(fatfilelist + lr) = fatClus;
+                                    lr = lr + 1;
+
+                                    sectorsWritten = sectorsWritten + EngineGlobals.sectorsPerCluster;
+                                    }
+                                }
+                            }
+
+                        // Sanity check - does the number of cluster's we have
+                        // (converted to bytes) look like it will satisfy the size
+                        // recorded in the directory entry? If there are more than
+                        // this number of bytes, don't worry, we will deal with them
+                        // later); if less and we hit the end of the FAT list, we
+                        // will need more data anyway...
+                        if (sectorsWritten * EngineGlobals.bytesPerSector >= fileSystemFile.Size)
+                            {
+                            timeOut = true;
+                            }
+
+                        if (fatClus > clusterChains.FATlist1Count)
+                            {
+                            timeOut = true;
+                            }
+                        }
+                    }                          // While not timeOut
+
+                // The space required to hold all the cluster data found, ie. a
+                // file size estimate.
+                fileClusterSizeWithGaps = lr * EngineGlobals.sectorsPerCluster * EngineGlobals.bytesPerSector;
+                if (fileSystemFile.Size > fileClusterSizeWithGaps)
+                    {
+                    if (fileSystemFile.Size - fileClusterSizeWithGaps > 512)
+                        {
+                        fileSystemFile.Size = fileClusterSizeWithGaps;
+                        }
+                    }
+
+                if (fileSystemFile.Size == 0)
+                    {
+                    fileSystemFile.Size = (UInt32) EngineGlobals.bytesPerSector * (UInt32) EngineGlobals.sectorsPerCluster * lr;
+                    }
+                }                              //  (fileSystemFile.Size != 0)
+
+            String fileDir = DestinationFolder + subDirectory;
+            ForceDirectories(fileDir);
+            String outFile = fileDir + "\\" + fileSystemFile.Name;
+
+            EngineGlobals.OpenRecoveryFile(outFile, false);
+
+            // Write each run of consecutive clusters as consecutive sectors
+            bytesToRead      = fileSystemFile.Size;
+            i                = 0;
+            sectorsWritten   = 0;
+            timeOut          = false;
+
+            while ((bytesToRead > 0) && (bytesToRead <= fileSystemFile.Size))
+                {
+                k = i;
+                timeOut = false;
+
+                // Check for a count of sectors
+                while (!timeOut)
+                    {
+                    if (sectorsWritten < ReadSectorsAtOnce)
+                        {
+                        sectorsWritten = sectorsWritten + EngineGlobals.sectorsPerCluster;
+
+                        if (k == lr - 1)
+                            {
+                            timeOut = true;
+                            }
+                        else if (*(fatfilelist + (k + 1)) != (*(fatfilelist + k) + 1))
+                            {
+                            timeOut = true;
+                            }
+                        else
+                            {
+                            k++;
+                            }
+                        }
+                    else
+                        {
+                        timeOut = true;
+                        }
+                    }                // While not timeOut DO
+
+                lastCluster = *(fatfilelist + k);
+
+                // Do not read more than the cluster data found, reject this value...
+                if ((sectorsWritten * EngineGlobals.bytesPerSector) > fileClusterSizeWithGaps)
+                    {
+                    if (EngineGlobals.bytesPerSector > 0)
+                        {
+                        sectorsWritten = fileClusterSizeWithGaps / EngineGlobals.bytesPerSector + 1;
+                        }
+                    else
+                        {
+                        sectorsWritten = fileClusterSizeWithGaps / 512 + 1;
+                        }
+                    }
+
+                if ((k == lr - 1) && (sectorsWritten == 0))
+                    {
+                    break;
+                    }
+
+                nextCluster     = EngineGlobals.ClusterToSector(*(fatfilelist + i));
+                sectorsToRead   = sectorsWritten;
+                fileClusterSize = sectorsToRead * EngineGlobals.bytesPerSector;
+
+                if ((sectorsWritten == 0) &&
+                       ((Int32) bytesToRead == EngineGlobals.sectorsPerCluster * EngineGlobals.bytesPerSector))
+                    {
+                    sectorsToRead = EngineGlobals.sectorsPerCluster;
+                    nextCluster   = EngineGlobals.ClusterToSector(lastCluster + 1);
+                    }
+
+
+                pBuf = (Byte *) EngineGlobals.malloc(fileClusterSize);
+                if (pBuf == null)
+                    {
+                    OnErrorMessage(new MessageEventArgs("RecoverFatFile: Failed to" +
+                                                     " allocate memory for" +
+                                                     " reading data from file" +
+                                                     " being recovered"));
+                    return false;
+                    }
+
+                // Read it here...
+                tmpBool = false;
+                countAttempts = 0;
+
+                while (!tmpBool && (countAttempts < 3))
+                    {
+                    tmpBool = EngineGlobals.ReadSectors(EngineGlobals.driveHandle,
+                                  EngineGlobals.driveBytesPerSector,
+                                  nextCluster,
+                                  sectorsToRead,
+                                  pBuf);
+
+                    if (!tmpBool)
+                        {
+                        countAttempts = (Int16) (countAttempts + 1);
+
+                        if (countAttempts == 3)
+                            {
+                            // Couldn't read the sectors - put zeroes there...
+                            for (n = 0; n < fileClusterSize; n++)
+                                {
+                                *(pBuf + n) = 0;
+                                }
+                            }
+                        }
+                    }
+
+                if (bytesToRead <= fileClusterSize)
+                    {
+                    bytesWritten = EngineGlobals.WriteRecoveryFile(pBuf, 0, bytesToRead);
+                    }
+                else
+                    {
+                    bytesWritten = EngineGlobals.WriteRecoveryFile(pBuf, 0, fileClusterSize);
+                    }
+
+                bytesToRead = bytesToRead - bytesWritten;
+
+                timeOut        = false;
+                i              = k;
+                sectorsWritten = 0;
+
+                EngineGlobals.free(pBuf);
+                }                       // While BytesToRead and BytesToRead <= FileSystemFile.Size
+
+            EngineGlobals.CloseRecoveryFile();
+
+            // Now Set the file attributes...
+            FileAttributes origAttributes = FileAttributes.Normal;
+
+            if ((fileSystemFile.Attribute & 39) != 0)
+                {
+                if ((fileSystemFile.Attribute & 1) != 0)
+                    {
+                    origAttributes |= FileAttributes.ReadOnly;
+                    }
+
+                if ((fileSystemFile.Attribute & 2) != 0)
+                    {
+                    origAttributes |= FileAttributes.Hidden;
+                    }
+
+                if ((fileSystemFile.Attribute & 4) != 0)
+                    {
+                    origAttributes |= FileAttributes.System;
+                    }
+
+                if ((fileSystemFile.Attribute & 32) != 0)
+                    {
+                    origAttributes |= FileAttributes.Archive;
+                    }
+                }
+
+            File.SetAttributes(outFile, origAttributes);
+            EngineGlobals.free(fatfilelist);
+
+            // Inform the user...
+            OnRecoveryProgress(new ProgressEventArgs((UInt32) fileNumber));
+            lResult = true;
+            }                         // Try
+        catch (LowLevelFileOpenException err)
+            {
+            String message = String.Format(CultureInfo.InvariantCulture,
+                                     "Error in RecoverFatFile : {0} err: {1}; lastCluster={2}",
+                                     fileSystemFile.Name, err.Message, lastCluster);
+            OnErrorMessage(new MessageEventArgs(message));
+            OnErrorMessage(new MessageEventArgs(String.Format(CultureInfo.InvariantCulture,
+                                              "Stack trace for exception : {0}",
+                                              err.StackTrace)));
+            lResult = false;
+            }
+        catch (LowLevelSectorReadException err)
+            {
+            String message = String.Format(CultureInfo.InvariantCulture,
+                                     "Error in RecoverFatFile : {0} err: {1}; lastCluster={2}",
+                                     fileSystemFile.Name, err.Message, lastCluster);
+            OnErrorMessage(new MessageEventArgs(message));
+            OnErrorMessage(new MessageEventArgs(String.Format(CultureInfo.InvariantCulture,
+                                              "Stack trace for exception : {0}",
+                                              err.StackTrace)));
+            lResult = false;
+            }
+        catch (LowLevelFileWriteException err)
+            {
+            String message = String.Format(CultureInfo.InvariantCulture,
+                                     "Error in RecoverFatFile : {0} err: {1}; lastCluster={2}",
+                                     fileSystemFile.Name, err.Message, lastCluster);
+            OnErrorMessage(new MessageEventArgs(message));
+            OnErrorMessage(new MessageEventArgs(String.Format(CultureInfo.InvariantCulture,
+                                              "Stack trace for exception : {0}",
+                                              err.StackTrace)));
+            lResult = false;
+            }
+
+        return lResult;
+        } // RecoverFatFile
+
+
+
+    [return: MarshalAs(UnmanagedType.U1)]
+    private unsafe Boolean RecoverDeepScanFile(FileSystemFile fileSystemFile, String subDirectory, Int32 fileNumber)
+        {
+        UInt32 bytesToRead, deepSectorsPerChunk, bytesLeft;
+        Byte * pBuf;
+        Boolean lResult, tmpBool;
+        Int16 j;
+        UInt64 startSector;
+        UInt32 offset, fileClusterSize;
+
+        pBuf      = null;
+        lResult   = false;
+        tmpBool   = false;
+
+        try
+            {
+            // We will now write the data for the file
+            String subDir = DestinationFolder + subDirectory;
+            ForceDirectories(subDir);
+            String recoverFile = subDir + "\\" + fileSystemFile.Name;
+            EngineGlobals.OpenRecoveryFile(recoverFile, false);
+
+            // Get the size of the File
+            UInt32 fileSize    = fileSystemFile.Size;
+            startSector        = fileSystemFile.StartSector;
+            fileClusterSize    = fileSize;
+            UInt32 sectorSize  = (EngineGlobals.bytesPerSector > 0) ? (UInt32) EngineGlobals.bytesPerSector : 512u;
+
+            if (EngineGlobals.bytesPerSector > 0)
+                {
+                deepSectorsPerChunk = fileClusterSize / EngineGlobals.bytesPerSector;
+                }
+            else
+                {
+                deepSectorsPerChunk = fileClusterSize / 512;
+                }
+
+            if ((fileClusterSize % sectorSize) != 0)
+                {
+                deepSectorsPerChunk = deepSectorsPerChunk + 1;
+                }
+
+            pBuf = (Byte *) EngineGlobals.malloc(deepSectorsPerChunk * sectorSize);
+            if (pBuf == null)
+                {
+                // Ok try again - to read a smaller # sectors
+                deepSectorsPerChunk = 4000;
+                if (EngineGlobals.bytesPerSector > 0)
+                    {
+                    fileClusterSize = deepSectorsPerChunk * EngineGlobals.bytesPerSector;
+                    }
+                else
+                    {
+                    fileClusterSize = deepSectorsPerChunk * 512;
+                    }
+
+                pBuf = (Byte *) EngineGlobals.malloc(fileClusterSize);
+
+                if (pBuf == null)
+                    {
+                    deepSectorsPerChunk = 1;
+
+                    if (EngineGlobals.bytesPerSector > 0)
+                        {
+                        fileClusterSize = deepSectorsPerChunk * EngineGlobals.bytesPerSector;
+                        }
+                    else
+                        {
+                        fileClusterSize = deepSectorsPerChunk * 512;
+                        }
+                    // Ok read 1 sector at a time then
+                    pBuf = (Byte *) EngineGlobals.malloc(fileClusterSize);
+                    if (pBuf == null)
+                        {
+                        OnErrorMessage(new MessageEventArgs("RecoverDeepScanFile: Failed to" +
+                                                         " allocate memory for" +
+                                                         " reading data from file" +
+                                                         " being recovered"));
+                        return false;
+                        }
+                    }
+                }
+
+            bytesToRead = fileSize;
+
+            // Now read in all the data for the file - reading in 1 chunk at a time...
+            while (bytesToRead > 0)
+                {
+                if (bytesToRead < fileClusterSize)
+                    {
+                    fileClusterSize = bytesToRead;
+                    UInt32 numSectors;
+                    if (EngineGlobals.bytesPerSector > 0)
+                        {
+                        numSectors = fileClusterSize / EngineGlobals.bytesPerSector;
+                        }
+                    else
+                        {
+                        numSectors = fileClusterSize / 512;
+                        }
+
+                    deepSectorsPerChunk = numSectors;
+
+                    UInt32 remainder;
+                    if (EngineGlobals.bytesPerSector > 0)
+                        {
+                        remainder = fileClusterSize % EngineGlobals.bytesPerSector;
+                        }
+                    else
+                        {
+                        remainder = fileClusterSize % 512;
+                        }
+
+                    if (remainder != 0)
+                        {
+                        deepSectorsPerChunk = deepSectorsPerChunk + 1;
+                        }
+                    }
+
+                tmpBool = false;
+                j = 0;
+
+                while (((j < 3) && (!tmpBool)))
+                    {
+                    tmpBool = EngineGlobals.ReadSectors(EngineGlobals.driveHandle,
+                                  EngineGlobals.driveBytesPerSector,
+                                  startSector,
+                                  deepSectorsPerChunk,
+                                  pBuf);
+
+                    j = (Int16)(j + 1);
+                    }
+
+                if (!tmpBool)
+                    {
+                    OnErrorMessage(new MessageEventArgs("RecoverDeepScanFile: Failed to" +
+                                                     " read the data for the file" +
+                                                     " from the device being" +
+                                                     " recovered"));
+                    return false;
+                    }
+
+                bytesToRead = bytesToRead - fileClusterSize;
+
+                startSector = startSector + deepSectorsPerChunk;
+
+                // Write the chunk out to the file
+                bytesLeft = fileClusterSize;
+                offset = 0;
+                UInt32 bytesWritten;
+                while (bytesLeft > 0)
+                    {
+                    bytesWritten = EngineGlobals.WriteRecoveryFile(pBuf, offset, bytesLeft);
+
+                    bytesLeft = bytesLeft - bytesWritten;
+                    offset = offset + bytesWritten;
+                    }
+
+                // Inform the user to what we have done
+                OnRecoveryProgress(new ProgressEventArgs((UInt32) fileNumber));
+                }
+
+            EngineGlobals.free(pBuf);
+            EngineGlobals.CloseRecoveryFile();
+
+            // Now Set the file attributes...
+            FileAttributes origAttributes = FileAttributes.Normal;
+            if ((fileSystemFile.Attribute & 39) != 0)
+                {
+                if ((fileSystemFile.Attribute & 1) != 0)
+                    {
+                    origAttributes |= FileAttributes.ReadOnly;
+                    }
+
+                if ((fileSystemFile.Attribute & 2) != 0)
+                    {
+                    origAttributes |= FileAttributes.Hidden;
+                    }
+
+                if ((fileSystemFile.Attribute & 4) != 0)
+                    {
+                    origAttributes |= FileAttributes.System;
+                    }
+
+                if ((fileSystemFile.Attribute & 32) != 0)
+                    {
+                    origAttributes |= FileAttributes.Archive;
+                    }
+                }
+
+            File.SetAttributes(recoverFile, origAttributes);
+            lResult = true;
+            }
+        catch (LowLevelFileOpenException err)
+            {
+            String message = String.Format(CultureInfo.InvariantCulture,
+                                     "Error in RecoverDeepScanFile : {0} err: {1}",
+                                     fileSystemFile.Name, err.Message);
+            OnErrorMessage(new MessageEventArgs(message));
+            OnErrorMessage(new MessageEventArgs(String.Format(CultureInfo.InvariantCulture,
+                                              "Stack trace for exception : {0}",
+                                              err.StackTrace)));
+            lResult = false;
+            }
+        catch (LowLevelSectorReadException err)
+            {
+            String message = String.Format(CultureInfo.InvariantCulture,
+                                     "Error in RecoverDeepScanFile : {0} err: {1}",
+                                     fileSystemFile.Name, err.Message);
+            OnErrorMessage(new MessageEventArgs(message));
+            OnErrorMessage(new MessageEventArgs(String.Format(CultureInfo.InvariantCulture,
+                                              "Stack trace for exception : {0}",
+                                              err.StackTrace)));
+            lResult = false;
+            }
+        catch (LowLevelFileWriteException err)
+            {
+            String message = String.Format(CultureInfo.InvariantCulture,
+                                     "Error in RecoverDeepScanFile : {0} err: {1}",
+                                     fileSystemFile.Name, err.Message);
+            OnErrorMessage(new MessageEventArgs(message));
+            OnErrorMessage(new MessageEventArgs(String.Format(CultureInfo.InvariantCulture,
+                                              "Stack trace for exception : {0}",
+                                              err.StackTrace)));
+            lResult = false;
+            }
+
+        return lResult;
+        } // RecoverDeepScanFile
+
+
+    private unsafe String ReplaceDeletedCharacter(String fileName)
+        {
+        String newFileName           = null;
+        String removeDeletedCharacter;
+
+        // Modify the name to remove the DeletedCharacter character
+        // (character 229).
+        removeDeletedCharacter = new String('\u00E5', 1);
+        newFileName            = fileName;
+
+        if (fileName.StartsWith(removeDeletedCharacter, StringComparison.Ordinal))
+            {
+            newFileName = fileName.Substring(removeDeletedCharacter.Length);
+            Char * DeleteChar;
+            if (useMultiByte)
+                {
+                DeleteChar = EngineGlobals.multiByteDeletedChar;
+                }
+            else
+                {
+                DeleteChar = EngineGlobals.deletedChar;
+                }
+
+            String addDeletedCharacter = new String(DeleteChar);
+
+            newFileName = String.Concat(addDeletedCharacter, newFileName);
+            }
+
+        return newFileName;
+        } // ReplaceDeletedCharacter()
+
+
+    [return: MarshalAs(UnmanagedType.U1)]
+    protected override Boolean WasItQuickFormatted()
+        {
+        Int32 i;
+        Boolean allFree;
+        Int32 tmpClus;
+
+        allFree    = true;
+        Int32 extend = 16;
+        for (i = 2; (i < extend) && allFree; i++)
+            {
+            tmpClus = (Int32) EngineGlobals.ReadFatEntry((UInt32) i, 0);
+
+            if (tmpClus != (Int32) rootCluster)
+                {
+                if (EngineGlobals.GetClusterState(EngineGlobals.FATType, (UInt32) tmpClus) == 1)
+                    {
+                    allFree = false;
+                    }
+                }
+            }
+
+        return allFree;
+        } // WasItQuickFormatted()
+
+
+    [return: MarshalAs(UnmanagedType.U1)]
+    public override Boolean RecoverSelection(FileSystemDirectory startingAtDirectory, String parentPath)
+        {
+        Boolean result = false;
+
+        if (AppConfig.LiteEdition || (startingAtDirectory == null))
+            {
+            return result;
+            }
+
+        if (parentPath == null)
+            {
+            parentPath = String.Empty;
+            }
+
+        result = true;
+        for (Int32 i = 0; i < startingAtDirectory.DirectoryContents.Count; i++)
+            {
+            if (CheckStop)
+                {
+                break;
+                }
+
+            FileSystemNode node = (FileSystemNode) startingAtDirectory.DirectoryContents[i];
+            String nodeType = node.GetType().Name;
+
+            if (nodeType.Equals("FileSystemDirectory"))
+                {
+                String childPath = parentPath + "\\" + node.Name;
+                if (!RecoverSelection((FileSystemDirectory) node, childPath))
+                    {
+                    result = false;
+                    }
+                }
+            else
+                {
+                FileSystemFile file = (FileSystemFile) node;
+                Boolean enoughSpace = false;
+                Boolean deepScanned = file.DeepScanned;
+
+                if (file.Recover)
+                    {
+                    RecoverFileNo = RecoverFileNo + 1;
+
+                    if (file.Size != 0)
+                        {
+                        enoughSpace = FileSystemScanner.EnoughSpace(DestinationFolder, file.Size);
+                        if (!enoughSpace)
+                            {
+                            String filePath = parentPath + "\\" + file.Name;
+                            String message = String.Format(CultureInfo.InvariantCulture,
+                                                 "Insufficient space in {0} for file {1} ({2} bytes)",
+                                                 DestinationFolder, filePath, file.Size);
+                            OnErrorMessage(new MessageEventArgs(message));
+                            }
+                        }
+                    else
+                        {
+                        enoughSpace = true;
+                        }
+                    }
+
+                if (enoughSpace)
+                    {
+                    Boolean recovered;
+                    if (deepScanned)
+                        {
+                        recovered = RecoverDeepScanFile(file, parentPath, (Int32) RecoverFileNo);
+                        }
+                    else
+                        {
+                        recovered = RecoverFatFile(file, parentPath, (Int32) RecoverFileNo);
+                        }
+
+                    if (!recovered)
+                        {
+                        result = false;
+                        }
+                    }
+                }
+            }
+
+        return result;
+        } // RecoverSelection()
+
+
+    #endregion
+
+
+
+    #region Properties and Events
+
+    public static UInt32 FirstDataSector
+        {
+        get
+            {
+            return firstDataSector;
+            }
+        }
+
+    public static Boolean Fat32Device
+        {
+        [return: MarshalAs(UnmanagedType.U1)]
+        get
+            {
+            return fat32Device;
+            }
+        }
+
+
+    // Events
+    public event EventHandler<MessageEventArgs> AdvancedError;
+    protected void OnAdvancedError(MessageEventArgs eventData)
+        {
+        EventHandler<MessageEventArgs> handler = AdvancedError;
+        if (handler != null)
+            {
+            handler(this, eventData);
+            }
+        }
+
+
+    //----
+    public event EventHandler<DeepScanProgressEventArgs> AdvancedProgress;
+    protected void OnAdvancedProgress(DeepScanProgressEventArgs eventData)
+        {
+        EventHandler<DeepScanProgressEventArgs> handler = AdvancedProgress;
+        if (handler != null)
+            {
+            handler(this, eventData);
+            }
+        }
+    #endregion
+
+    private enum TClusterDifferences
+        {
+        cdFAT_Exact   = 0,
+        cdFAT1_Lower  = 1,
+        cdFAT1_Higher = 2
+        }
+
+    private Boolean useMultiByte;
+
+    private Boolean clustersDiff;
+    private FatBootSector bootSector;
+
+    private TClusterDifferences clusHowDiff;
+
+    private TClusterChains clusterChains;
+
+    private Int32 errorNumber;
+    private string[] fileConditions;
+    private UInt32 firstDirSectorNum,
+        rootCluster,
+        rootDirSectors;
+
+    private UInt64 totalSectors;
+
+    private SupportedFileTypeSet _fileTypes = null;
+
+    // No. of times to update the progress bar (to avoid updating it
+    // too frequently and causing a performance degradation)
+    private static int ProgressUpdateFrequency = 4;
+    private static uint MaximumClusterSize = 65536;
+
+    private static FatScanner scanner = null;
+
+    // Variables for storing info about the device being scanned
+    private static uint firstDataSector;
+    private static Boolean fat32Device;
+    }
+}
