@@ -118,5 +118,18 @@ namespace DP5Engine
 				return UnsafeMethodsApp.readStringValueFromAppRegSettings(AppRegValueName.USER_NAME);
 			}
 		}
+
+		/// <summary>
+		/// Returns the handle of the shell's small icon for the file name's type, or 0 when the shell has none.
+		/// </summary>
+		public static unsafe ulong IconForFileName(string fileName)
+		{
+			_SHFILEINFOW info = new _SHFILEINFOW();
+			fixed (char* path = fileName)
+			{
+				Module1.SHGetFileInfoW(path, 0x80U, &info, (uint)sizeof(_SHFILEINFOW), 0x111U);
+			}
+			return (ulong)(long)info.hIcon;
+		}
 	}
 }

@@ -18,7 +18,7 @@ namespace DP5Engine
     private FatScanner(): base()
         {
         InitialiseBaseData();
-        EngineGlobals.FATType = TFileSystem.FAT_UNKNOWN;
+        Module1.FATType = TFileSystem.FAT_UNKNOWN;
         clusHowDiff = TClusterDifferences.cdFAT_Exact;
 
         fileConditions = new String[3];
@@ -27,7 +27,7 @@ namespace DP5Engine
         fileConditions[2] = "PC_";
 
         // If accessing a drive as an image then set a default sector size
-        EngineGlobals.driveBytesPerSector = 512;
+        Module1.driveBytesPerSector = 512;
         }
 
 
@@ -153,18 +153,18 @@ namespace DP5Engine
         UInt32 blackLong;
         UInt32 j, k;
 
-        EngineGlobals.fFATSec = 0;
+        Module1.fFATSec = 0;
 
 
         // ----------------------------
         // First check FAT Table 1...
         // ----------------------------
-        clusterChains.FATlist1 = (UInt32 *) EngineGlobals.malloc(EngineGlobals.numClusters * 4);
-        clusterChains.FATlist1Count = EngineGlobals.numClusters;
+        clusterChains.FATlist1 = (UInt32 *) Module1.malloc(Module1.numClusters * 4);
+        clusterChains.FATlist1Count = Module1.numClusters;
         // for each cluster...
-        for (j = 2; j < EngineGlobals.numClusters; j++)
+        for (j = 2; j < Module1.numClusters; j++)
             {
-            blackLong = EngineGlobals.ReadFatEntry(j, 0);
+            blackLong = Module1.ReadFatEntry(j, 0);
             if (errorNumber != 0)
                 {
                 blackLong = 0;
@@ -173,7 +173,7 @@ namespace DP5Engine
             if (j >= clusterChains.FATlist1Count)
                 {
                 clusterChains.FATlist1 =
-                    (UInt32 *) EngineGlobals.realloc(clusterChains.FATlist1,
+                    (UInt32 *) Module1.realloc(clusterChains.FATlist1,
                                        (j + 1) * 4);
                 clusterChains.FATlist1Count = j + 1;
                 }
@@ -185,12 +185,12 @@ namespace DP5Engine
         // ----------------------------
         // Next check FAT Table 2...
         // ----------------------------
-        clusterChains.FATlist2 = (UInt32 *) EngineGlobals.malloc(EngineGlobals.numClusters * 4);
-        clusterChains.FATlist2Count = EngineGlobals.numClusters;
+        clusterChains.FATlist2 = (UInt32 *) Module1.malloc(Module1.numClusters * 4);
+        clusterChains.FATlist2Count = Module1.numClusters;
         // for each cluster...
-        for (j = 2; j < EngineGlobals.numClusters; j++)
+        for (j = 2; j < Module1.numClusters; j++)
             {
-            blackLong = EngineGlobals.ReadFatEntry(j, 1);
+            blackLong = Module1.ReadFatEntry(j, 1);
             if (errorNumber != 0)
                 {
                 blackLong = 0;
@@ -199,7 +199,7 @@ namespace DP5Engine
             if (j >= clusterChains.FATlist2Count)
                 {
                 clusterChains.FATlist2 =
-                    (UInt32 *) EngineGlobals.realloc(clusterChains.FATlist2,
+                    (UInt32 *) Module1.realloc(clusterChains.FATlist2,
                                        (j + 1) * 4);
                 clusterChains.FATlist2Count = j + 1;
                 }
@@ -292,7 +292,7 @@ namespace DP5Engine
                     else
                         {
                         UInt32 previous = *(clusterChains.FATlist1 + (startCluster - 1));
-                        if ((previous == 0) || (previous > EngineGlobals.numClusters) ||
+                        if ((previous == 0) || (previous > Module1.numClusters) ||
                                (previous < startCluster - 1) || (previous > startCluster))
                             {
                             startFound = true;
@@ -310,7 +310,7 @@ namespace DP5Engine
             fatClus        = fileSystemFile.Cluster;
             lr             = 0;
             sectorsWritten = 0;
-            fatfilelist    = (UInt32 *) EngineGlobals.malloc(4);
+            fatfilelist    = (UInt32 *) Module1.malloc(4);
 
             if (fatfilelist == null)
                 {
@@ -328,7 +328,7 @@ namespace DP5Engine
             if (fileSystemFile.Size != 0)
                 {
                 UInt32 clcount = clusterChains.FATlist1Count;
-                sectorsWritten = sectorsWritten + EngineGlobals.sectorsPerCluster;
+                sectorsWritten = sectorsWritten + Module1.fatSectorsPerCluster;
 
                 timeOut = false;
                 while (!timeOut && (fatClus < clcount))
@@ -337,20 +337,20 @@ namespace DP5Engine
                     lastCluster = fatClus;
                     fatClus     = *(clusterChains.FATlist1 + lastCluster);
 
-                    if (EngineGlobals.GetClusterState(EngineGlobals.FATType, fatClus) == 8)
+                    if (Module1.clusterValueType(Module1.FATType, fatClus) == 8)
                         {
                         timeOut = true;
                         }
                     else
                         {
                         // Some checks...
-                        if ((fatClus <= clcount) && (fatClus <= EngineGlobals.numClusters))
+                        if ((fatClus <= clcount) && (fatClus <= Module1.numClusters))
                             {
                             if ((fatClus == 0) && (chainIsCorrupt))
                                 {
                                 fatClus = lastCluster + 1;
 
-                                fatfilelist = (UInt32 *) EngineGlobals.realloc(fatfilelist,
+                                fatfilelist = (UInt32 *) Module1.realloc(fatfilelist,
                                                                       (lr + 1)
                                                                       * 4);
 
@@ -370,7 +370,7 @@ namespace DP5Engine
                                 *(fatfilelist + lr) = fatClus;
                                 lr = lr + 1;
 
-                                sectorsWritten = sectorsWritten + EngineGlobals.sectorsPerCluster;
+                                sectorsWritten = sectorsWritten + Module1.fatSectorsPerCluster;
                                 }
                             else
                                 {
@@ -385,7 +385,7 @@ namespace DP5Engine
                                 if ((fatClus < lastCluster - 1) ||
                                        (fatClus > lastCluster + 1))
                                     {
-                                    fatfilelist = (UInt32 *) EngineGlobals.realloc(fatfilelist,
+                                    fatfilelist = (UInt32 *) Module1.realloc(fatfilelist,
                                                                           (lr + 1)
                                                                           * 4);
                                     if (fatfilelist == null)
@@ -409,11 +409,11 @@ namespace DP5Engine
                                     *(fatfilelist + lr) = fatClus;
                                     lr = lr + 1;
 
-                                    sectorsWritten = sectorsWritten + EngineGlobals.sectorsPerCluster;
+                                    sectorsWritten = sectorsWritten + Module1.fatSectorsPerCluster;
                                     }
                                 else
                                     {
-                                    fatfilelist = (UInt32 *) EngineGlobals.realloc(fatfilelist,
+                                    fatfilelist = (UInt32 *) Module1.realloc(fatfilelist,
                                                                           (lr + 1)
                                                                           * 4);
 
@@ -433,7 +433,7 @@ namespace DP5Engine
                                     *(fatfilelist + lr) = fatClus;
                                     lr = lr + 1;
 
-                                    sectorsWritten = sectorsWritten + EngineGlobals.sectorsPerCluster;
+                                    sectorsWritten = sectorsWritten + Module1.fatSectorsPerCluster;
                                     }
                                 }
                             }
@@ -444,7 +444,7 @@ namespace DP5Engine
                         // this number of bytes, don't worry, we will deal with them
                         // later); if less and we hit the end of the FAT list, we
                         // will need more data anyway...
-                        if (sectorsWritten * EngineGlobals.bytesPerSector >= fileSystemFile.Size)
+                        if (sectorsWritten * Module1.fatBytesPerSector >= fileSystemFile.Size)
                             {
                             timeOut = true;
                             }
@@ -458,7 +458,7 @@ namespace DP5Engine
 
                 // The space required to hold all the cluster data found, ie. a
                 // file size estimate.
-                fileClusterSizeWithGaps = lr * EngineGlobals.sectorsPerCluster * EngineGlobals.bytesPerSector;
+                fileClusterSizeWithGaps = lr * Module1.fatSectorsPerCluster * Module1.fatBytesPerSector;
                 if (fileSystemFile.Size > fileClusterSizeWithGaps)
                     {
                     if (fileSystemFile.Size - fileClusterSizeWithGaps > 512)
@@ -469,7 +469,7 @@ namespace DP5Engine
 
                 if (fileSystemFile.Size == 0)
                     {
-                    fileSystemFile.Size = (UInt32) EngineGlobals.bytesPerSector * (UInt32) EngineGlobals.sectorsPerCluster * lr;
+                    fileSystemFile.Size = (UInt32) Module1.fatBytesPerSector * (UInt32) Module1.fatSectorsPerCluster * lr;
                     }
                 }                              //  (fileSystemFile.Size != 0)
 
@@ -477,7 +477,7 @@ namespace DP5Engine
             ForceDirectories(fileDir);
             String outFile = fileDir + "\\" + fileSystemFile.Name;
 
-            EngineGlobals.OpenRecoveryFile(outFile, false);
+            Module1.fileOpen(outFile, false);
 
             // Write each run of consecutive clusters as consecutive sectors
             bytesToRead      = fileSystemFile.Size;
@@ -495,7 +495,7 @@ namespace DP5Engine
                     {
                     if (sectorsWritten < ReadSectorsAtOnce)
                         {
-                        sectorsWritten = sectorsWritten + EngineGlobals.sectorsPerCluster;
+                        sectorsWritten = sectorsWritten + Module1.fatSectorsPerCluster;
 
                         if (k == lr - 1)
                             {
@@ -519,11 +519,11 @@ namespace DP5Engine
                 lastCluster = *(fatfilelist + k);
 
                 // Do not read more than the cluster data found, reject this value...
-                if ((sectorsWritten * EngineGlobals.bytesPerSector) > fileClusterSizeWithGaps)
+                if ((sectorsWritten * Module1.fatBytesPerSector) > fileClusterSizeWithGaps)
                     {
-                    if (EngineGlobals.bytesPerSector > 0)
+                    if (Module1.fatBytesPerSector > 0)
                         {
-                        sectorsWritten = fileClusterSizeWithGaps / EngineGlobals.bytesPerSector + 1;
+                        sectorsWritten = fileClusterSizeWithGaps / Module1.fatBytesPerSector + 1;
                         }
                     else
                         {
@@ -536,19 +536,19 @@ namespace DP5Engine
                     break;
                     }
 
-                nextCluster     = EngineGlobals.ClusterToSector(*(fatfilelist + i));
+                nextCluster     = Module1.clusterToSector(*(fatfilelist + i));
                 sectorsToRead   = sectorsWritten;
-                fileClusterSize = sectorsToRead * EngineGlobals.bytesPerSector;
+                fileClusterSize = sectorsToRead * Module1.fatBytesPerSector;
 
                 if ((sectorsWritten == 0) &&
-                       ((Int32) bytesToRead == EngineGlobals.sectorsPerCluster * EngineGlobals.bytesPerSector))
+                       ((Int32) bytesToRead == Module1.fatSectorsPerCluster * Module1.fatBytesPerSector))
                     {
-                    sectorsToRead = EngineGlobals.sectorsPerCluster;
-                    nextCluster   = EngineGlobals.ClusterToSector(lastCluster + 1);
+                    sectorsToRead = Module1.fatSectorsPerCluster;
+                    nextCluster   = Module1.clusterToSector(lastCluster + 1);
                     }
 
 
-                pBuf = (Byte *) EngineGlobals.malloc(fileClusterSize);
+                pBuf = (Byte *) Module1.malloc(fileClusterSize);
                 if (pBuf == null)
                     {
                     OnErrorMessage(new MessageEventArgs("RecoverFatFile: Failed to" +
@@ -564,8 +564,8 @@ namespace DP5Engine
 
                 while (!tmpBool && (countAttempts < 3))
                     {
-                    tmpBool = EngineGlobals.ReadSectors(EngineGlobals.driveHandle,
-                                  EngineGlobals.driveBytesPerSector,
+                    tmpBool = Module1.readSectors(Module1.driveHandle,
+                                  Module1.driveBytesPerSector,
                                   nextCluster,
                                   sectorsToRead,
                                   pBuf);
@@ -587,11 +587,11 @@ namespace DP5Engine
 
                 if (bytesToRead <= fileClusterSize)
                     {
-                    bytesWritten = EngineGlobals.WriteRecoveryFile(pBuf, 0, bytesToRead);
+                    bytesWritten = Module1.fileWrite(pBuf, 0, bytesToRead);
                     }
                 else
                     {
-                    bytesWritten = EngineGlobals.WriteRecoveryFile(pBuf, 0, fileClusterSize);
+                    bytesWritten = Module1.fileWrite(pBuf, 0, fileClusterSize);
                     }
 
                 bytesToRead = bytesToRead - bytesWritten;
@@ -600,10 +600,10 @@ namespace DP5Engine
                 i              = k;
                 sectorsWritten = 0;
 
-                EngineGlobals.free(pBuf);
+                Module1.free(pBuf);
                 }                       // While BytesToRead and BytesToRead <= FileSystemFile.Size
 
-            EngineGlobals.CloseRecoveryFile();
+            Module1.fileClose();
 
             // Now Set the file attributes...
             FileAttributes origAttributes = FileAttributes.Normal;
@@ -632,7 +632,7 @@ namespace DP5Engine
                 }
 
             File.SetAttributes(outFile, origAttributes);
-            EngineGlobals.free(fatfilelist);
+            Module1.free(fatfilelist);
 
             // Inform the user...
             OnRecoveryProgress(new ProgressEventArgs((UInt32) fileNumber));
@@ -697,17 +697,17 @@ namespace DP5Engine
             String subDir = DestinationFolder + subDirectory;
             ForceDirectories(subDir);
             String recoverFile = subDir + "\\" + fileSystemFile.Name;
-            EngineGlobals.OpenRecoveryFile(recoverFile, false);
+            Module1.fileOpen(recoverFile, false);
 
             // Get the size of the File
             UInt32 fileSize    = fileSystemFile.Size;
             startSector        = fileSystemFile.StartSector;
             fileClusterSize    = fileSize;
-            UInt32 sectorSize  = (EngineGlobals.bytesPerSector > 0) ? (UInt32) EngineGlobals.bytesPerSector : 512u;
+            UInt32 sectorSize  = (Module1.fatBytesPerSector > 0) ? (UInt32) Module1.fatBytesPerSector : 512u;
 
-            if (EngineGlobals.bytesPerSector > 0)
+            if (Module1.fatBytesPerSector > 0)
                 {
-                deepSectorsPerChunk = fileClusterSize / EngineGlobals.bytesPerSector;
+                deepSectorsPerChunk = fileClusterSize / Module1.fatBytesPerSector;
                 }
             else
                 {
@@ -719,36 +719,36 @@ namespace DP5Engine
                 deepSectorsPerChunk = deepSectorsPerChunk + 1;
                 }
 
-            pBuf = (Byte *) EngineGlobals.malloc(deepSectorsPerChunk * sectorSize);
+            pBuf = (Byte *) Module1.malloc(deepSectorsPerChunk * sectorSize);
             if (pBuf == null)
                 {
                 // Ok try again - to read a smaller # sectors
                 deepSectorsPerChunk = 4000;
-                if (EngineGlobals.bytesPerSector > 0)
+                if (Module1.fatBytesPerSector > 0)
                     {
-                    fileClusterSize = deepSectorsPerChunk * EngineGlobals.bytesPerSector;
+                    fileClusterSize = deepSectorsPerChunk * Module1.fatBytesPerSector;
                     }
                 else
                     {
                     fileClusterSize = deepSectorsPerChunk * 512;
                     }
 
-                pBuf = (Byte *) EngineGlobals.malloc(fileClusterSize);
+                pBuf = (Byte *) Module1.malloc(fileClusterSize);
 
                 if (pBuf == null)
                     {
                     deepSectorsPerChunk = 1;
 
-                    if (EngineGlobals.bytesPerSector > 0)
+                    if (Module1.fatBytesPerSector > 0)
                         {
-                        fileClusterSize = deepSectorsPerChunk * EngineGlobals.bytesPerSector;
+                        fileClusterSize = deepSectorsPerChunk * Module1.fatBytesPerSector;
                         }
                     else
                         {
                         fileClusterSize = deepSectorsPerChunk * 512;
                         }
                     // Ok read 1 sector at a time then
-                    pBuf = (Byte *) EngineGlobals.malloc(fileClusterSize);
+                    pBuf = (Byte *) Module1.malloc(fileClusterSize);
                     if (pBuf == null)
                         {
                         OnErrorMessage(new MessageEventArgs("RecoverDeepScanFile: Failed to" +
@@ -769,9 +769,9 @@ namespace DP5Engine
                     {
                     fileClusterSize = bytesToRead;
                     UInt32 numSectors;
-                    if (EngineGlobals.bytesPerSector > 0)
+                    if (Module1.fatBytesPerSector > 0)
                         {
-                        numSectors = fileClusterSize / EngineGlobals.bytesPerSector;
+                        numSectors = fileClusterSize / Module1.fatBytesPerSector;
                         }
                     else
                         {
@@ -781,9 +781,9 @@ namespace DP5Engine
                     deepSectorsPerChunk = numSectors;
 
                     UInt32 remainder;
-                    if (EngineGlobals.bytesPerSector > 0)
+                    if (Module1.fatBytesPerSector > 0)
                         {
-                        remainder = fileClusterSize % EngineGlobals.bytesPerSector;
+                        remainder = fileClusterSize % Module1.fatBytesPerSector;
                         }
                     else
                         {
@@ -801,8 +801,8 @@ namespace DP5Engine
 
                 while (((j < 3) && (!tmpBool)))
                     {
-                    tmpBool = EngineGlobals.ReadSectors(EngineGlobals.driveHandle,
-                                  EngineGlobals.driveBytesPerSector,
+                    tmpBool = Module1.readSectors(Module1.driveHandle,
+                                  Module1.driveBytesPerSector,
                                   startSector,
                                   deepSectorsPerChunk,
                                   pBuf);
@@ -829,7 +829,7 @@ namespace DP5Engine
                 UInt32 bytesWritten;
                 while (bytesLeft > 0)
                     {
-                    bytesWritten = EngineGlobals.WriteRecoveryFile(pBuf, offset, bytesLeft);
+                    bytesWritten = Module1.fileWrite(pBuf, offset, bytesLeft);
 
                     bytesLeft = bytesLeft - bytesWritten;
                     offset = offset + bytesWritten;
@@ -839,8 +839,8 @@ namespace DP5Engine
                 OnRecoveryProgress(new ProgressEventArgs((UInt32) fileNumber));
                 }
 
-            EngineGlobals.free(pBuf);
-            EngineGlobals.CloseRecoveryFile();
+            Module1.free(pBuf);
+            Module1.fileClose();
 
             // Now Set the file attributes...
             FileAttributes origAttributes = FileAttributes.Normal;
@@ -924,11 +924,11 @@ namespace DP5Engine
             Char * DeleteChar;
             if (useMultiByte)
                 {
-                DeleteChar = EngineGlobals.multiByteDeletedChar;
+                DeleteChar = Module1.multiByteDeletedChar;
                 }
             else
                 {
-                DeleteChar = EngineGlobals.deletedChar;
+                DeleteChar = Module1.deletedChar;
                 }
 
             String addDeletedCharacter = new String(DeleteChar);
@@ -951,11 +951,11 @@ namespace DP5Engine
         Int32 extend = 16;
         for (i = 2; (i < extend) && allFree; i++)
             {
-            tmpClus = (Int32) EngineGlobals.ReadFatEntry((UInt32) i, 0);
+            tmpClus = (Int32) Module1.ReadFatEntry((UInt32) i, 0);
 
             if (tmpClus != (Int32) rootCluster)
                 {
-                if (EngineGlobals.GetClusterState(EngineGlobals.FATType, (UInt32) tmpClus) == 1)
+                if (Module1.clusterValueType(Module1.FATType, (UInt32) tmpClus) == 1)
                     {
                     allFree = false;
                     }
@@ -1136,5 +1136,25 @@ namespace DP5Engine
     // Variables for storing info about the device being scanned
     private static uint firstDataSector;
     private static Boolean fat32Device;
+    
+    protected override bool ReadBootSector()
+    {
+        throw new NotImplementedException();
     }
+
+    public override FileSystemDirectory RunScan(string driveLetter, uint bytesPerSector, bool isFat32Partition)
+    {
+        throw new NotImplementedException();
+    }
+
+    private void FindChildren(FileSystemDirectory directory, uint cluster, uint sector)
+    {
+        throw new NotImplementedException();
+    }
+
+    private void DisposeManagedObjects()
+    {
+        throw new NotImplementedException();
+    }
+}
 }

@@ -408,6 +408,13 @@ namespace DP5Engine
             RecoveringFiles = true;
             CheckStop = false;
         }
+        unsafe public void EndRecovery()
+        {
+            void* handle = Module1.driveHandle;
+            Module1.driveHandle = null;
+            RecoveringFiles = false;
+            Module1.closeDevice(&handle);
+        }
         #endregion
         #region IDisposable Members
         virtual protected void Dispose([MarshalAs(UnmanagedType.U1)] bool bDisposing)

@@ -14,6 +14,36 @@ namespace DP5Engine
 	/// </summary>
 	public partial class NtfsScanner : FileSystemScanner
 	{
+		protected override bool ReadBootSector()
+		{
+			throw new NotImplementedException();
+		}
+
+		public override FileSystemDirectory RunScan(string driveLetter, uint bytesPerSector, bool isFat32Partition)
+		{
+			throw new NotImplementedException();
+		}
+
+		unsafe private static MFTFileRec MFTRecordFromGenericRec(MFTFileRecGenericType* rec)
+		{
+			throw new NotImplementedException();
+		}
+
+		private bool ReadMFT(string driveLetter)
+		{
+			throw new NotImplementedException();
+		}
+
+		private bool RecoverNtfsFile(FileSystemFile file, string subDirectory, int fileNumber)
+		{
+			throw new NotImplementedException();
+		}
+
+		private void DisposeManagedObjects()
+		{
+			throw new NotImplementedException();
+		}
+
 		#region Constants
 		// Runtime calls are expensive
 		// Call the event only when these % are hit
@@ -295,7 +325,7 @@ namespace DP5Engine
 				recoverFileName = recoverFileName + "\\" + fileSystemFile.Name;
 
 				// Open the file to receive data
-				Module1.bmc(recoverFileName, false);
+				Module1.fileOpen(recoverFileName, false);
 
 				// Read media sectors into buffer
 			    uint fsFileFileSize = fileSystemFile.Size;
@@ -347,7 +377,7 @@ namespace DP5Engine
                     // Read file from media
                     // Multiple retries
                     retriesLeft = 3;
-                    while (retriesLeft > 0 && !Module1.blz(Module1.driveHandle, Module1.driveBytesPerSector, fileSystemFileStartSector, clustersToRead, fileBytes))
+                    while (retriesLeft > 0 && !Module1.readSectors(Module1.driveHandle, Module1.driveBytesPerSector, fileSystemFileStartSector, clustersToRead, fileBytes))
                     {
                         retriesLeft--;
                     }
@@ -368,7 +398,7 @@ namespace DP5Engine
 					uint writeOffset = 0;
 					while (bytesLeftToWrite > 0)
 					{
-						bytesWritten = Module1.bmd(fileBytes, writeOffset, bytesLeftToWrite);
+						bytesWritten = Module1.fileWrite(fileBytes, writeOffset, bytesLeftToWrite);
 						bytesLeftToWrite -= bytesWritten;
 						writeOffset += bytesWritten;
 					}
@@ -381,17 +411,17 @@ namespace DP5Engine
 				Module1.free(fileBytes);
 				
 				// Close the recovered file
-				Module1.bmi();
+				Module1.fileClose();
 
 				// Setup file attributes
 				newFileAttributes = FileAttributes.Normal;
-				if ((fileSystemFile.Attribute & (FileAttributes.Archive | FileAttributes.System | FileAttributes.Hidden | FileAttributes.ReadOnly)) != 0)
+				if (((FileAttributes)fileSystemFile.Attribute & (FileAttributes.Archive | FileAttributes.System | FileAttributes.Hidden | FileAttributes.ReadOnly)) != 0)
 				{
 					newFileAttributes = (
-						((fileSystemFile.Attribute & (FileAttributes.ReadOnly)) != 0 ? FileAttributes.ReadOnly : FileAttributes.Normal) |
-						((fileSystemFile.Attribute & (FileAttributes.Hidden)) != 0 ? FileAttributes.Hidden : FileAttributes.Normal) |
-						((fileSystemFile.Attribute & (FileAttributes.System)) != 0 ? FileAttributes.System : FileAttributes.Normal) |
-						((fileSystemFile.Attribute & (FileAttributes.Archive)) != 0 ? FileAttributes.Archive : FileAttributes.Normal)
+						(((FileAttributes)fileSystemFile.Attribute & (FileAttributes.ReadOnly)) != 0 ? FileAttributes.ReadOnly : FileAttributes.Normal) |
+						(((FileAttributes)fileSystemFile.Attribute & (FileAttributes.Hidden)) != 0 ? FileAttributes.Hidden : FileAttributes.Normal) |
+						(((FileAttributes)fileSystemFile.Attribute & (FileAttributes.System)) != 0 ? FileAttributes.System : FileAttributes.Normal) |
+						(((FileAttributes)fileSystemFile.Attribute & (FileAttributes.Archive)) != 0 ? FileAttributes.Archive : FileAttributes.Normal)
 						);
 				}
 
@@ -1022,7 +1052,7 @@ namespace DP5Engine
 			{
 				try
 				{
-                    bpq();
+                    DisposeManagedObjects();
 				}
 				finally
 				{
