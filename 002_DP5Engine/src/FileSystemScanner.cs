@@ -408,6 +408,14 @@ namespace DP5Engine
             RecoveringFiles = true;
             CheckStop = false;
         }
+        /// <summary>
+        /// The deep scan that both scanners run: carves files by signature from the sectors of the open volume that
+        /// sectorInUse leaves free, from firstSector for sectorCount sectors, into a folder of its own under the root.
+        /// </summary>
+        protected unsafe void DeepScan(SupportedFileTypeSet fileTypes, ulong firstSector, ulong sectorCount, uint sectorBytes, uint sectorsPerCluster, Func<ulong, bool> sectorInUse)
+        {
+            throw new NotImplementedException();
+        }
         unsafe public void EndRecovery()
         {
             void* handle = Module1.driveHandle;
