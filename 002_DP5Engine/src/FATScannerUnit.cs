@@ -160,6 +160,7 @@ namespace DP5Engine
         // First check FAT Table 1...
         // ----------------------------
         clusterChains.FATlist1 = (UInt32 *) Module1.malloc(Module1.numClusters * 4);
+        Module1.memset(clusterChains.FATlist1, 0, Module1.numClusters * 4);
         clusterChains.FATlist1Count = Module1.numClusters;
         // for each cluster...
         for (j = 2; j < Module1.numClusters; j++)
@@ -186,6 +187,7 @@ namespace DP5Engine
         // Next check FAT Table 2...
         // ----------------------------
         clusterChains.FATlist2 = (UInt32 *) Module1.malloc(Module1.numClusters * 4);
+        Module1.memset(clusterChains.FATlist2, 0, Module1.numClusters * 4);
         clusterChains.FATlist2Count = Module1.numClusters;
         // for each cluster...
         for (j = 2; j < Module1.numClusters; j++)
@@ -1137,24 +1139,283 @@ namespace DP5Engine
     private static uint firstDataSector;
     private static Boolean fat32Device;
     
-    protected override bool ReadBootSector()
-    {
-        throw new NotImplementedException();
-    }
 
-    public override FileSystemDirectory RunScan(string driveLetter, uint bytesPerSector, bool isFat32Partition)
-    {
-        throw new NotImplementedException();
-    }
+    // Reads sector 0 of the volume and sets the geometry that the scan and Module1's FAT helpers read; false when it
+    // is not a FAT boot sector.
+    [return: MarshalAs(UnmanagedType.U1)]
+    protected override unsafe Boolean ReadBootSector()
+        {
+        if (!Module1.readBootSector(Module1.driveHandle, Module1.driveBytesPerSector, 0, false))
+            {
+            return false;
+            }
 
-    private void FindChildren(FileSystemDirectory directory, uint cluster, uint sector)
-    {
-        throw new NotImplementedException();
-    }
+        bootSector = new FatBootSector();
+        UInt32 fatSize = (bootSector.FatSize != 0) ? bootSector.FatSize : bootSector.FatSize32;
+        totalSectors = (bootSector.TotalSectors != 0) ? bootSector.TotalSectors : bootSector.TotalSectors32;
+        if ((bootSector.BytesPerSector == 0) || (bootSector.SectorsPerCluster == 0) ||
+               (bootSector.NumberOfFats == 0) || (fatSize == 0))
+            {
+            return false;
+            }
 
-    private void DisposeManagedObjects()
-    {
-        throw new NotImplementedException();
-    }
+        rootDirSectors    = ((UInt32) bootSector.RootEntryCount * 32 + bootSector.BytesPerSector - 1) /
+                            bootSector.BytesPerSector;
+        firstDirSectorNum = bootSector.ReservedSectors + bootSector.NumberOfFats * fatSize;
+        firstDataSector   = firstDirSectorNum + rootDirSectors;
+        if (firstDataSector >= totalSectors)
+            {
+            return false;
+            }
+
+        Module1.fatBytesPerSector    = bootSector.BytesPerSector;
+        Module1.fatSectorsPerCluster = bootSector.SectorsPerCluster;
+        Module1.fatFirstSector       = bootSector.ReservedSectors;
+        Module1.fatSizeSectors       = fatSize;
+        Module1.totalDataSectors     = (UInt32) totalSectors - firstDataSector;
+
+        UInt32 clusterCount = Module1.totalDataSectors / Module1.fatSectorsPerCluster;
+        // Cluster numbers run from 2 to clusterCount + 1: numClusters is one past the last
+        Module1.numClusters = clusterCount + 2;
+        if (clusterCount < 4085)
+            {
+            Module1.FATType = TFileSystem.FAS_FAT12;
+            }
+        else if (clusterCount < 65525)
+            {
+            Module1.FATType = TFileSystem.FAS_FAT16;
+            }
+        else
+            {
+            Module1.FATType = TFileSystem.FAS_FAT32;
+            }
+
+        fat32Device = (Module1.FATType == TFileSystem.FAS_FAT32);
+        rootCluster = 0;
+        if (fat32Device)
+            {
+            rootCluster       = bootSector.RootCluster;
+            firstDirSectorNum = Module1.clusterToSector(rootCluster);
+            }
+
+        return true;
+        } // ReadBootSector()
+
+
+    public override unsafe FileSystemDirectory RunScan(String driveLetter, UInt32 bytesPerSector, [MarshalAs(UnmanagedType.U1)] Boolean isFat32Partition)
+        {
+        // The scanner is reused from scan to scan: start from fresh data
+        InitialiseBaseData();
+        DisposeManagedObjects();
+        clusterChains = new TClusterChains();
+        errorNumber = 0;
+        RootDirectory.Name = driveLetter + ":";
+        Module1.driveBytesPerSector = bytesPerSector;
+        Module1.driveHandle = Module1.CreateFile(String.Format(CultureInfo.InvariantCulture, @"\\.\{0}:",
+                                                               driveLetter), false);
+        Scanning = true;
+        try
+            {
+            if (TurboScan() && !CheckStop)
+                {
+                // The deep scan passes over the clusters that the FAT holds in use
+                DeepScan(_fileTypes, firstDataSector, Module1.totalDataSectors, Module1.fatBytesPerSector,
+                         Module1.fatSectorsPerCluster,
+                         sector =>
+                             {
+                             UInt32 cluster = Module1.sectorToCluster(sector);
+                             return (cluster < clusterChains.FATlist1Count) &&
+                                    (*(clusterChains.FATlist1 + cluster) != 0);
+                             });
+                }
+            }
+        finally
+            {
+            void* handle = Module1.driveHandle;
+            Module1.driveHandle = null;
+            Module1.closeDevice(&handle);
+            Scanning = false;
+            }
+
+        return RootDirectory;
+        } // RunScan()
+
+
+    // Walks a directory: the fixed root region when cluster is 0, else the cluster chain from cluster (sector is
+    // its first sector). Each entry becomes a file or directory node; subdirectories are walked in turn.
+    private unsafe void FindChildren(FileSystemDirectory directory, UInt32 cluster, UInt32 sector)
+        {
+        UInt32 sectorsToRead = (cluster == 0) ? rootDirSectors : Module1.fatSectorsPerCluster;
+        UInt32 bufferBytes   = sectorsToRead * Module1.fatBytesPerSector;
+        Byte * buffer        = (Byte *) Module1.malloc(bufferBytes);
+        String longName      = String.Empty;
+        Byte longNameSum     = 0;
+        Boolean endFound     = false;
+        UInt32 clustersRead  = 0;
+
+        directory.Cluster = cluster;
+        while (!endFound && !CheckStop)
+            {
+            if (!Module1.readSectors(Module1.driveHandle, Module1.fatBytesPerSector, sector, sectorsToRead, buffer))
+                {
+                OnErrorMessage(new MessageEventArgs("Turbo scan: " + Module1.getLastErrorMessage()));
+                break;
+                }
+
+            for (UInt32 offset = 0; (offset < bufferBytes) && !endFound && !CheckStop; offset += 32)
+                {
+                Byte * entry = buffer + offset;
+                if (entry[0] == 0)
+                    {
+                    endFound = true;
+                    break;
+                    }
+
+                FATNormalDirRecord dirEntry;
+                Module1.mapNormalDirEntry(entry, offset, &dirEntry);
+                if ((dirEntry.Attr & 0x3F) == 0x0F)
+                    {
+                    // Long name parts come last part first
+                    FATExtendedDirRecord longEntry;
+                    Module1.mapLongDirEntry(entry, offset, &longEntry);
+                    String part = new String(longEntry.Name1, 0, 5) + new String(longEntry.Name2, 0, 6) +
+                                  new String(longEntry.Name3, 0, 2);
+                    if (part.IndexOf('\0') >= 0)
+                        {
+                        part = part.Substring(0, part.IndexOf('\0'));
+                        }
+
+                    longName    = ((longEntry.Ord & 0x40) != 0) ? part : part + longName;
+                    longNameSum = longEntry.Chksum;
+                    continue;
+                    }
+
+                Byte sum = 0;
+                Char[] shortName = new Char[11];
+                for (Int32 i = 0; i < 11; i++)
+                    {
+                    sum = (Byte) (((sum & 1) << 7) + (sum >> 1) + dirEntry.Name[i]);
+                    shortName[i] = (Char) dirEntry.Name[i];
+                    }
+
+                // 05 stands for a first character E5 in a live entry
+                if (shortName[0] == '\u0005')
+                    {
+                    shortName[0] = '\u00E5';
+                    }
+
+                String name = new String(shortName, 0, 8).TrimEnd();
+                String extension = new String(shortName, 8, 3).TrimEnd();
+                if (extension.Length > 0)
+                    {
+                    name = name + "." + extension;
+                    }
+
+                Boolean deleted = (entry[0] == 0xE5);
+                if (deleted)
+                    {
+                    name = ReplaceDeletedCharacter(name);
+                    }
+                else if ((longName.Length > 0) && (longNameSum == sum))
+                    {
+                    name = longName;
+                    }
+
+                longName = String.Empty;
+                if (((dirEntry.Attr & 0x08) != 0) || !Module1.isValidDirEntry(&dirEntry))
+                    {
+                    continue;                   // volume label, ".", ".." or not an entry
+                    }
+
+                UInt32 firstCluster = ((UInt32) dirEntry.FstClusHI << 16) | dirEntry.FstClusLO;
+                Byte condition = 0;
+                if (deleted)
+                    {
+                    // Poor when another file now holds the deleted entry's first cluster
+                    Boolean clusterHeld = (firstCluster >= 2) && (firstCluster < clusterChains.FATlist1Count) &&
+                                          (*(clusterChains.FATlist1 + firstCluster) != 0);
+                    condition = (Byte) (clusterHeld ? RecordConditionPoor : RecordConditionGood);
+                    }
+
+                if ((dirEntry.Attr & 0x10) != 0)
+                    {
+                    FileSystemDirectory subDirectory = new FileSystemDirectory();
+                    subDirectory.Name            = name;
+                    subDirectory.ParentDirectory = directory;
+                    subDirectory.Cluster         = firstCluster;
+                    subDirectory.Sector          = Module1.clusterToSector(firstCluster);
+                    subDirectory.Condition       = condition;
+
+                    OnFoundDir(new FoundDirEventArgs(subDirectory.Name, true));
+                    FoundDirectoryCount++;
+
+                    // Walk it unless its data is gone or it is one of its own parents
+                    Boolean looped = false;
+                    for (FileSystemNode parent = directory; parent != null; parent = parent.ParentDirectory)
+                        {
+                        looped = looped || (parent.Cluster == firstCluster);
+                        }
+
+                    if ((firstCluster >= 2) && (condition != RecordConditionPoor) && !looped)
+                        {
+                        FindChildren(subDirectory, firstCluster, subDirectory.Sector);
+                        }
+
+                    FileSystemScanner.AddDirectoryToDirectory(directory, subDirectory);
+                    OnFoundDir(new FoundDirEventArgs(subDirectory.Name, false));
+                    }
+                else
+                    {
+                    FileSystemFile file = new FileSystemFile();
+                    file.Name            = name;
+                    file.ParentDirectory = directory;
+                    file.Cluster         = firstCluster;
+                    file.Size            = dirEntry.FileSize;
+                    file.Attribute       = dirEntry.Attr;
+                    file.Timestamp       = dirEntry.WrtTime;
+                    file.DateStamp       = dirEntry.WrtDate;
+                    file.Condition       = condition;
+
+                    OnFoundFile(new FoundFileEventArgs(file.Name));
+                    FoundFileCount++;
+
+                    FileSystemScanner.AddFileToDirectory(directory, file);
+                    }
+                }
+
+            // Next cluster of the chain: none for the root region, past its end, or where the FAT holds it free (a
+            // deleted directory's)
+            clustersRead++;
+            if ((cluster < 2) || (cluster >= clusterChains.FATlist1Count) || (clustersRead >= Module1.numClusters))
+                {
+                break;
+                }
+
+            cluster = *(clusterChains.FATlist1 + cluster);
+            if ((cluster < 2) || (cluster >= clusterChains.FATlist1Count))
+                {
+                break;
+                }
+
+            sector = Module1.clusterToSector(cluster);
+            }
+
+        Module1.free(buffer);
+        directory.Scanned = true;
+        } // FindChildren()
+
+
+    // Gives back what the last scan holds.
+    private unsafe void DisposeManagedObjects()
+        {
+        if (clusterChains != null)
+            {
+            Module1.free(clusterChains.FATlist1);
+            Module1.free(clusterChains.FATlist2);
+            clusterChains = null;
+            }
+
+        bootSector = null;
+        } // DisposeManagedObjects()
 }
 }

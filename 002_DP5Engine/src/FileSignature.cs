@@ -612,7 +612,7 @@ namespace DP5Engine
                         byte endSeqChar = ByteValue.ValueFromSerialisedData(_endSequence[i][0]);
 
                         // Set the limit for the data sequence being searched.
-                        uint byteArraySize = (uint)((sequenceLength - startAt) - endSequenceLength);
+                        uint byteArraySize = (uint)((sequenceLength - startAt) - endSequenceLength + 1);
 
                         if (_sectorSize >= 0 && byteArraySize > _sectorSize)
                         {
@@ -625,7 +625,7 @@ namespace DP5Engine
                         // Update the remaining search space available in the sequence
                         byteArraySize -= (uint)((resultPtr - tempPtr) + 1);
 
-                        while (resultPtr != null && byteArraySize > 0)
+                        while (resultPtr != null)
                         {
                             if (ByteSequenceMatches(_endSequence[i], resultPtr))
                             {

@@ -414,7 +414,98 @@ namespace DP5Engine
         /// </summary>
         protected unsafe void DeepScan(SupportedFileTypeSet fileTypes, ulong firstSector, ulong sectorCount, uint sectorBytes, uint sectorsPerCluster, Func<ulong, bool> sectorInUse)
         {
-            throw new NotImplementedException();
+            // Progress is reported each time this % of the area has been passed: runtime calls are expensive
+            const ulong progressUpdateFrequency = 4;
+            const uint chunkSectors = 128;
+            ulong endSector = firstSector + sectorCount;
+            ulong progressStep = sectorCount * progressUpdateFrequency / 100 + 1;
+            ulong nextProgress = firstSector, chunkStart = 0, chunkEnd = 0;
+            uint filesFound = 0;
+            byte* chunk = (byte*)Module1.malloc(chunkSectors * sectorBytes);
+            byte* window = (byte*)Module1.malloc((chunkSectors + 1) * sectorBytes);
+            FileSystemDirectory deepScanDir = new FileSystemDirectory();
+            deepScanDir.Name = "Deep Scan";
+            deepScanDir.ParentDirectory = RootDirectory;
+            fileTypes.SectorSize = (int)sectorBytes;
+
+            // The size of the file starting at startSector: up to the end its signature finds or its fixed length;
+            // 0 when a sector in use or the end of the area comes first
+            ulong CarvedSize(FileSignature signature, ulong startSector)
+            {
+                ulong offset = 0;
+                for (ulong sector = startSector; sector < endSector && !CheckStop; )
+                {
+                    uint count = (uint)Math.Min(chunkSectors + 1, endSector - sector);
+                    // The last sector read is there to look ahead into, unless the area ends with it
+                    uint checkCount = (sector + count < endSector) ? count - 1 : count;
+                    if (!Module1.readSectors(Module1.driveHandle, sectorBytes, sector, count, window))
+                        return 0;
+                    for (uint i = 0; i < checkCount; i++, offset += sectorBytes)
+                    {
+                        if ((sector + i != startSector) && sectorInUse(sector + i))
+                            return 0;
+                        int endPoint = -1;
+                        if (signature.MatchesEnd(window, (int)(count * sectorBytes), (int)(i * sectorBytes), (int)offset, &endPoint))
+                        {
+                            ulong size = (endPoint >= 0) ? offset + (ulong)endPoint - i * sectorBytes + 1 : (ulong)signature.FileSize;
+                            return (signature.FixedLength && size > (ulong)signature.FileSize) ? (ulong)signature.FileSize : size;
+                        }
+                    }
+                    sector += checkCount;
+                }
+                return 0;
+            }
+
+            OnDeepScanStarting(new EventArgs());
+            for (ulong sector = firstSector; sector < endSector && !CheckStop; )
+            {
+                if (sector >= nextProgress)
+                {
+                    OnDeepScanProgress(new DeepScanProgressEventArgs(sector - firstSector, sectorCount));
+                    nextProgress = sector + progressStep;
+                }
+                if (sectorInUse(sector))
+                {
+                    sector = firstSector + ((sector - firstSector) / sectorsPerCluster + 1) * sectorsPerCluster;
+                    continue;
+                }
+                if (sector >= chunkEnd)
+                {
+                    chunkStart = sector;
+                    chunkEnd = Math.Min(sector + chunkSectors, endSector);
+                    if (!Module1.readSectors(Module1.driveHandle, sectorBytes, chunkStart, (uint)(chunkEnd - chunkStart), chunk))
+                    {
+                        OnErrorMessage(new MessageEventArgs("Deep scan: " + Module1.getLastErrorMessage()));
+                        sector = chunkEnd;
+                        continue;
+                    }
+                }
+                FileSignature signature = null;
+                string extension = null;
+                ulong size = 0;
+                if (fileTypes.FindMatchingStart(chunk, (int)((sector - chunkStart) * sectorBytes), ref signature, ref extension))
+                    size = CarvedSize(signature, sector);
+                if (size == 0)
+                {
+                    sector++;
+                    continue;
+                }
+                filesFound++;
+                FileSystemFile file = new FileSystemFile();
+                file.Name = string.Format(CultureInfo.InvariantCulture, "File{0:D4}.{1}", new object[2] { filesFound, extension });
+                file.ParentDirectory = deepScanDir;
+                file.DeepScanned = true;
+                file.StartSector = sector;
+                file.Size = (uint)size;
+                deepScanDir.DirectoryContents.Add(file);
+                sector += (size + sectorBytes - 1) / sectorBytes;
+            }
+            Module1.free(chunk);
+            Module1.free(window);
+            if (filesFound > 0)
+                AddDirectoryToDirectory(RootDirectory, deepScanDir);
+            OnDeepScanEnding(new EventArgs());
+            OnDeepFilesFound(new FilesFoundEventArgs(filesFound));
         }
         unsafe public void EndRecovery()
         {

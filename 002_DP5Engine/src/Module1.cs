@@ -70,6 +70,12 @@ internal partial class Module1
     internal static uint totalDataSectors;
     internal static uint fFATSec;
     internal static TFileSystem FATType;
+    internal static uint fatFirstSector;
+    internal static uint fatSizeSectors;
+
+    // The FAT sector ReadFatEntry read last (fFATSec, 0 when none) and the one after it, for 12-bit entries that
+    // straddle two sectors.
+    private static byte[] fatSectorCache;
 
     // Characters that may not stand in a short name, and what is shown for the first character of a deleted one.
     internal static char[] invalidNameChars = "\"*+,./:;<=>?[\\]|".ToCharArray();
@@ -203,19 +209,112 @@ internal partial class Module1
         Module1.setLastErrorMessage(null);
     }
 
-    internal static uint ReadFatEntry(uint cluster, int fatCopy)
+    // The FAT entry of a cluster in FAT copy 0 or 1; 0 when its sector cannot be read.
+    internal static unsafe uint ReadFatEntry(uint cluster, int fatCopy)
     {
-        throw new NotImplementedException();
+        uint offset = Module1.FATType == TFileSystem.FAS_FAT12 ? cluster + cluster / 2U : cluster * (Module1.FATType == TFileSystem.FAS_FAT16 ? 2U : 4U);
+        uint sector = Module1.fatFirstSector + (uint)fatCopy * Module1.fatSizeSectors + offset / Module1.fatBytesPerSector;
+        if (Module1.fFATSec != sector)
+        {
+            Module1.fFATSec = 0U;
+            Module1.fatSectorCache = new byte[2U * Module1.fatBytesPerSector];
+            fixed (byte* buffer = Module1.fatSectorCache)
+            {
+                if (!Module1.readSectors(Module1.driveHandle, Module1.fatBytesPerSector, sector, 2U, buffer))
+                {
+                    return 0U;
+                }
+            }
+            Module1.fFATSec = sector;
+        }
+        uint value = BitConverter.ToUInt32(Module1.fatSectorCache, (int)(offset % Module1.fatBytesPerSector));
+        switch (Module1.FATType)
+        {
+            case TFileSystem.FAS_FAT12:
+                return ((cluster & 1U) != 0U ? value >> 4 : value) & 0xFFFU;
+            case TFileSystem.FAS_FAT16:
+                return value & 0xFFFFU;
+            default:
+                return value & 0x0FFFFFFFU;
+        }
     }
 
+    // The MFT record of a file reference, read through the MFT's data runs, its fix-ups applied; null when it cannot
+    // be read or is not a FILE record. The caller frees it.
     internal static unsafe MFTFileRecGenericType* mftRecFromFileRef(ulong fileRef)
     {
-        throw new NotImplementedException();
+        ulong offset = Module1.extractFileRecordNo(fileRef) * Module1.lngMFTRecLen;
+        uint chunk = Math.Min(Module1.lngMFTRecLen, Module1.lngClusterBytes);
+        byte* rec = (byte*)Module1.malloc(Module1.lngMFTRecLen);
+        bool ok = true;
+        for (uint done = 0U; ok && done < Module1.lngMFTRecLen; done += chunk)
+        {
+            ulong sector = Module1.mftSectorOf(offset + done);
+            ok = sector != 0UL && Module1.readSectors(Module1.driveHandle, Module1.lngSectorBytes, sector, chunk / Module1.lngSectorBytes, rec + done);
+        }
+        if (ok && Module1.applyFixups(rec, Module1.lngMFTRecLen, 0x454C4946U))
+        {
+            return (MFTFileRecGenericType*)rec;
+        }
+        Module1.free(rec);
+        return null;
     }
 
+    // The volume sector that holds this byte of the MFT, found through its data runs; 0 past their end.
+    internal static unsafe ulong mftSectorOf(ulong byteOffset)
+    {
+        ulong vcn = byteOffset / Module1.lngClusterBytes;
+        ulong lcn = 0UL;
+        byte* run = (byte*)Module1.dataRuns;
+        for (uint i = 0U; i < Module1.dataRunCount; i++, run += 24)
+        {
+            lcn += (ulong)*(long*)(run + 16);
+            if (vcn < (ulong)*(long*)(run + 8))
+            {
+                return (lcn + vcn) * Module1.lngClusterLen + byteOffset % Module1.lngClusterBytes / Module1.lngSectorBytes;
+            }
+            vcn -= (ulong)*(long*)(run + 8);
+        }
+        return 0UL;
+    }
+
+    // Checks the magic of a multi-sector record (FILE, INDX) and puts back the last two bytes of each 512-byte stride
+    // from its update sequence array; false when the magic differs or a stride does not end in the sequence number.
+    [return: MarshalAs(UnmanagedType.U1)]
+    internal static unsafe bool applyFixups(byte* record, uint length, uint magic)
+    {
+        ushort* usa = (ushort*)(record + *(ushort*)(record + 4));
+        uint count = *(ushort*)(record + 6);
+        if (*(uint*)record != magic || count == 0U || (count - 1U) * 512U > length || *(ushort*)(record + 4) + count * 2U > length)
+        {
+            return false;
+        }
+        for (uint i = 1U; i < count; i++)
+        {
+            ushort* strideEnd = (ushort*)(record + i * 512U - 2U);
+            if (*strideEnd != usa[0])
+            {
+                return false;
+            }
+            *strideEnd = usa[i];
+        }
+        return true;
+    }
+
+    // A $FILE_NAME attribute's body at *runningIdx (after its resident attribute header when withHeader; the header is
+    // not kept), *runningIdx moved past the body. Free it with deallocFileNameAttr.
     internal static unsafe FileNameAttrType* mapFileNameAttr(byte* dataBuff, uint* runningIdx, [MarshalAs(UnmanagedType.U1)] bool withHeader)
     {
-        throw new NotImplementedException();
+        if (withHeader)
+        {
+            *runningIdx += *(ushort*)(dataBuff + *runningIdx + 20);
+        }
+        FileNameAttrType* attr = (FileNameAttrType*)Module1.malloc(96U);
+        Module1.memset(attr, 0, 96U);
+        Module1.memcpy(&attr->ParentRef, dataBuff + *runningIdx, 66U);
+        *runningIdx += 66U;
+        attr->FileName = Module1.getAnyNameString(dataBuff, runningIdx, attr->NameLength);
+        return attr;
     }
 }
 

@@ -79,14 +79,60 @@ internal struct FPartRecType
     [FieldOffset(16)] internal uint TotalSectors;
 }
 
-[StructLayout(LayoutKind.Sequential, Size = 32)] internal struct FATNormalDirRecord { }
-[StructLayout(LayoutKind.Sequential, Size = 34)] internal struct FATExtendedDirRecord { }
+// A FAT short directory entry as Module1.mapNormalDirEntry copies it: the 32 bytes as on disk.
+[StructLayout(LayoutKind.Explicit, Size = 32)]
+internal unsafe struct FATNormalDirRecord
+{
+    [FieldOffset(0)] internal fixed byte Name[11];
+    [FieldOffset(11)] internal byte Attr;
+    [FieldOffset(12)] internal byte NTRes;
+    [FieldOffset(13)] internal byte CrtTimeTenth;
+    [FieldOffset(14)] internal ushort CrtTime;
+    [FieldOffset(16)] internal ushort CrtDate;
+    [FieldOffset(18)] internal ushort LstAccDate;
+    [FieldOffset(20)] internal ushort FstClusHI;
+    [FieldOffset(22)] internal ushort WrtTime;
+    [FieldOffset(24)] internal ushort WrtDate;
+    [FieldOffset(26)] internal ushort FstClusLO;
+    [FieldOffset(28)] internal uint FileSize;
+}
+// A FAT long-name entry as Module1.mapLongDirEntry unpacks it: the name parts' characters aligned.
+[StructLayout(LayoutKind.Explicit, Size = 34)]
+internal unsafe struct FATExtendedDirRecord
+{
+    [FieldOffset(0)] internal byte Ord;
+    [FieldOffset(2)] internal fixed char Name1[5];
+    [FieldOffset(12)] internal byte Attr;
+    [FieldOffset(13)] internal byte Type;
+    [FieldOffset(14)] internal byte Chksum;
+    [FieldOffset(16)] internal fixed char Name2[6];
+    [FieldOffset(28)] internal ushort FstClusLO;
+    [FieldOffset(30)] internal fixed char Name3[2];
+}
 [StructLayout(LayoutKind.Sequential, Size = 24)] internal struct DataRunUnpackedType { }
 [StructLayout(LayoutKind.Sequential, Size = 32)] internal struct IndexEntryType { }
 [StructLayout(LayoutKind.Sequential, Size = 160)] internal struct AttrDataEntryType { }
 [StructLayout(LayoutKind.Sequential, Size = 16)] internal struct RootDirDataType { }
 [StructLayout(LayoutKind.Sequential, Size = 16)] internal struct guidType { }
-[StructLayout(LayoutKind.Sequential, Size = 96)] internal struct FileNameAttrType { }
+// A $FILE_NAME attribute as Module1.mapFileNameAttr unpacks it: the attribute header (none kept), the attribute's
+// body as on disk (parent reference to namespace), the name (from Module1.malloc); deallocFileNameAttr frees both.
+[StructLayout(LayoutKind.Explicit, Size = 96)]
+internal unsafe struct FileNameAttrType
+{
+    [FieldOffset(0)] internal StdAttrHeaderType* Header;
+    [FieldOffset(8)] internal ulong ParentRef;
+    [FieldOffset(16)] internal ulong CreateTime;
+    [FieldOffset(24)] internal ulong ModifyTime;
+    [FieldOffset(32)] internal ulong MFTModifyTime;
+    [FieldOffset(40)] internal ulong AccessTime;
+    [FieldOffset(48)] internal ulong AllocatedSize;
+    [FieldOffset(56)] internal ulong RealSize;
+    [FieldOffset(64)] internal uint Flags;
+    [FieldOffset(68)] internal uint ReparseValue;
+    [FieldOffset(72)] internal byte NameLength;
+    [FieldOffset(73)] internal byte NameSpace;
+    [FieldOffset(76)] internal char* FileName;
+}
 internal struct StdAttrHeaderType { }
 internal struct StdInformationAttrType { }
 internal struct AttrListAttrType { }
@@ -124,4 +170,11 @@ namespace DP5Engine
         UNKNOWN = 0
     }
 }
-internal struct MFTFileRecGenericType { }
+// The header of an MFT FILE record, followed in memory by the rest of the record (Module1.mftRecFromFileRef).
+[StructLayout(LayoutKind.Explicit)]
+internal struct MFTFileRecGenericType
+{
+    [FieldOffset(20)] internal ushort AttrOffset;
+    [FieldOffset(22)] internal ushort Flags;
+    [FieldOffset(24)] internal uint BytesInUse;
+}

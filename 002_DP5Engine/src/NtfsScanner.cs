@@ -1,5 +1,6 @@
 using System;
 using System.Collections;
+using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Globalization;
 using System.IO;
@@ -14,34 +15,393 @@ namespace DP5Engine
 	/// </summary>
 	public partial class NtfsScanner : FileSystemScanner
 	{
-		protected override bool ReadBootSector()
+		/// <summary>
+		/// Read the NTFS boot sector and take the volume's geometry from it
+		/// </summary>
+		/// <returns>False when sector 0 is not an NTFS boot sector</returns>
+		unsafe protected override bool ReadBootSector()
 		{
-			throw new NotImplementedException();
+			if (!Module1.readBootSector(Module1.driveHandle, Module1.driveBytesPerSector, 0, true))
+				return false;
+			bootSector = new NtfsBootSector();
+			Module1.bytesPerSector = bootSector.BytesPerSector;
+			Module1.sectorsPerCluster = bootSector.SectorsPerCluster;
+			Module1.driveBytesPerSector = bootSector.BytesPerSector;
+
+			// NTFS numbers its clusters from the first sector of the volume
+			firstDataSector = 0;
+			totalSectors = bootSector.TotalSectors;
+			return true;
 		}
 
-		public override FileSystemDirectory RunScan(string driveLetter, uint bytesPerSector, bool isFat32Partition)
+		/// <summary>
+		/// Turbo scan the volume's directory tree, then deep scan the clusters its $Bitmap leaves free
+		/// </summary>
+		/// <returns>The root directory</returns>
+		unsafe public override FileSystemDirectory RunScan(string driveLetter, uint bytesPerSector, bool isFat32Partition)
 		{
-			throw new NotImplementedException();
+			void* handle;
+
+			// The singleton is reused: drop what the last scan found
+			InitialiseBaseData();
+			DisposeManagedObjects();
+
+			Module1.driveBytesPerSector = bytesPerSector;
+			Module1.driveHandle = Module1.CreateFile(@"\\.\" + driveLetter + ":", false);
+			try
+			{
+				TurboScan(driveLetter);
+				if (BootSectorAvailable && !CheckStop)
+				{
+					ReadVolumeBitmap();
+					DeepScan(_fileTypes, firstDataSector, totalSectors, Module1.bytesPerSector, Module1.sectorsPerCluster, SectorInUse);
+				}
+			}
+			finally
+			{
+				handle = Module1.driveHandle;
+				Module1.driveHandle = null;
+				Module1.closeDevice(&handle);
+			}
+			return RootDirectory;
 		}
 
+		/// <summary>
+		/// Copy an MFT record into the MFTFileRec classes
+		/// </summary>
+		/// <param name="rec">The record, fix-ups applied</param>
+		/// <returns>The record's flags, $STANDARD_INFORMATION, best $FILE_NAME and $I30 index entries, or null</returns>
 		unsafe private static MFTFileRec MFTRecordFromGenericRec(MFTFileRecGenericType* rec)
 		{
-			throw new NotImplementedException();
+			MFTFileRec mftRec;
+			byte* attr;
+			byte* root;
+
+			if (rec == null)
+				return null;
+
+			mftRec = new MFTFileRec();
+			mftRec.Header = new MftFileHeader();
+			mftRec.Header.Flags = rec->Flags;
+
+			attr = FindAttribute(rec, null, 0x10, null);
+			if (attr != null)
+			{
+				mftRec.StandardInformation = new StdInfoRec();
+				mftRec.StandardInformation.DosFilePermissions = *(uint*)(attr + *(ushort*)(attr + 20) + 32);
+				mftRec.StandardInformation.AttributeFlags = (ushort)mftRec.StandardInformation.DosFilePermissions;
+			}
+
+			// The Win32 name where there is one, else the POSIX name, the DOS name last
+			for (attr = FindAttribute(rec, null, 0x30, null); attr != null; attr = FindAttribute(rec, attr, 0x30, null))
+			{
+				uint idx = (uint)(attr - (byte*)rec);
+				FileNameAttrType* fileName = Module1.mapFileNameAttr((byte*)rec, &idx, true);
+				if ((mftRec.FileName == null) || (NamespaceRank(fileName->NameSpace) > NamespaceRank(mftRec.FileName.FileNameNamespace)))
+					mftRec.FileName = FileNameRecFromAttr(fileName);
+				Module1.deallocFileNameAttr(fileName);
+			}
+
+			// The size in a record's $FILE_NAME is not kept up to date: its $DATA has the real size
+			attr = FindAttribute(rec, null, 0x80, "");
+			if ((mftRec.FileName != null) && (attr != null))
+				mftRec.FileName.RealSize = AttributeSize(attr);
+
+			attr = FindAttribute(rec, null, 0x90, "$I30");
+			if (attr != null)
+			{
+				root = attr + *(ushort*)(attr + 20);
+				mftRec.resIdxName = AttributeName(attr);
+				mftRec.indexRes = IndexEntriesFrom(root + 16);
+
+				// The index buffers in use (its $BITMAP) of the $INDEX_ALLOCATION
+				attr = FindAttribute(rec, null, 0xA0, "$I30");
+				if (attr != null)
+				{
+					uint bufferSize = *(uint*)(root + 8);
+					byte[] inUse = AttributeBytes(FindAttribute(rec, null, 0xB0, "$I30"));
+					byte[] buffers = AttributeBytes(attr);
+					List<IndexEntryRec> entries = new List<IndexEntryRec>();
+					fixed (byte* first = buffers)
+					{
+						for (uint index = 0; (index + 1) * bufferSize <= buffers.Length; index++)
+						{
+							if ((index / 8 < inUse.Length) && ((inUse[index / 8] & (1 << (int)(index % 8))) != 0) &&
+								Module1.applyFixups(first + index * bufferSize, bufferSize, 0x58444E49U))
+								entries.AddRange(IndexEntriesFrom(first + index * bufferSize + 24));
+						}
+					}
+					mftRec.nonResIdxName = AttributeName(attr);
+					mftRec.indexNonRes = entries.ToArray();
+				}
+			}
+			return mftRec;
 		}
 
-		private bool ReadMFT(string driveLetter)
+		/// <summary>
+		/// Read the $MFT's own record, keep its data runs and walk the directory tree from the root
+		/// </summary>
+		/// <returns>True when the root directory was read</returns>
+		unsafe private bool ReadMFT(string driveLetter)
 		{
-			throw new NotImplementedException();
+			uint idx;
+			uint runCount;
+			byte* data = null;
+			byte* rec = (byte*)Module1.malloc(Module1.lngMFTRecLen);
+
+			if (Module1.readSectors(Module1.driveHandle, Module1.bytesPerSector, bootSector.MTLogicalCluster * Module1.sectorsPerCluster, Module1.lngMFTRecLen / Module1.bytesPerSector, rec) &&
+				Module1.applyFixups(rec, Module1.lngMFTRecLen, 0x454C4946U))
+				data = FindAttribute((MFTFileRecGenericType*)rec, null, 0x80, "");
+			if ((data != null) && (data[8] != 0))
+			{
+				idx = *(ushort*)(data + 32);
+				Module1.dataRuns = Module1.unpackDataRuns(data, &idx, *(uint*)(data + 4) - idx, &runCount);
+				Module1.dataRunCount = runCount;
+			}
+			Module1.free(rec);
+
+			if (Module1.dataRunCount == 0)
+				return false;
+
+			// WalkDirectoryTree gives the root its MFT entry once it has read the root's record
+			WalkDirectoryTree(5, driveLetter);
+			return RootDirectory.MFTEntry == 5;
 		}
 
-		private bool RecoverNtfsFile(FileSystemFile file, string subDirectory, int fileNumber)
+		/// <summary>
+		/// Recovers a file found by the turbo scan: its unnamed $DATA, resident or through its data runs
+		/// </summary>
+		/// <param name="file">File system file to be recovered</param>
+		/// <param name="subDirectory">Sub-directory in which to place file</param>
+		/// <param name="fileNumber">File number</param>
+		/// <returns>True for successful recovery</returns>
+		unsafe private bool RecoverNtfsFile(FileSystemFile file, string subDirectory, int fileNumber)
 		{
-			throw new NotImplementedException();
+			string recoverFileName = DestinationFolder + subDirectory;
+			string errStr = null;
+			FileAttributes newFileAttributes;
+			MFTFileRecGenericType* rec = Module1.mftRecFromFileRef(file.MFTEntry);
+			byte* data = FindAttribute(rec, null, 0x80, "");
+
+			try
+			{
+				if (data == null)
+					errStr = "its data could not be read";
+				else if ((*(ushort*)(data + 12) & 0x40FF) != 0)
+					errStr = "it is compressed or encrypted";
+				else
+				{
+					ForceDirectories(recoverFileName);
+					recoverFileName = recoverFileName + "\\" + file.Name;
+					Module1.fileOpen(recoverFileName, false);
+					if (!ReadAttributeData(data, file.RealSize, delegate(IntPtr chunk, uint byteCount)
+						{
+							if (Module1.fileWrite((byte*)chunk, 0, byteCount) != byteCount)
+								throw new LowLevelFileWriteException(Module1.errnoMessage(Marshal.GetLastWin32Error()));
+							OnRecoveryProgress(new ProgressEventArgs((uint)fileNumber));
+						}))
+						errStr = Module1.getLastErrorMessage();
+				}
+			}
+			catch (LowLevelFileOpenException e1)
+			{
+				errStr = e1.Message;
+			}
+			catch (LowLevelFileWriteException e2)
+			{
+				errStr = e2.Message;
+			}
+			finally
+			{
+				Module1.fileClose();
+				Module1.free(rec);
+			}
+
+			if (errStr != null)
+				OnErrorMessage(new MessageEventArgs(String.Format(CultureInfo.InvariantCulture, "Error in RecoverNtfsFile : {0} err: {1}", file.Name, errStr)));
+			else
+			{
+				newFileAttributes = (FileAttributes)file.DosAttributes & (FileAttributes.Archive | FileAttributes.System | FileAttributes.Hidden | FileAttributes.ReadOnly);
+				System.IO.File.SetAttributes(recoverFileName, newFileAttributes != 0 ? newFileAttributes : FileAttributes.Normal);
+			}
+			return errStr == null;
 		}
 
-		private void DisposeManagedObjects()
+		/// <summary>
+		/// Give back what the scan holds: the MFT's data runs and the volume bitmap
+		/// </summary>
+		unsafe private void DisposeManagedObjects()
 		{
-			throw new NotImplementedException();
+			Module1.free(Module1.dataRuns);
+			Module1.clearMFTDataRunData();
+			volumeBitmap = null;
+		}
+
+		/// <summary>
+		/// Read the volume's $Bitmap (the unnamed $DATA of MFT record 6): one bit per cluster, set when in use
+		/// </summary>
+		unsafe private void ReadVolumeBitmap()
+		{
+			MFTFileRecGenericType* rec = Module1.mftRecFromFileRef(6);
+			byte* data = FindAttribute(rec, null, 0x80, "");
+			if (data != null)
+				volumeBitmap = AttributeBytes(data);
+			Module1.free(rec);
+		}
+
+		/// <summary>
+		/// Test a sector against the volume bitmap for the deep scan
+		/// </summary>
+		/// <returns>True when the sector's cluster is in use (or beyond the bitmap)</returns>
+		private bool SectorInUse(ulong sector)
+		{
+			ulong cluster = sector / Module1.sectorsPerCluster;
+			return (volumeBitmap != null) &&
+				((cluster >= (ulong)volumeBitmap.Length * 8) || ((volumeBitmap[cluster / 8] & (1 << (int)(cluster % 8))) != 0));
+		}
+
+		/// <summary>
+		/// Find an attribute of an MFT record
+		/// </summary>
+		/// <param name="rec">The record (may be null)</param>
+		/// <param name="after">Look after this attribute, or from the first one when null</param>
+		/// <param name="type">Attribute type code</param>
+		/// <param name="name">Attribute name ("" for an unnamed one), or null for any</param>
+		/// <returns>A pointer to the attribute's header, or null</returns>
+		unsafe private static byte* FindAttribute(MFTFileRecGenericType* rec, byte* after, uint type, string name)
+		{
+			byte* attr;
+
+			if (rec == null)
+				return null;
+			attr = (after == null) ? (byte*)rec + rec->AttrOffset : after + *(uint*)(after + 4);
+			for (; (attr < (byte*)rec + rec->BytesInUse) && (*(uint*)attr != 0xFFFFFFFF) && (*(uint*)(attr + 4) != 0); attr += *(uint*)(attr + 4))
+			{
+				if ((*(uint*)attr == type) && ((name == null) || (AttributeName(attr) == name)))
+					return attr;
+			}
+			return null;
+		}
+
+		unsafe private static string AttributeName(byte* attr)
+		{
+			return new string((char*)(attr + *(ushort*)(attr + 10)), 0, attr[9]);
+		}
+
+		/// <summary>
+		/// Byte size of an attribute's data, resident or not
+		/// </summary>
+		unsafe private static ulong AttributeSize(byte* attr)
+		{
+			return (attr[8] == 0) ? *(uint*)(attr + 16) : *(ulong*)(attr + 48);
+		}
+
+		/// <summary>
+		/// Pass the first byteCount bytes of an attribute's data, resident or through its data runs, to
+		/// chunkRead piece by piece
+		/// </summary>
+		/// <returns>False when a read of the volume failed</returns>
+		unsafe private static bool ReadAttributeData(byte* attr, ulong byteCount, Action<IntPtr, uint> chunkRead)
+		{
+			uint idx, runCount, bufferSize, runIdx = 0, bytesInBuffer = 0;
+			bool more = true;
+			DataRunUnpackedType* runs;
+			byte* buffer;
+
+			if (attr[8] == 0)
+			{
+				chunkRead((IntPtr)(attr + *(ushort*)(attr + 20)), (uint)Math.Min(byteCount, *(uint*)(attr + 16)));
+				return true;
+			}
+
+			idx = *(ushort*)(attr + 32);
+			runs = Module1.unpackDataRuns(attr, &idx, *(uint*)(attr + 4) - idx, &runCount);
+			bufferSize = Module1.getDataRunBufferSize(runCount, runs, 64 * Module1.lngClusterBytes);
+			buffer = (byte*)Module1.malloc(bufferSize);
+			try
+			{
+				Module1.initDataRunProcessing();
+				while ((byteCount > 0) && more)
+				{
+					// dataFromDataRuns is false both for the last piece and for a failed read: only the latter stops short of the runs' end
+					more = Module1.dataFromDataRuns(runs, runCount, &runIdx, 0, buffer, bufferSize, &bytesInBuffer);
+					if (!more && (runIdx < runCount))
+						return false;
+					chunkRead((IntPtr)buffer, (uint)Math.Min(byteCount, bytesInBuffer));
+					byteCount -= Math.Min(byteCount, bytesInBuffer);
+				}
+			}
+			finally
+			{
+				Module1.free(buffer);
+				Module1.free(runs);
+			}
+			return true;
+		}
+
+		/// <summary>
+		/// An attribute's data in a managed array (empty for no attribute)
+		/// </summary>
+		unsafe private static byte[] AttributeBytes(byte* attr)
+		{
+			byte[] bytes = new byte[(attr == null) ? 0 : AttributeSize(attr)];
+			int filled = 0;
+
+			if (attr != null)
+				ReadAttributeData(attr, (ulong)bytes.Length, delegate(IntPtr chunk, uint byteCount)
+				{
+					Marshal.Copy(chunk, bytes, filled, (int)byteCount);
+					filled += (int)byteCount;
+				});
+			return bytes;
+		}
+
+		/// <summary>
+		/// The entries of an index node (index root or index buffer), read with Module1.mapIndexEntry
+		/// </summary>
+		/// <param name="nodeHeader">The index node header</param>
+		unsafe private static IndexEntryRec[] IndexEntriesFrom(byte* nodeHeader)
+		{
+			uint idx = *(uint*)nodeHeader;
+			uint count;
+			byte* entries = (byte*)Module1.mapIndexEntry(nodeHeader, &idx, *(uint*)(nodeHeader + 4) - idx, &count);
+			IndexEntryRec[] items = new IndexEntryRec[count];
+
+			for (uint index = 0; index < count; index++)
+			{
+				byte* entry = entries + index * 32;
+				FileNameAttrType* fileName = *(FileNameAttrType**)(entry + 16);
+				items[index] = new IndexEntryRec();
+				items[index].FileMFTRef = *(ulong*)entry;
+				items[index].IndexFlags = entry[12];
+				items[index].FileData = FileNameRecFromAttr(fileName);
+				Module1.deallocFileNameAttr(fileName);
+			}
+			Module1.free(entries);
+			return items;
+		}
+
+		unsafe private static FileNameRec FileNameRecFromAttr(FileNameAttrType* attr)
+		{
+			FileNameRec rec;
+
+			if (attr == null)
+				return null;
+			rec = new FileNameRec();
+			rec.FileCreateDateTime = attr->CreateTime;
+			rec.FileModifyDateTime = attr->ModifyTime;
+			rec.RealSize = attr->RealSize;
+			rec.FileNameNamespace = attr->NameSpace;
+			rec.FileName = new string(attr->FileName, 0, attr->NameLength);
+			return rec;
+		}
+
+		/// <summary>
+		/// Preference of a file name namespace: Win32 (1) or Win32 and DOS (3), then POSIX (0), DOS (2) last
+		/// </summary>
+		private static int NamespaceRank(byte nameSpace)
+		{
+			return (nameSpace == 2) ? 0 : (nameSpace == 0) ? 1 : 2;
 		}
 
 		#region Constants
@@ -123,6 +483,9 @@ namespace DP5Engine
 		private UInt64 totalSectors;
 		SupportedFileTypeSet _fileTypes;
 
+		// The volume's $Bitmap, read for the deep scan
+		private byte[] volumeBitmap;
+
 		#endregion
 
 		#region Properties
@@ -173,7 +536,9 @@ namespace DP5Engine
 			MFTFileRecGenericType* rec;
 			rec = Module1.mftRecFromFileRef(fileRef);
 
-			return MFTRecordFromGenericRec(rec);
+			MFTFileRec mftRec = MFTRecordFromGenericRec(rec);
+			Module1.free(rec);
+			return mftRec;
 		}
 
 		/// <summary>
@@ -270,7 +635,7 @@ namespace DP5Engine
 		    // Print duration message
 		    DateTime time1 = DateTime.Now;
 		    TimeSpan timeSpan = time1.Subtract(now);
-		    str = string.Format("Turbo Scan elapsed time was {0:HH:mm:ss}", timeSpan);
+		    str = string.Format("Turbo Scan elapsed time was {0:hh\\:mm\\:ss\\.f}", timeSpan);
 		    int lastIndex = str.LastIndexOf(".");
 		    e = new MessageEventArgs(str.Substring(0, lastIndex));
 		    OnInfoMessage(e);
@@ -610,7 +975,11 @@ namespace DP5Engine
 				fsFile.DosAttributes = mftEntry.StandardInformation.DosFilePermissions;
 				fsFile.CreateTime = indexRecord.FileData.FileCreateDateTime;
 				fsFile.ModifyTime = indexRecord.FileData.FileModifyDateTime;
-				fsFile.RealSize = indexRecord.FileData.RealSize;
+				fsFile.RealSize = mftEntry.FileName.RealSize;
+				fsFile.Size = (uint)fsFile.RealSize;
+
+				// The file's data (or its data runs) is found through its MFT record: the record's cluster stands for it
+				fsFile.Cluster = (uint)(Module1.mftSectorOf(fsFile.MFTEntry * Module1.lngMFTRecLen) / Module1.sectorsPerCluster);
 
 				OnFoundFile(new FoundFileEventArgs(fsFile.Name));
 
@@ -646,8 +1015,9 @@ namespace DP5Engine
 
                 //***************************************//
                 // Is it a candidate for an entry?
+                // (a DOS name repeats a Win32 name)
                 //***************************************//
-                if ((indexRecordRec.FileData.FileNameNamespace & 1) != 0)
+                if (indexRecordRec.FileData.FileNameNamespace != 2)
                 {
                     // Have found a child to one of our dir's
                     SaveChildRecord(parentDir, indexRecordRec);

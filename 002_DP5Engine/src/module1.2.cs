@@ -2360,6 +2360,11 @@ internal partial class Module1
             }
             if (*(long*)(run + 16) == 0L)
             {
+                if (isFirstCluster)
+                {
+                    *bytesInBuffer += Module1.lngClusterBytes;
+                    isFirstCluster = false;
+                }
                 for (ulong vcn = Module1.lngCurrCount + 1UL; vcn <= vcnEnd && *bytesInBuffer < bufferSize; vcn++)
                 {
                     *bytesInBuffer += Module1.lngClusterBytes;
@@ -2730,7 +2735,7 @@ internal partial class Module1
         if (data != null)
         {
             Module1.deallocStdAttrHeader(*(StdAttrHeaderType**)data);
-            Module1.free((void*)(*(int*)((byte*)data + 76L)));
+            Module1.free(*(void**)((byte*)data + 76L));
             Module1.free(data);
         }
     }
