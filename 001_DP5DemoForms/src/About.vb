@@ -28,8 +28,8 @@ Public NotInheritable Class About
         ' Only the two registry exceptions mean the Registration Wizard was not completed; any
         ' other exception still propagates out of Load.
         Try
-            lblUser.Text = RegistrySettings.UserName
-            lblSerial.Text = RegistrySettings.SerialNumber
+            lblUser.Text = AppConfig.UserName
+            lblSerial.Text = AppConfig.SerialNumber
         Catch ex As AppConfigRegKeyException
             ' Registry Exception not throw as it will be because there is
             ' no registry entries as the user has not completed the Registration Wizard.

@@ -19,8 +19,9 @@ Public Class MainMenu
         ' This call is required by the Windows Form Designer.
         Me.InitializeComponent()
 
-        ' load supported file types
-        Dim SupInXMLPath As String = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "settings.ir4")
+        ' load supported file types, from beside this program (Application.ExecutablePath names the
+        ' host process instead when the forms run inside another, as under a test host)
+        Dim SupInXMLPath As String = Path.Combine(My.Application.Info.DirectoryPath, "settings.ir4")
         ' File types are loaded in the constructor, before Load runs, so they are in place before
         ' any option can be chosen.
         GlobalItems.FileTypes = New SupportedFileTypeSet(True)
@@ -105,7 +106,11 @@ Public Class MainMenu
         ' if closing was successful, bye
         If Me._closeConfirmed Then
             NativeMethods.CloseLogFile()
-            Application.Exit()
+            ' Application.Exit raises FormClosing again and, under Mono, has no guard against being
+            ' entered again: it is called only when this closing did not come from it.
+            If e.CloseReason <> CloseReason.ApplicationExitCall Then
+                Application.Exit()
+            End If
         Else
 
             ' otherwise, abort the action.

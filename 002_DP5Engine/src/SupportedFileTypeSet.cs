@@ -1,4 +1,8 @@
+using System;
 using System.Collections.ObjectModel;
+using System.Globalization;
+using System.IO;
+using System.Xml;
 
 namespace DP5Engine
 {
@@ -211,6 +215,99 @@ namespace DP5Engine
                     }
                 }
             }
+        }
+
+        /// <summary>
+        /// Load the file types from an XML parameter file (settings.ir4). Its FileTypes element holds FileType
+        /// elements (attributes Extension, Description, AllowSearch), each with Signature elements: Start, the start
+        /// bytes in hex where "xx" matches any byte; Size, the length of a fixed length file; End children, each an
+        /// end sequence; Content children, bytes at an Offset in the file. Types whose search is off are left out
+        /// unless in edit mode. A malformed file raises an InvalidDataException naming the file.
+        /// </summary>
+        /// <param name="fileName">The parameter file's path</param>
+        public void LoadFromFile(string fileName)
+        {
+            XmlDocument document = new XmlDocument();
+
+            ClearFileTypes(true);
+            _parameterFileName = fileName;
+
+            try
+            {
+                document.Load(fileName);
+                if (document.DocumentElement.Name != "FileTypes")
+                {
+                    throw new FormatException("The root element is not FileTypes.");
+                }
+
+                foreach (XmlElement typeElement in document.DocumentElement.SelectNodes("FileType"))
+                {
+                    SupportedFileType fileType = new SupportedFileType();
+                    fileType.FileExtension = typeElement.GetAttribute("Extension");
+                    fileType.Description = typeElement.GetAttribute("Description");
+                    fileType.AllowSearch = bool.Parse(typeElement.GetAttribute("AllowSearch"));
+
+                    foreach (XmlElement signatureElement in typeElement.SelectNodes("Signature"))
+                    {
+                        FileSignature signature = new FileSignature();
+                        signature.StartSequence = ParseSequence(signatureElement.GetAttribute("Start"));
+                        if (signatureElement.HasAttribute("Size"))
+                        {
+                            signature.FixedLength = true;
+                            signature.FileSize = int.Parse(signatureElement.GetAttribute("Size"), CultureInfo.InvariantCulture);
+                        }
+                        foreach (XmlElement endElement in signatureElement.SelectNodes("End"))
+                        {
+                            signature.AddEndSequence(ParseSequence(endElement.InnerText));
+                        }
+                        foreach (XmlElement contentElement in signatureElement.SelectNodes("Content"))
+                        {
+                            FileContent content = new FileContent();
+                            content.Offset = int.Parse(contentElement.GetAttribute("Offset"), CultureInfo.InvariantCulture);
+                            foreach (ByteValue value in ParseSequence(contentElement.InnerText))
+                            {
+                                content.AddContent(value);
+                            }
+                            signature.AddContent(content);
+                        }
+                        fileType.AddSignature(signature);
+                    }
+
+                    if (_editMode || fileType.AllowSearch)
+                    {
+                        AddFileType(fileType);
+                    }
+                }
+            }
+            catch (Exception ex) when (ex is XmlException || ex is FormatException || ex is OverflowException)
+            {
+                throw new InvalidDataException(string.Format(CultureInfo.InvariantCulture, "{0}: {1}", fileName, ex.Message), ex);
+            }
+        }
+
+        /// <summary>
+        /// Convert a hex byte sequence, "xx" for any byte, to byte values.
+        /// </summary>
+        private static Collection<ByteValue> ParseSequence(string hex)
+        {
+            if (hex.Length == 0 || hex.Length % 2 != 0)
+            {
+                throw new FormatException(string.Format(CultureInfo.InvariantCulture, "Bad byte sequence \"{0}\".", hex));
+            }
+
+            Collection<ByteValue> sequence = new Collection<ByteValue>();
+            for (int i = 0; i < hex.Length; i += 2)
+            {
+                ByteValue value = new ByteValue();
+                string pair = hex.Substring(i, 2);
+                if (!pair.Equals("xx", StringComparison.OrdinalIgnoreCase))
+                {
+                    value.Value = byte.Parse(pair, NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture);
+                }
+                sequence.Add(value);
+            }
+
+            return sequence;
         }
 
         /// <summary>

@@ -13,7 +13,7 @@ Namespace My
         
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()>  _
         Protected Overrides Sub OnCreateMainForm()
-            Me.MainForm = Global.DP5Demo.Forms.StartUp
+            Me.MainForm = Global.DP5Demo.Forms.MainMenu
         End Sub
     End Class
 End Namespace
