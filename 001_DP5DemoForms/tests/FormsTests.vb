@@ -208,4 +208,55 @@ Public Class FormsTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The wizard's first timer tick lists the disk images as drives with their volumes, or No media;
+    ''' selecting a drive or a volume shows its details, and a FAT or NTFS volume enables Start.
+    ''' </summary>
+    <Fact>
+    Public Sub RecoveryWizardShowsTheDrivesAndTheirVolumes()
+        Dim disks As String = Path.Combine(Path.GetTempPath(), "dp5forms-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(disks)
+        Dim script As New Diagnostics.ProcessStartInfo("bash", "make-test-disk.sh " & Path.Combine(disks, "disk1.img"))
+        script.UseShellExecute = False
+        script.WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory
+        Using making As Diagnostics.Process = Diagnostics.Process.Start(script)
+            making.WaitForExit()
+            Assert.Equal(0, making.ExitCode)
+        End Using
+        File.WriteAllBytes(Path.Combine(disks, "disk2.img"), New Byte() {})
+        Environment.SetEnvironmentVariable("DP5_DISKS", disks)
+
+        RunOnUiThread(
+            Sub()
+                Using wizard As New Recovery
+                    ShowForm(wizard)
+                    Dim waited As Integer = 0
+                    Do While wizard.tvDrives.Nodes.Count = 0 AndAlso waited < 200
+                        Threading.Thread.Sleep(50)
+                        Application.DoEvents()
+                        waited += 1
+                    Loop
+                    Dim computer As TreeNode = wizard.tvDrives.Nodes(0)
+                    Assert.Equal("My Computer (" & Environment.MachineName & ")", computer.Text)
+                    Assert.Equal({"disk1 (64.00MB)", "disk2"}, computer.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+                    Assert.Equal({"C:\ (20.00MB)", "D:\ (8.00MB)", "E:\ (34.00MB)"}, computer.Nodes(0).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+                    Assert.Equal("No media", computer.Nodes(1).Nodes(0).Text)
+
+                    wizard.tvDrives.SelectedNode = computer.Nodes(0)
+                    Dim details = wizard.DriveDetailsView.Items.Cast(Of ListViewItem).ToDictionary(Function(i) i.Text, Function(i) i.SubItems(1).Text)
+                    Assert.Equal("1234ABCD", details("Disk signature"))
+                    Assert.Equal("3", details("No. of partitions"))
+                    Assert.False(wizard.cmdStart.Enabled)
+
+                    For Each volume As String In {"FAT", "NTFS", "FAT32"}
+                        wizard.tvDrives.SelectedNode = computer.Nodes(0).Nodes({"FAT", "NTFS", "FAT32"}.ToList().IndexOf(volume))
+                        details = wizard.DriveDetailsView.Items.Cast(Of ListViewItem).ToDictionary(Function(i) i.Text, Function(i) i.SubItems(1).Text)
+                        Assert.Equal(volume, details("Partition format"))
+                        Assert.Equal("Basic, MBR", details("Partition style"))
+                        Assert.True(wizard.cmdStart.Enabled)
+                    Next
+                End Using
+            End Sub)
+    End Sub
+
 End Class

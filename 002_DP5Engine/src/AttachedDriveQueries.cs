@@ -15,6 +15,7 @@ namespace DP5Engine
         diskSignature = signature;
         PartitionCount = partitions;
         bytesPerSector = 512;
+        installDate = default(DateTime);
     }
 
     // The physical drives that WMI's Win32_DiskDrive lists, or null when there are none.
