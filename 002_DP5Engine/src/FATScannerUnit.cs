@@ -28,6 +28,8 @@ namespace DP5Engine
 
         // If accessing a drive as an image then set a default sector size
         Module1.driveBytesPerSector = 512;
+        // Recovery reads up to this many sectors at a time unless SetSectorsAtOnce says otherwise
+        ReadSectorsAtOnce = 128;
         }
 
 
@@ -61,6 +63,12 @@ namespace DP5Engine
 
 
     #region Construction
+
+    public static new void DestroyInstance()
+        {
+        scanner = null;
+        }
+
 
     public static FatScanner Scanner
         {
@@ -505,6 +513,8 @@ namespace DP5Engine
                             }
                         else if (*(fatfilelist + (k + 1)) != (*(fatfilelist + k) + 1))
                             {
+                            // The next run starts at the next cluster in the list
+                            k++;
                             timeOut = true;
                             }
                         else

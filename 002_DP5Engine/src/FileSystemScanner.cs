@@ -354,6 +354,7 @@ namespace DP5Engine
                 return false;
             if (path.EndsWith(@"\", StringComparison.Ordinal))
                 path = path.Remove(path.Length - 1);
+            path = path.Replace('\\', Path.DirectorySeparatorChar);
             try
             {
                 DirectoryInfo dir = Directory.CreateDirectory(path);

@@ -98,8 +98,8 @@ internal partial class Module1
     [DllImport("MSVCR110", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     private static extern unsafe _iobuf* fopen(string fileName, string mode);
 
-    [DllImport("KERNEL32", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
-    private static extern unsafe int DeviceIoControl(void* hDevice, uint dwIoControlCode, void* lpInBuffer, uint nInBufferSize, void* lpOutBuffer, uint nOutBufferSize, uint* lpBytesReturned, _OVERLAPPED* lpOverlapped);
+    [DllImport("KERNEL32", CallingConvention = CallingConvention.StdCall, CharSet = CharSet.Unicode, SetLastError = true)]
+    private static extern int GetDiskFreeSpaceExW(string directoryName, out ulong freeBytesAvailable, out ulong totalBytes, out ulong totalFreeBytes);
 
     internal static unsafe string variant2String(tagVARIANT variant)
     {
@@ -192,13 +192,19 @@ internal partial class Module1
 
     internal static ulong GetDiskSpace(DP5Engine.DiskSpaceType spaceType, string path)
     {
-        DriveInfo drive = new DriveInfo(Path.GetPathRoot(Path.GetFullPath(path)));
-        return (ulong)(spaceType == DP5Engine.DiskSpaceType.TotalSpace ? drive.TotalSize : drive.AvailableFreeSpace);
+        // The file system that holds the folder, which need not be the one at the root of its path
+        ulong free, total, totalFree;
+        if (Module1.GetDiskFreeSpaceExW(Path.GetFullPath(path), out free, out total, out totalFree) == 0)
+        {
+            return 0UL;
+        }
+        return spaceType == DP5Engine.DiskSpaceType.TotalSpace ? total : free;
     }
 
     internal static unsafe void fileOpen(string fileName, [MarshalAs(UnmanagedType.U1)] bool forReading)
     {
         Module1.fileClose();
+        fileName = fileName.Replace('\\', Path.DirectorySeparatorChar);
         Module1.openFile = Module1.fopen(fileName, forReading ? "rb" : "wb");
         if (Module1.openFile == null)
         {

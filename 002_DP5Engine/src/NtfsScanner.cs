@@ -124,7 +124,7 @@ namespace DP5Engine
 					List<IndexEntryRec> entries = new List<IndexEntryRec>();
 					fixed (byte* first = buffers)
 					{
-						for (uint index = 0; (index + 1) * bufferSize <= buffers.Length; index++)
+						for (uint index = 0; (bufferSize != 0) && ((index + 1) * bufferSize <= buffers.Length); index++)
 						{
 							if ((index / 8 < inUse.Length) && ((inUse[index / 8] & (1 << (int)(index % 8))) != 0) &&
 								Module1.applyFixups(first + index * bufferSize, bufferSize, 0x58444E49U))

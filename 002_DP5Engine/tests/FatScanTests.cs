@@ -156,6 +156,27 @@ public class FatScanTests
         Assert.Equal(bigChain, chain);
     }
 
+    // DIR\BIG (over 128 sectors) written into the hole that B leaves and on past C; DIR\ONE, one cluster, and a JPEG
+    // deleted: each is written back to its subfolder.
+    [Fact]
+    public void RecoveredFilesEqualTheOriginalsInTheirSubfolder()
+    {
+        byte[] big = Enumerable.Range(0, 100000).Select(i => (byte)(i % 253)).ToArray(), one = Encoding.ASCII.GetBytes("One cluster\n"), photo = Jpeg(1500);
+        MakeVolume(6, 16384, "-F 16 -s 2", "mmd -i p ::DIR\nmcopy -i p a ::A.BIN\nmcopy -i p a ::B.BIN\nmcopy -i p a ::C.BIN\nmdel -i p ::B.BIN\n" +
+            "mcopy -i p big ::DIR/BIG.BIN\nmcopy -i p one ::DIR/ONE.TXT\nmcopy -i p photo ::PHOTO.JPG\nmdel -i p ::DIR/ONE.TXT ::PHOTO.JPG",
+            ("a", new byte[3000]), ("big", big), ("one", one), ("photo", photo));
+        FileSystemDirectory root = Scan(new List<string>()), dir = Node<FileSystemDirectory>(root, "DIR");
+
+        string destination = RecoveryRefusedTests.RecoverBehindTheCheck(FatScanner.Scanner, "C",
+            ("RecoverFatFile", Node<FileSystemFile>(dir, "BIG.BIN"), @"\DIR"), ("RecoverFatFile", Node<FileSystemFile>(dir, "_NE.TXT"), @"\DIR"),
+            ("RecoverDeepScanFile", Node<FileSystemFile>(Node<FileSystemDirectory>(root, "Deep Scan"), "File0001.jpg"), @"\Deep Scan"));
+
+        Assert.Equal(big, File.ReadAllBytes(Path.Combine(destination, "DIR", "BIG.BIN")));
+        Assert.Equal(one, File.ReadAllBytes(Path.Combine(destination, "DIR", "_NE.TXT")));
+        Assert.Equal(photo, File.ReadAllBytes(Path.Combine(destination, "Deep Scan", "File0001.jpg")));
+        Directory.Delete(destination, true);
+    }
+
     // OLD (holding KEEP.TXT) deleted; DIR\SUB's entry made to point at DIR itself.
     [Fact]
     public void DeletedDirectoriesAreWalkedAndLoopsAreNot()

@@ -3,6 +3,8 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Text;
+using System.Threading.Tasks;
 using DP5Engine;
 using Xunit;
 
@@ -26,7 +28,7 @@ public class NtfsScanTests
     // 45 files of 100 to 4500 bytes (too many for the root's $INDEX_ROOT: the rest go to its $INDEX_ALLOCATION), one
     // with a long name, and a JPEG both copied as a file (its clusters in use) and written with dd into free clusters.
     static readonly Lazy<string> ScanDisk = new Lazy<string>(() => MakeNtfsDisk(
-        "for i in $(seq 1 45); do head -c $((i * 100)) /dev/urandom > f; ntfscp -q $p f file$i.txt; done; "
+        "for i in $(seq 1 45); do seq 10000 | head -c $((i * 100)) > f; ntfscp -q $p f file$i.txt; done; "
         + "head -c 10000 /dev/urandom > f; ntfscp -q $p f \"A long file name for testing purposes.bin\"; "
         + "{ printf \"\\xff\\xd8\\xff\\xe0\"; head -c " + (JpegSize - 6) + " /dev/zero | tr \"\\0\" A; printf \"\\xff\\xd9\"; } > f; "
         + "ntfscp -q $p f photo.jpg; dd if=f of=$p bs=4096 seek=" + JpegCluster + " conv=notrunc status=none; rm f"));
@@ -77,6 +79,54 @@ public class NtfsScanTests
         Assert.True(jpeg.DeepScanned);
         Assert.Equal((uint)JpegSize, jpeg.Size);
         Assert.Equal(JpegCluster * 8UL, jpeg.StartSector);
+    }
+
+    // file1.txt (resident), photo.jpg (in clusters) and the JPEG carved from free clusters, written back.
+    [Fact]
+    public void RecoveredFilesEqualTheOriginals()
+    {
+        List<string> errors = new List<string>();
+        NtfsScanner scanner = NewScanner(ScanDisk.Value, errors);
+        FileSystemDirectory root = scanner.RunScan("D", 512, false);
+        Dictionary<string, FileSystemFile> files = Files(root).ToDictionary(f => f.Name);
+
+        string destination = RecoveryRefusedTests.RecoverBehindTheCheck(scanner, "D", ("RecoverNtfsFile", files["file1.txt"], ""),
+            ("RecoverNtfsFile", files["photo.jpg"], ""), ("RecoverDeepScanFile", root.DirectoryContents.OfType<FileSystemDirectory>().SelectMany(Files).Single(), @"\Deep Scan"));
+
+        byte[] jpeg = new byte[] { 0xFF, 0xD8, 0xFF, 0xE0 }.Concat(Enumerable.Repeat((byte)'A', JpegSize - 6)).Concat(new byte[] { 0xFF, 0xD9 }).ToArray();
+        Assert.Equal(Encoding.ASCII.GetBytes(string.Concat(Enumerable.Range(1, 50).Select(i => i + "\n"))).Take(100), File.ReadAllBytes(Path.Combine(destination, "file1.txt")));
+        Assert.Equal(jpeg, File.ReadAllBytes(Path.Combine(destination, "photo.jpg")));
+        Assert.Equal(jpeg, File.ReadAllBytes(Path.Combine(destination, "Deep Scan", "File0001.jpg")));
+        Assert.Empty(errors);
+        Directory.Delete(destination, true);
+    }
+
+    // The root's $INDEX_ROOT made to give its index buffers a size of 0, as on a corrupt volume: the scan ends.
+    [Fact]
+    public void ZeroIndexBufferSizeEndsTheScan()
+    {
+        string disks = MakeNtfsDisk("echo x > f; for i in $(seq 1 30); do ntfscp -q $p f file$i.txt; done; rm f");
+        using (FileStream volume = new FileStream(Path.Combine(disks, "disk1.img"), FileMode.Open))
+        {
+            byte[] boot = new byte[512], record = new byte[1024];
+            volume.Position = NtfsStart;
+            volume.Read(boot, 0, 512);
+            long rootRecord = NtfsStart + BitConverter.ToInt64(boot, 48) * 4096 + 5 * 1024;
+            volume.Position = rootRecord;
+            volume.Read(record, 0, 1024);
+            int attr = BitConverter.ToUInt16(record, 20);
+            while (BitConverter.ToUInt32(record, attr) != 0x90)
+                attr += BitConverter.ToInt32(record, attr + 4);
+            volume.Position = rootRecord + attr + BitConverter.ToUInt16(record, attr + 20) + 8;
+            volume.Write(new byte[4], 0, 4);
+        }
+        List<string> errors = new List<string>();
+        NtfsScanner scanner = NewScanner(disks, errors);
+
+        Task<FileSystemDirectory> scan = Task.Run(() => scanner.RunScan("D", 512, false));
+
+        Assert.True(scan.Wait(60000), "the scan did not end");
+        Assert.InRange(Files(scan.Result).Count(), 0, 29);
     }
 
     [Fact]

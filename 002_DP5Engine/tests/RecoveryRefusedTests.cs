@@ -2,6 +2,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using DP5Engine;
 using Xunit;
 
@@ -37,6 +38,29 @@ public class RecoveryRefusedTests
         Assert.True(AppConfig.LiteEdition);
         Assert.False(recovered);
         Assert.Empty(Directory.GetFileSystemEntries(destination));
+    }
+
+    // Behind the edition check: each file through the scanner's private writer (its name, the file, the subfolder),
+    // with the scanner as SetDestinationFolder and BeginRecovery leave it. Returns the new destination folder.
+    internal static string RecoverBehindTheCheck(FileSystemScanner scanner, string driveLetter, params (string Writer, FileSystemFile File, string SubDirectory)[] files)
+    {
+        string destination = Path.Combine(Path.GetTempPath(), "dp5recover-" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(destination);
+        scanner.SetDestinationFolder(destination);
+        scanner.BeginRecovery(driveLetter);
+        try
+        {
+            foreach (var file in files)
+            {
+                MethodInfo writer = scanner.GetType().GetMethod(file.Writer, BindingFlags.NonPublic | BindingFlags.Instance);
+                Assert.True((bool)writer.Invoke(scanner, new object[] { file.File, file.SubDirectory, 1 }), file.File.Name);
+            }
+        }
+        finally
+        {
+            scanner.EndRecovery();
+        }
+        return destination;
     }
 
     [Fact]

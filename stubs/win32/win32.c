@@ -13,6 +13,7 @@
 #include <stdlib.h>
 #include <string.h>
 #include <sys/stat.h>
+#include <sys/statvfs.h>
 #include <unistd.h>
 
 #define EXPORT __attribute__((visibility("default")))
@@ -409,8 +410,6 @@ EXPORT void *LocalFree(void *p)
     return NULL;
 }
 
-/* ---- SHELL32 ---- */
-
 /* Writes a UTF-16 string to f as UTF-8. */
 static void put_utf8(FILE *f, const uint16_t *w)
 {
@@ -430,6 +429,35 @@ static void put_utf8(FILE *f, const uint16_t *w)
             fprintf(f, "%c%c%c%c", 0xF0 | c >> 18, 0x80 | (c >> 12 & 0x3F), 0x80 | (c >> 6 & 0x3F), 0x80 | (c & 0x3F));
     }
 }
+
+/* KERNEL32: the space of the file system that holds the folder. */
+EXPORT int GetDiskFreeSpaceExW(const uint16_t *dir, uint64_t *avail, uint64_t *total, uint64_t *total_free)
+{
+    char *path = NULL;
+    size_t size;
+    struct statvfs st;
+    FILE *f = open_memstream(&path, &size);
+    int ok;
+
+    put_utf8(f, dir);
+    fclose(f);
+    ok = statvfs(path, &st) == 0;
+    free(path);
+    if (!ok) {
+        set_error(3); /* ERROR_PATH_NOT_FOUND */
+        return 0;
+    }
+    if (avail != NULL)
+        *avail = (uint64_t)st.f_bavail * st.f_frsize;
+    if (total != NULL)
+        *total = (uint64_t)st.f_blocks * st.f_frsize;
+    if (total_free != NULL)
+        *total_free = (uint64_t)st.f_bfree * st.f_frsize;
+    set_error(0);
+    return 1;
+}
+
+/* ---- SHELL32 ---- */
 
 EXPORT void *ShellExecuteW(void *hwnd, const uint16_t *verb, const uint16_t *file, const uint16_t *params,
                            const uint16_t *dir, int show)
