@@ -14,7 +14,6 @@ Public NotInheritable Class About
         lblCoName.Text = GlobalItems.Company
         lblPhoneNo.Text = "Tel: " & GlobalItems.PhoneNo
         lblFaxNo.Text = "Fax: " & GlobalItems.FaxNo
-        lblEmailAddr.Text = GlobalItems.Email
         lblURL.Text = GlobalItems.Website
 
         lblVersionData.Text = String.Format( _

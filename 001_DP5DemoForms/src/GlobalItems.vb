@@ -25,7 +25,7 @@ Friend Module GlobalItems
     End Function
 
     Friend Function Email() As String
-        Return "support@vendor.example"
+        Return "mailto:support@vendor.example"
     End Function
 
     Friend Function Website() As String

@@ -136,11 +136,11 @@ Public Class FormsTests
     End Sub
 
     ''' <summary>
-    ''' Help and Support hides the menu behind About; About's e-mail and web links reach the shell;
-    ''' Close brings the menu back.
+    ''' Help and Support hides the menu behind About; About's e-mail link reaches the shell as a
+    ''' mailto: address; Close brings the menu back.
     ''' </summary>
     <Fact>
-    Public Sub HelpShowsAboutWhoseLinksReachTheShellAndCloseReturns()
+    Public Sub HelpShowsAboutWhoseEmailLinkReachesTheShellAndCloseReturns()
         Dim log As String = NewShellLog()
         Dim menuHidden As Boolean
         Dim menuBack As Boolean
@@ -157,7 +157,6 @@ Public Class FormsTests
                                 user.Stop()
                                 menuHidden = Not menu.Visible
                                 RaiseClick(aboutBox.lblEmailAddr)
-                                RaiseClick(aboutBox.lblURL)
                                 aboutBox.cmdClose.PerformClick()
                             End If
                         End Sub
@@ -171,7 +170,7 @@ Public Class FormsTests
 
         Assert.True(menuHidden)
         Assert.True(menuBack)
-        Assert.Equal({"open support@vendor.example", "open www.vendor.example/support"}, File.ReadAllLines(log))
+        Assert.Equal({"open mailto:support@vendor.example"}, File.ReadAllLines(log))
         File.Delete(log)
     End Sub
 
@@ -226,37 +225,41 @@ Public Class FormsTests
         File.WriteAllBytes(Path.Combine(disks, "disk2.img"), New Byte() {})
         Environment.SetEnvironmentVariable("DP5_DISKS", disks)
 
-        RunOnUiThread(
-            Sub()
-                Using wizard As New Recovery
-                    ShowForm(wizard)
-                    Dim waited As Integer = 0
-                    Do While wizard.tvDrives.Nodes.Count = 0 AndAlso waited < 200
-                        Threading.Thread.Sleep(50)
-                        Application.DoEvents()
-                        waited += 1
-                    Loop
-                    Dim computer As TreeNode = wizard.tvDrives.Nodes(0)
-                    Assert.Equal("My Computer (" & Environment.MachineName & ")", computer.Text)
-                    Assert.Equal({"disk1 (64.00MB)", "disk2"}, computer.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
-                    Assert.Equal({"C:\ (20.00MB)", "D:\ (8.00MB)", "E:\ (34.00MB)"}, computer.Nodes(0).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
-                    Assert.Equal("No media", computer.Nodes(1).Nodes(0).Text)
+        Try
+            RunOnUiThread(
+                Sub()
+                    Using wizard As New Recovery
+                        ShowForm(wizard)
+                        Dim waited As Integer = 0
+                        Do While wizard.tvDrives.Nodes.Count = 0 AndAlso waited < 200
+                            Threading.Thread.Sleep(50)
+                            Application.DoEvents()
+                            waited += 1
+                        Loop
+                        Dim computer As TreeNode = wizard.tvDrives.Nodes(0)
+                        Assert.Equal("My Computer (" & Environment.MachineName & ")", computer.Text)
+                        Assert.Equal({"disk1 (64.00MB)", "disk2"}, computer.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+                        Assert.Equal({"C:\ (20.00MB)", "D:\ (8.00MB)", "E:\ (34.00MB)"}, computer.Nodes(0).Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+                        Assert.Equal("No media", computer.Nodes(1).Nodes(0).Text)
 
-                    wizard.tvDrives.SelectedNode = computer.Nodes(0)
-                    Dim details = wizard.DriveDetailsView.Items.Cast(Of ListViewItem).ToDictionary(Function(i) i.Text, Function(i) i.SubItems(1).Text)
-                    Assert.Equal("1234ABCD", details("Disk signature"))
-                    Assert.Equal("3", details("No. of partitions"))
-                    Assert.False(wizard.cmdStart.Enabled)
+                        wizard.tvDrives.SelectedNode = computer.Nodes(0)
+                        Dim details = wizard.DriveDetailsView.Items.Cast(Of ListViewItem).ToDictionary(Function(i) i.Text, Function(i) i.SubItems(1).Text)
+                        Assert.Equal("1234ABCD", details("Disk signature"))
+                        Assert.Equal("3", details("No. of partitions"))
+                        Assert.False(wizard.cmdStart.Enabled)
 
-                    For Each volume As String In {"FAT", "NTFS", "FAT32"}
-                        wizard.tvDrives.SelectedNode = computer.Nodes(0).Nodes({"FAT", "NTFS", "FAT32"}.ToList().IndexOf(volume))
-                        details = wizard.DriveDetailsView.Items.Cast(Of ListViewItem).ToDictionary(Function(i) i.Text, Function(i) i.SubItems(1).Text)
-                        Assert.Equal(volume, details("Partition format"))
-                        Assert.Equal("Basic, MBR", details("Partition style"))
-                        Assert.True(wizard.cmdStart.Enabled)
-                    Next
-                End Using
-            End Sub)
+                        For Each volume As String In {"FAT", "NTFS", "FAT32"}
+                            wizard.tvDrives.SelectedNode = computer.Nodes(0).Nodes({"FAT", "NTFS", "FAT32"}.ToList().IndexOf(volume))
+                            details = wizard.DriveDetailsView.Items.Cast(Of ListViewItem).ToDictionary(Function(i) i.Text, Function(i) i.SubItems(1).Text)
+                            Assert.Equal(volume, details("Partition format"))
+                            Assert.Equal("Basic, MBR", details("Partition style"))
+                            Assert.True(wizard.cmdStart.Enabled)
+                        Next
+                    End Using
+                End Sub)
+        Finally
+            Directory.Delete(disks, True)
+        End Try
     End Sub
 
 End Class

@@ -1230,7 +1230,7 @@ namespace DP5Engine
                 {
                 // The deep scan passes over the clusters that the FAT holds in use
                 DeepScan(_fileTypes, firstDataSector, Module1.totalDataSectors, Module1.fatBytesPerSector,
-                         Module1.fatSectorsPerCluster,
+                         Module1.fatSectorsPerCluster, ProgressUpdateFrequency,
                          sector =>
                              {
                              UInt32 cluster = Module1.sectorToCluster(sector);

@@ -412,14 +412,13 @@ namespace DP5Engine
         /// <summary>
         /// The deep scan that both scanners run: carves files by signature from the sectors of the open volume that
         /// sectorInUse leaves free, from firstSector for sectorCount sectors, into a folder of its own under the root.
+        /// Progress is reported each time progressUpdateFrequency % of the area has been passed.
         /// </summary>
-        protected unsafe void DeepScan(SupportedFileTypeSet fileTypes, ulong firstSector, ulong sectorCount, uint sectorBytes, uint sectorsPerCluster, Func<ulong, bool> sectorInUse)
+        protected unsafe void DeepScan(SupportedFileTypeSet fileTypes, ulong firstSector, ulong sectorCount, uint sectorBytes, uint sectorsPerCluster, int progressUpdateFrequency, Func<ulong, bool> sectorInUse)
         {
-            // Progress is reported each time this % of the area has been passed: runtime calls are expensive
-            const ulong progressUpdateFrequency = 4;
             const uint chunkSectors = 128;
             ulong endSector = firstSector + sectorCount;
-            ulong progressStep = sectorCount * progressUpdateFrequency / 100 + 1;
+            ulong progressStep = sectorCount * (ulong)progressUpdateFrequency / 100 + 1;
             ulong nextProgress = firstSector, chunkStart = 0, chunkEnd = 0;
             uint filesFound = 0;
             byte* chunk = (byte*)Module1.malloc(chunkSectors * sectorBytes);

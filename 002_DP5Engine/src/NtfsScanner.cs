@@ -54,7 +54,7 @@ namespace DP5Engine
 				if (BootSectorAvailable && !CheckStop)
 				{
 					ReadVolumeBitmap();
-					DeepScan(_fileTypes, firstDataSector, totalSectors, Module1.bytesPerSector, Module1.sectorsPerCluster, SectorInUse);
+					DeepScan(_fileTypes, firstDataSector, totalSectors, Module1.bytesPerSector, Module1.sectorsPerCluster, ProgressUpdateFrequency, SectorInUse);
 				}
 			}
 			finally

@@ -8,16 +8,14 @@ using System.Text;
 using DP5Engine;
 using Xunit;
 
-public class FatScanTests
+public class FatScanTests : TempFolderTest
 {
     // A disk image, alone in a folder that DP5_DISKS then names, whose one partition (MBR type `type`, at sector 2048,
     // so volume C:) is made by mkfs.fat with `mkfs` options on `sectors` sectors, then changed by the shell commands
     // `fill` run beside the files given (the volume is the file p: mtools -i p). Returns the volume's bytes.
-    static byte[] MakeVolume(int type, int sectors, string mkfs, string fill, params (string Name, byte[] Data)[] files)
+    byte[] MakeVolume(int type, int sectors, string mkfs, string fill, params (string Name, byte[] Data)[] files)
     {
-        string disks = Path.Combine(Path.GetTempPath(), "fatscan-" + Guid.NewGuid().ToString("N")), work = disks + "-work";
-        Directory.CreateDirectory(disks);
-        Directory.CreateDirectory(work);
+        string disks = NewTempFolder("fatscan-"), work = NewTempFolder("fatscan-work-");
         foreach (var file in files) { File.WriteAllBytes(Path.Combine(work, file.Name), file.Data); }
         File.WriteAllText(Path.Combine(work, "make.sh"), "set -e\nexport MTOOLS_SKIP_CHECK=1\n" +
             $"truncate -s {sectors * 512L} p\nmkfs.fat {mkfs} p >/dev/null\n{fill}\n" +
@@ -28,7 +26,6 @@ public class FatScanTests
         script.WaitForExit();
         Assert.Equal(0, script.ExitCode);
         byte[] volume = File.ReadAllBytes(Path.Combine(work, "p"));
-        Directory.Delete(work, true);
         Environment.SetEnvironmentVariable("DP5_DISKS", disks);
         return volume;
     }
@@ -167,14 +164,13 @@ public class FatScanTests
             ("a", new byte[3000]), ("big", big), ("one", one), ("photo", photo));
         FileSystemDirectory root = Scan(new List<string>()), dir = Node<FileSystemDirectory>(root, "DIR");
 
-        string destination = RecoveryRefusedTests.RecoverBehindTheCheck(FatScanner.Scanner, "C",
+        string destination = RecoverBehindTheCheck(FatScanner.Scanner, "C",
             ("RecoverFatFile", Node<FileSystemFile>(dir, "BIG.BIN"), @"\DIR"), ("RecoverFatFile", Node<FileSystemFile>(dir, "_NE.TXT"), @"\DIR"),
             ("RecoverDeepScanFile", Node<FileSystemFile>(Node<FileSystemDirectory>(root, "Deep Scan"), "File0001.jpg"), @"\Deep Scan"));
 
         Assert.Equal(big, File.ReadAllBytes(Path.Combine(destination, "DIR", "BIG.BIN")));
         Assert.Equal(one, File.ReadAllBytes(Path.Combine(destination, "DIR", "_NE.TXT")));
         Assert.Equal(photo, File.ReadAllBytes(Path.Combine(destination, "Deep Scan", "File0001.jpg")));
-        Directory.Delete(destination, true);
     }
 
     // OLD (holding KEEP.TXT) deleted; DIR\SUB's entry made to point at DIR itself.

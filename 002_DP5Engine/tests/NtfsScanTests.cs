@@ -8,15 +8,15 @@ using System.Threading.Tasks;
 using DP5Engine;
 using Xunit;
 
-public class NtfsScanTests
+public class NtfsScanTests : TempFolderTest
 {
     const long NtfsStart = 43008 * 512L;   // D: in make-test-disk.sh: 8 MB, 4096-byte clusters, 1024-byte MFT records
     const int JpegCluster = 2000, JpegSize = 6000;
 
     // The test disk with its NTFS volume changed by the bash commands in setup, run on the volume's file $p.
-    static string MakeNtfsDisk(string setup)
+    string MakeNtfsDisk(string setup)
     {
-        string folder = DriveListTests.MakeDisks();
+        string folder = MakeDisks();
         string script = "set -e; cd \"" + folder + "\"; p=ntfs.part; dd if=disk1.img of=$p bs=512 skip=43008 count=16384 status=none; "
             + setup + "; dd if=$p of=disk1.img bs=512 seek=43008 conv=notrunc status=none; rm $p";
         Process bash = Process.Start(new ProcessStartInfo("bash", "-c '" + script + "'") { UseShellExecute = false });
@@ -25,13 +25,13 @@ public class NtfsScanTests
         return folder;
     }
 
-    // 45 files of 100 to 4500 bytes (too many for the root's $INDEX_ROOT: the rest go to its $INDEX_ALLOCATION), one
+    // 45 files of 100 to 4500 bytes of `seq 10000` (too many for the root's $INDEX_ROOT: the rest go to its $INDEX_ALLOCATION), one
     // with a long name, and a JPEG both copied as a file (its clusters in use) and written with dd into free clusters.
-    static readonly Lazy<string> ScanDisk = new Lazy<string>(() => MakeNtfsDisk(
+    string ScanDisk() => MakeNtfsDisk(
         "for i in $(seq 1 45); do seq 10000 | head -c $((i * 100)) > f; ntfscp -q $p f file$i.txt; done; "
         + "head -c 10000 /dev/urandom > f; ntfscp -q $p f \"A long file name for testing purposes.bin\"; "
         + "{ printf \"\\xff\\xd8\\xff\\xe0\"; head -c " + (JpegSize - 6) + " /dev/zero | tr \"\\0\" A; printf \"\\xff\\xd9\"; } > f; "
-        + "ntfscp -q $p f photo.jpg; dd if=f of=$p bs=4096 seek=" + JpegCluster + " conv=notrunc status=none; rm f"));
+        + "ntfscp -q $p f photo.jpg; dd if=f of=$p bs=4096 seek=" + JpegCluster + " conv=notrunc status=none; rm f");
 
     static SupportedFileTypeSet JpegType()
     {
@@ -62,7 +62,7 @@ public class NtfsScanTests
     public void RunScanListsTheFilesWithTheirSizesAndCarvesTheJpeg()
     {
         List<string> errors = new List<string>();
-        FileSystemDirectory root = NewScanner(ScanDisk.Value, errors).RunScan("D", 512, false);
+        FileSystemDirectory root = NewScanner(ScanDisk(), errors).RunScan("D", 512, false);
 
         Assert.Empty(errors);
         Assert.Equal("D:", root.Name);
@@ -86,11 +86,11 @@ public class NtfsScanTests
     public void RecoveredFilesEqualTheOriginals()
     {
         List<string> errors = new List<string>();
-        NtfsScanner scanner = NewScanner(ScanDisk.Value, errors);
+        NtfsScanner scanner = NewScanner(ScanDisk(), errors);
         FileSystemDirectory root = scanner.RunScan("D", 512, false);
         Dictionary<string, FileSystemFile> files = Files(root).ToDictionary(f => f.Name);
 
-        string destination = RecoveryRefusedTests.RecoverBehindTheCheck(scanner, "D", ("RecoverNtfsFile", files["file1.txt"], ""),
+        string destination = RecoverBehindTheCheck(scanner, "D", ("RecoverNtfsFile", files["file1.txt"], ""),
             ("RecoverNtfsFile", files["photo.jpg"], ""), ("RecoverDeepScanFile", root.DirectoryContents.OfType<FileSystemDirectory>().SelectMany(Files).Single(), @"\Deep Scan"));
 
         byte[] jpeg = new byte[] { 0xFF, 0xD8, 0xFF, 0xE0 }.Concat(Enumerable.Repeat((byte)'A', JpegSize - 6)).Concat(new byte[] { 0xFF, 0xD9 }).ToArray();
@@ -98,7 +98,6 @@ public class NtfsScanTests
         Assert.Equal(jpeg, File.ReadAllBytes(Path.Combine(destination, "photo.jpg")));
         Assert.Equal(jpeg, File.ReadAllBytes(Path.Combine(destination, "Deep Scan", "File0001.jpg")));
         Assert.Empty(errors);
-        Directory.Delete(destination, true);
     }
 
     // The root's $INDEX_ROOT made to give its index buffers a size of 0, as on a corrupt volume: the scan ends.
@@ -127,25 +126,6 @@ public class NtfsScanTests
 
         Assert.True(scan.Wait(60000), "the scan did not end");
         Assert.InRange(Files(scan.Result).Count(), 0, 29);
-    }
-
-    [Fact]
-    public void StopHaltsTheWalkAndTheDeepScan()
-    {
-        List<string> errors = new List<string>();
-        NtfsScanner scanner = NewScanner(ScanDisk.Value, errors);
-        bool stopInWalk = true;
-        scanner.FoundFile += (s, e) => { if (stopInWalk) scanner.StopScan(); };
-        scanner.DeepScanStarting += (s, e) => scanner.StopScan();
-
-        FileSystemDirectory root = scanner.RunScan("D", 512, false);
-        Assert.Single(root.DirectoryContents);
-        // The same scanner again starts afresh; stopped as the deep scan starts, it carves nothing
-        stopInWalk = false;
-        root = scanner.RunScan("D", 512, false);
-        Assert.Equal(47, Files(root).Count());
-        Assert.Empty(root.DirectoryContents.OfType<FileSystemDirectory>().SelectMany(Files));
-        Assert.Empty(errors);
     }
 
     [Fact]

@@ -2,33 +2,31 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using System.Reflection;
 using DP5Engine;
 using Xunit;
 
-public class RecoveryRefusedTests
+public class RecoveryRefusedTests : TempFolderTest
 {
     // The test disk with HELLO.TXT on its FAT16 volume C: and hello.txt on its NTFS volume D:.
-    static readonly Lazy<string> Disks = new Lazy<string>(() =>
+    string Disks()
     {
-        string folder = DriveListTests.MakeDisks();
+        string folder = MakeDisks();
         Process bash = Process.Start(new ProcessStartInfo("bash", "-c 'set -e; echo hello > f; export MTOOLS_SKIP_CHECK=1; mcopy -i disk1.img@@1048576 f ::HELLO.TXT; "
             + "dd if=disk1.img of=p bs=512 skip=43008 count=16384 status=none; ntfscp -q p f hello.txt; "
             + "dd if=p of=disk1.img bs=512 seek=43008 conv=notrunc status=none; rm f p'") { UseShellExecute = false, WorkingDirectory = folder });
         bash.WaitForExit();
         Assert.Equal(0, bash.ExitCode);
         return folder;
-    });
+    }
 
     // Scans the volume, flags the found file for recovery and asks for it into an empty folder: the demo edition refuses.
-    static void AssertRecoveryRefused(FileSystemScanner scanner, Func<FileSystemDirectory> scan, string driveLetter, string fileName)
+    void AssertRecoveryRefused(FileSystemScanner scanner, Func<FileSystemDirectory> scan, string driveLetter, string fileName)
     {
-        Environment.SetEnvironmentVariable("DP5_DISKS", Disks.Value);
+        Environment.SetEnvironmentVariable("DP5_DISKS", Disks());
         FileSystemDirectory root = scan();
         FileSystemFile file = root.DirectoryContents.OfType<FileSystemFile>().Single(f => f.Name == fileName);
         file.Recover = true;
-        string destination = Path.Combine(Path.GetTempPath(), "dp5recover-" + Guid.NewGuid().ToString("N"));
-        Directory.CreateDirectory(destination);
+        string destination = NewTempFolder("dp5recover-");
         scanner.SetDestinationFolder(destination);
 
         scanner.BeginRecovery(driveLetter);
@@ -38,29 +36,6 @@ public class RecoveryRefusedTests
         Assert.True(AppConfig.LiteEdition);
         Assert.False(recovered);
         Assert.Empty(Directory.GetFileSystemEntries(destination));
-    }
-
-    // Behind the edition check: each file through the scanner's private writer (its name, the file, the subfolder),
-    // with the scanner as SetDestinationFolder and BeginRecovery leave it. Returns the new destination folder.
-    internal static string RecoverBehindTheCheck(FileSystemScanner scanner, string driveLetter, params (string Writer, FileSystemFile File, string SubDirectory)[] files)
-    {
-        string destination = Path.Combine(Path.GetTempPath(), "dp5recover-" + Guid.NewGuid().ToString("N"));
-        Directory.CreateDirectory(destination);
-        scanner.SetDestinationFolder(destination);
-        scanner.BeginRecovery(driveLetter);
-        try
-        {
-            foreach (var file in files)
-            {
-                MethodInfo writer = scanner.GetType().GetMethod(file.Writer, BindingFlags.NonPublic | BindingFlags.Instance);
-                Assert.True((bool)writer.Invoke(scanner, new object[] { file.File, file.SubDirectory, 1 }), file.File.Name);
-            }
-        }
-        finally
-        {
-            scanner.EndRecovery();
-        }
-        return destination;
     }
 
     [Fact]

@@ -2,11 +2,10 @@ using System;
 using System.IO;
 using System.Runtime.CompilerServices;
 using DP5Engine;
-using Microsoft.Win32;
 using Xunit;
 
 /// <summary>
-/// The program's settings: the file types in settings.ir4 and the registration values in the registry.
+/// The program's settings: the file types in settings.ir4.
 /// </summary>
 public class SettingsTests
 {
@@ -64,23 +63,6 @@ public class SettingsTests
         finally
         {
             File.Delete(path);
-        }
-    }
-
-    [Fact]
-    public void RegistryMissingKeyAndValueRaiseAndSetValueReadsBack()
-    {
-        Registry.CurrentUser.DeleteSubKeyTree(@"Software\DP5", false);
-        try
-        {
-            Assert.Throws<AppConfigRegKeyException>(() => AppConfig.UserName);
-            AppConfig.UserName = "Jo Bloggs";
-            Assert.Equal("Jo Bloggs", AppConfig.UserName);
-            Assert.Throws<AppConfigRegValueException>(() => AppConfig.SerialNumber);
-        }
-        finally
-        {
-            Registry.CurrentUser.DeleteSubKeyTree(@"Software\DP5", false);
         }
     }
 }

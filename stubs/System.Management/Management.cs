@@ -11,7 +11,7 @@ using System.Text.RegularExpressions;
 namespace System.Management
 {
     /// <summary>One WMI object: its properties by name (null for a property it does not have).</summary>
-    public class ManagementBaseObject : IDisposable
+    public class ManagementObject
     {
         internal readonly Dictionary<string, object> properties = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
@@ -19,25 +19,15 @@ namespace System.Management
         {
             get { return propertyName != null && properties.TryGetValue(propertyName, out object value) ? value : null; }
         }
-
-        public void Dispose() { }
     }
 
-    public class ManagementObject : ManagementBaseObject
-    {
-    }
-
-    public class ManagementObjectCollection : IEnumerable, IDisposable
+    public class ManagementObjectCollection : IEnumerable
     {
         private readonly List<ManagementObject> items;
 
         internal ManagementObjectCollection(List<ManagementObject> items) { this.items = items; }
 
-        public int Count => items.Count;
-
         public IEnumerator GetEnumerator() => items.GetEnumerator();
-
-        public void Dispose() { }
     }
 
     public class ManagementObjectSearcher : IDisposable
@@ -177,7 +167,6 @@ namespace System.Management
                 p["SystemName"] = Environment.MachineName;
                 p["Availability"] = (ushort)3;
                 p["Capabilities"] = new ushort[] { 3, 4 };
-                p["CapabilityDescriptions"] = new string[] { "Random Access", "Supports Writing" };
                 p["ConfigManagerErrorCode"] = 0u;
                 p["ConfigManagerUserConfig"] = false;
                 p["PNPDeviceID"] = @"IDE\DISK\" + n;

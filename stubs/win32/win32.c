@@ -26,7 +26,6 @@ static __thread uint32_t last_error;
 static void set_error(uint32_t code) { last_error = code; errno = (int)code; }
 
 EXPORT uint32_t GetLastError(void) { return last_error; }
-EXPORT void SetLastError(uint32_t code) { last_error = code; }
 
 /* ---- disks and volumes ---- */
 
@@ -352,8 +351,6 @@ EXPORT int DeviceIoControl(void *hp, uint32_t code, void *in, uint32_t in_size, 
 
 /* ---- messages ---- */
 
-#define FORMAT_MESSAGE_ALLOCATE_BUFFER 0x100u
-
 static const char *message_text(uint32_t code)
 {
     switch (code) {
@@ -378,8 +375,7 @@ EXPORT uint32_t FormatMessageW(uint32_t flags, void *source, uint32_t id, uint32
     char text[64];
     const char *m = message_text(id);
     uint32_t len, i;
-    uint16_t *out;
-    (void)source; (void)lang; (void)args;
+    (void)flags; (void)source; (void)lang; (void)args;
 
     if (m == NULL) {
         snprintf(text, sizeof text, "Error %u", id);
@@ -390,24 +386,14 @@ EXPORT uint32_t FormatMessageW(uint32_t flags, void *source, uint32_t id, uint32
         set_error(87);
         return 0;
     }
-    if (flags & FORMAT_MESSAGE_ALLOCATE_BUFFER) {
-        out = malloc(((len + 1 > size ? len + 1 : size)) * sizeof *out);
-        *(uint16_t **)buffer = out;
-    } else if (len + 1 > size) {
+    if (len + 1 > size) {
         set_error(122);
         return 0;
-    } else
-        out = buffer;
+    }
     for (i = 0; i <= len; i++)
-        out[i] = (unsigned char)m[i];
+        buffer[i] = (unsigned char)m[i];
     set_error(0);
     return len;
-}
-
-EXPORT void *LocalFree(void *p)
-{
-    free(p);
-    return NULL;
 }
 
 /* Writes a UTF-16 string to f as UTF-8. */
@@ -492,6 +478,3 @@ EXPORT uintptr_t SHGetFileInfoW(const uint16_t *path, uint32_t attrs, void *info
 EXPORT int DestroyIcon(void *icon) { (void)icon; return 1; }
 EXPORT void *GetSystemMenu(void *hwnd, int revert) { (void)hwnd; (void)revert; return (void *)1; }
 EXPORT int EnableMenuItem(void *menu, uint32_t item, uint32_t flags) { (void)menu; (void)item; (void)flags; return 0; }
-EXPORT int RemoveMenu(void *menu, uint32_t position, uint32_t flags) { (void)menu; (void)position; (void)flags; return 1; }
-EXPORT int DeleteMenu(void *menu, uint32_t position, uint32_t flags) { (void)menu; (void)position; (void)flags; return 1; }
-EXPORT int DrawMenuBar(void *hwnd) { (void)hwnd; return 1; }
