@@ -697,10 +697,10 @@ namespace DP5Engine
 			    ulong fileSystemFileStartSector = fileSystemFile.StartSector;
 			    bytesToWrite = fsFileFileSize;
 			    clustersToRead = 
-					(Module1.bytesPerSector > 0 ? bytesToWrite / Module1.bytesPerSector : bytesToWrite / 512);
+					(Module1.bytesPerSector > 0 ? (bytesToWrite + Module1.bytesPerSector - 1) / Module1.bytesPerSector : (bytesToWrite + 511) / 512);
 
-                // Point to the file's memory block
-                fileBytes = (byte*)Module1.malloc(bytesToWrite);
+                // Point to the file's memory block, whole sectors
+                fileBytes = (byte*)Module1.malloc(clustersToRead * (Module1.bytesPerSector > 0 ? Module1.bytesPerSector : 512));
 
                 // Assume that we can allocate more memory to handle this
                 // It's just that the whole thing can't fit in one slurp

@@ -81,7 +81,7 @@ public class NtfsScanTests : TempFolderTest
         Assert.Equal(JpegCluster * 8UL, jpeg.StartSector);
     }
 
-    // file1.txt (resident), photo.jpg (in clusters) and the JPEG carved from free clusters, written back.
+    // The JPEG carved from free clusters, file1.txt (resident) and photo.jpg (in clusters), written back.
     [Fact]
     public void RecoveredFilesEqualTheOriginals()
     {
@@ -90,8 +90,8 @@ public class NtfsScanTests : TempFolderTest
         FileSystemDirectory root = scanner.RunScan("D", 512, false);
         Dictionary<string, FileSystemFile> files = Files(root).ToDictionary(f => f.Name);
 
-        string destination = RecoverBehindTheCheck(scanner, "D", ("RecoverNtfsFile", files["file1.txt"], ""),
-            ("RecoverNtfsFile", files["photo.jpg"], ""), ("RecoverDeepScanFile", root.DirectoryContents.OfType<FileSystemDirectory>().SelectMany(Files).Single(), @"\Deep Scan"));
+        string destination = RecoverBehindTheCheck(scanner, "D", ("RecoverDeepScanFile", root.DirectoryContents.OfType<FileSystemDirectory>().SelectMany(Files).Single(), @"\Deep Scan"),
+            ("RecoverNtfsFile", files["file1.txt"], ""), ("RecoverNtfsFile", files["photo.jpg"], ""));
 
         byte[] jpeg = new byte[] { 0xFF, 0xD8, 0xFF, 0xE0 }.Concat(Enumerable.Repeat((byte)'A', JpegSize - 6)).Concat(new byte[] { 0xFF, 0xD9 }).ToArray();
         Assert.Equal(Encoding.ASCII.GetBytes(string.Concat(Enumerable.Range(1, 50).Select(i => i + "\n"))).Take(100), File.ReadAllBytes(Path.Combine(destination, "file1.txt")));
