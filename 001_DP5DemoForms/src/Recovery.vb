@@ -170,6 +170,8 @@ Public Class Recovery
         ' This is kept for recovery. Its DrivePath is used to refuse a destination on the scanned
         ' drive, and its DriveLetter is passed to BeginRecovery.
         _lastScannedPartition = chosenPartition
+        ' The results of the partition scanned before go, so a scan that fails shows none of them.
+        _rootDirectory = Nothing
 
         If chosenPartition.DriveLetter.Equals("C") Then
             msgboxRet = MsgBox(CDriveWarning, _
@@ -944,7 +946,7 @@ Public Class Recovery
                                         _FormatSize(logic.PartitionSize))
                                     nd = New TreeNode(nodeText, 2, 2)
                                     nd.Tag = logic
-                                    tvDrives.Nodes(0).Nodes(nodeIndex).Nodes.Add(nd)
+                                    tvDrives.Nodes(0).LastNode.Nodes.Add(nd)
                                 Next logicalDriveIndex
                             Else
                                 ' partition nodes - drive letter plus formatted size
@@ -955,13 +957,13 @@ Public Class Recovery
                                     _FormatSize(partition.PartitionSize))
                                 nd = New TreeNode(nodeText, 2, 2)
                                 nd.Tag = partition
-                                tvDrives.Nodes(0).Nodes(nodeIndex).Nodes.Add(nd)
+                                tvDrives.Nodes(0).LastNode.Nodes.Add(nd)
                             End If
                         Next partitionIndex
                     Else
                         ' nothing is loaded in the drive, so show 'no media'
                         nd = New TreeNode(NoMedia, 3, 3)
-                        tvDrives.Nodes(0).Nodes(nodeIndex).Nodes.Add(nd)
+                        tvDrives.Nodes(0).LastNode.Nodes.Add(nd)
                     End If
                 End If
             Next nodeIndex

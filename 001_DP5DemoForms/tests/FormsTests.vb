@@ -208,11 +208,9 @@ Public Class FormsTests
     End Sub
 
     ''' <summary>
-    ''' The wizard's first timer tick lists the disk images as drives with their volumes, or No media;
-    ''' selecting a drive or a volume shows its details, and a FAT or NTFS volume enables Start.
+    ''' A new folder holding the test disk and an empty drive, which DP5_DISKS then names.
     ''' </summary>
-    <Fact>
-    Public Sub RecoveryWizardShowsTheDrivesAndTheirVolumes()
+    Private Shared Function MakeDisks() As String
         Dim disks As String = Path.Combine(Path.GetTempPath(), "dp5forms-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(disks)
         Dim script As New Diagnostics.ProcessStartInfo("bash", "make-test-disk.sh " & Path.Combine(disks, "disk1.img"))
@@ -224,18 +222,35 @@ Public Class FormsTests
         End Using
         File.WriteAllBytes(Path.Combine(disks, "disk2.img"), New Byte() {})
         Environment.SetEnvironmentVariable("DP5_DISKS", disks)
+        Return disks
+    End Function
+
+    ''' <summary>
+    ''' Shows the wizard and waits for its first timer tick to list the drives.
+    ''' </summary>
+    Private Shared Sub ShowWizard(ByVal wizard As Recovery)
+        ShowForm(wizard)
+        Dim waited As Integer = 0
+        Do While wizard.tvDrives.Nodes.Count = 0 AndAlso waited < 200
+            Threading.Thread.Sleep(50)
+            Application.DoEvents()
+            waited += 1
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' The wizard's first timer tick lists the disk images as drives with their volumes, or No media;
+    ''' selecting a drive or a volume shows its details, and a FAT or NTFS volume enables Start.
+    ''' </summary>
+    <Fact>
+    Public Sub RecoveryWizardShowsTheDrivesAndTheirVolumes()
+        Dim disks As String = MakeDisks()
 
         Try
             RunOnUiThread(
                 Sub()
                     Using wizard As New Recovery
-                        ShowForm(wizard)
-                        Dim waited As Integer = 0
-                        Do While wizard.tvDrives.Nodes.Count = 0 AndAlso waited < 200
-                            Threading.Thread.Sleep(50)
-                            Application.DoEvents()
-                            waited += 1
-                        Loop
+                        ShowWizard(wizard)
                         Dim computer As TreeNode = wizard.tvDrives.Nodes(0)
                         Assert.Equal("My Computer (" & Environment.MachineName & ")", computer.Text)
                         Assert.Equal({"disk1 (64.00MB)", "disk2"}, computer.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
@@ -260,6 +275,52 @@ Public Class FormsTests
         Finally
             Directory.Delete(disks, True)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' A scan of D: shows its results; a scan of E: once the disk is gone reports that it cannot open the volume
+    ''' and then shows nothing found, not D:'s results under E:'s name.
+    ''' </summary>
+    <Fact>
+    Public Sub ScanThatCannotOpenItsVolumeShowsNoEarlierResults()
+        Dim disks As String = MakeDisks()
+        Dim boxes As New List(Of String)
+        Dim shown As New List(Of String)
+
+        Try
+            RunOnUiThread(
+                Sub()
+                    ' the menu loads the file types that the wizard hands to the scanner
+                    Using menu As New MainMenu, wizard As New Recovery
+                        ShowWizard(wizard)
+                        Dim answerer As New Timer With {.Interval = 50}
+                        ' answers each message box with OK
+                        AddHandler answerer.Tick,
+                            Sub()
+                                For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot wizard).ToList()
+                                    boxes.Add(box.Text)
+                                    box.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "OK").PerformClick()
+                                Next
+                            End Sub
+                        answerer.Start()
+                        Dim volumes As TreeNodeCollection = wizard.tvDrives.Nodes(0).Nodes(0).Nodes
+                        For Each volume As Integer In {1, 2}
+                            wizard.tvDrives.SelectedNode = volumes(volume)
+                            wizard.cmdStart.PerformClick()
+                            wizard.cmdShowItems.PerformClick()
+                            shown.Add(wizard.tvFoundFiles.Nodes(0).Text)
+                            File.Delete(Path.Combine(disks, "disk1.img"))
+                        Next
+                        answerer.Dispose()
+                    End Using
+                End Sub)
+        Finally
+            Directory.Delete(disks, True)
+            File.Delete(GlobalItems.LogFileName())
+        End Try
+
+        Assert.Equal({"D:\", "Nothing found"}, shown)
+        Assert.EndsWith(" - Errors reported", boxes.Last())
     End Sub
 
 End Class
