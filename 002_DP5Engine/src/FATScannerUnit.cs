@@ -285,6 +285,8 @@ namespace DP5Engine
         lastCluster             = 0;
         lResult                 = false;
         fileClusterSizeWithGaps = 0;
+        fatfilelist             = null;
+        pBuf                    = null;
 
         try
             {
@@ -567,6 +569,8 @@ namespace DP5Engine
                                                      " allocate memory for" +
                                                      " reading data from file" +
                                                      " being recovered"));
+                    Module1.free(fatfilelist);
+                    Module1.fileClose();
                     return false;
                     }
 
@@ -659,6 +663,7 @@ namespace DP5Engine
             OnErrorMessage(new MessageEventArgs(String.Format(CultureInfo.InvariantCulture,
                                               "Stack trace for exception : {0}",
                                               err.StackTrace)));
+            Module1.free(fatfilelist);
             lResult = false;
             }
         catch (LowLevelSectorReadException err)
@@ -681,6 +686,9 @@ namespace DP5Engine
             OnErrorMessage(new MessageEventArgs(String.Format(CultureInfo.InvariantCulture,
                                               "Stack trace for exception : {0}",
                                               err.StackTrace)));
+            Module1.free(pBuf);
+            Module1.free(fatfilelist);
+            Module1.fileClose();
             lResult = false;
             }
 
@@ -767,6 +775,7 @@ namespace DP5Engine
                                                          " allocate memory for" +
                                                          " reading data from file" +
                                                          " being recovered"));
+                        Module1.fileClose();
                         return false;
                         }
                     }
@@ -828,6 +837,8 @@ namespace DP5Engine
                                                      " read the data for the file" +
                                                      " from the device being" +
                                                      " recovered"));
+                    Module1.free(pBuf);
+                    Module1.fileClose();
                     return false;
                     }
 
@@ -913,6 +924,8 @@ namespace DP5Engine
             OnErrorMessage(new MessageEventArgs(String.Format(CultureInfo.InvariantCulture,
                                               "Stack trace for exception : {0}",
                                               err.StackTrace)));
+            Module1.free(pBuf);
+            Module1.fileClose();
             lResult = false;
             }
 

@@ -660,7 +660,7 @@ namespace DP5Engine
             uint bytesToWrite, clustersToRead;
 
             // Get a pointer to file data
-			byte *fileBytes; // Pointer to this files memory
+			byte *fileBytes = null; // Pointer to this files memory
 
 			uint bytesWritten;
 
@@ -717,6 +717,7 @@ namespace DP5Engine
                         if (fileBytes == null)
                         {
                             OnErrorMessage(new MessageEventArgs("RecoverDeepScanFile: Failed to allocate memory for reading data from file being recovered"));
+                            Module1.fileClose();
                             return false;
                         }
 
@@ -751,6 +752,8 @@ namespace DP5Engine
                     if (retriesLeft == 0)
                     {
                         OnErrorMessage(new MessageEventArgs("RecoverDeepScanFile: Failed to read the data for the file from the device being recovered"));
+                        Module1.free(fileBytes);
+                        Module1.fileClose();
                         return false;
                     }
 
@@ -819,6 +822,8 @@ namespace DP5Engine
 
 			if (errFlag)
 			{
+				Module1.free(fileBytes);
+				Module1.fileClose();
 			    errStr = String.Format(CultureInfo.InvariantCulture, "Error in RecoverDeepScanFile : {0} err: {1}",fileSystemFile.Name, errStr);
 				OnErrorMessage(new MessageEventArgs(errStr));
 				errStr =String.Format(CultureInfo.InvariantCulture, "Stack trace for exception : {0}",exceptionStackTrace);

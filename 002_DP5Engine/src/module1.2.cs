@@ -1948,7 +1948,7 @@ internal partial class Module1
             if (Module1.openFile != null)
             {
                 result = Module1.fwrite((void*)(buffer + offset), 1U, byteCount, Module1.openFile);
-                Module1.setLastErrorMessage(null);
+                Module1.setLastErrorMessage(result == byteCount ? null : Module1.errnoMessage(Marshal.GetLastWin32Error()));
             }
             else
             {
@@ -2540,7 +2540,7 @@ internal partial class Module1
         uint startIdx = *runningIdx;
         ushort consumed = 0;
         uint index = 0U;
-        while (*runningIdx - startIdx < totalDataSize)
+        while (*runningIdx - startIdx < totalDataSize && *(ushort*)(dataBuff + *runningIdx + 8) != 0)
         {
             *entryCount += 1U;
             entries = (IndexEntryType*)Module1.realloc(entries, *entryCount * 32U);

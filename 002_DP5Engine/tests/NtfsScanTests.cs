@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Text;
 using System.Threading.Tasks;
 using DP5Engine;
@@ -100,9 +101,12 @@ public class NtfsScanTests : TempFolderTest
         Assert.Empty(errors);
     }
 
-    // The root's $INDEX_ROOT made to give its index buffers a size of 0, as on a corrupt volume: the scan ends.
-    [Fact]
-    public void ZeroIndexBufferSizeEndsTheScan()
+    // The root's $INDEX_ROOT made to give its index buffers, or its first entry, a size of 0, as on a corrupt volume: the
+    // scan ends, and with the entry's size 0 the 29 files in the index buffers are still found.
+    [Theory]
+    [InlineData(false, 0, 29)]
+    [InlineData(true, 29, 29)]
+    public void ZeroSizeInTheIndexRootEndsTheScan(bool firstEntry, int fewestFiles, int mostFiles)
     {
         string disks = MakeNtfsDisk("echo x > f; for i in $(seq 1 30); do ntfscp -q $p f file$i.txt; done; rm f");
         using (FileStream volume = new FileStream(Path.Combine(disks, "disk1.img"), FileMode.Open))
@@ -116,8 +120,9 @@ public class NtfsScanTests : TempFolderTest
             int attr = BitConverter.ToUInt16(record, 20);
             while (BitConverter.ToUInt32(record, attr) != 0x90)
                 attr += BitConverter.ToInt32(record, attr + 4);
-            volume.Position = rootRecord + attr + BitConverter.ToUInt16(record, attr + 20) + 8;
-            volume.Write(new byte[4], 0, 4);
+            int root = attr + BitConverter.ToUInt16(record, attr + 20);
+            volume.Position = rootRecord + (firstEntry ? root + 16 + BitConverter.ToInt32(record, root + 16) + 8 : root + 8);
+            volume.Write(new byte[4], 0, firstEntry ? 2 : 4);
         }
         List<string> errors = new List<string>();
         NtfsScanner scanner = NewScanner(disks, errors);
@@ -125,7 +130,36 @@ public class NtfsScanTests : TempFolderTest
         Task<FileSystemDirectory> scan = Task.Run(() => scanner.RunScan("D", 512, false));
 
         Assert.True(scan.Wait(60000), "the scan did not end");
-        Assert.InRange(Files(scan.Result).Count(), 0, 29);
+        Assert.InRange(Files(scan.Result).Count(), fewestFiles, mostFiles);
+    }
+
+    // Sectors past the volume's end, then a full disk (/dev/full) to write to: the writer fails, says why and closes its file.
+    [Fact]
+    public unsafe void CarvedFileThatCannotBeReadOrWrittenFailsAndClosesItsFile()
+    {
+        List<string> errors = new List<string>();
+        NtfsScanner scanner = NewScanner(MakeDisks(), errors);
+        scanner.RunScan("D", 512, false);
+        MethodInfo writer = typeof(NtfsScanner).GetMethod("RecoverDeepScanFile", BindingFlags.NonPublic | BindingFlags.Instance);
+        scanner.BeginRecovery("D");
+        try
+        {
+            scanner.SetDestinationFolder(NewTempFolder("dp5recover-"));
+            Assert.False((bool)writer.Invoke(scanner, new object[] { new FileSystemFile { Name = "past.jpg", DeepScanned = true, StartSector = 20000, Size = 1000 }, "", 1 }));
+            Assert.True(Module1.openFile == null);
+
+            scanner.SetDestinationFolder("/dev");
+            Task<object> write = Task.Run(() => writer.Invoke(scanner, new object[] { new FileSystemFile { Name = "full", DeepScanned = true, StartSector = 0, Size = 6000 }, "", 2 }));
+            Assert.True(write.Wait(60000), "the write did not end");
+            Assert.False((bool)write.Result);
+            Assert.True(Module1.openFile == null);
+        }
+        finally
+        {
+            scanner.EndRecovery();
+        }
+        Assert.Equal(new[] { "RecoverDeepScanFile: Failed to read the data for the file from the device being recovered",
+            "Error in RecoverDeepScanFile : full err: No space left on device" }, errors.Take(2));
     }
 
     [Fact]
