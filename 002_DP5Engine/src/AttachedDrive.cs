@@ -548,6 +548,7 @@ namespace DP5Engine
                 partitionList = new ArrayList((int) partitionCount);
             }
             partitionList.Add(drivePartition);
+            if (partitionList.Count > partitionCount) { partitionCount = (uint) partitionList.Count; }
         }
     }
 
@@ -622,8 +623,8 @@ namespace DP5Engine
             if (capabilityDescriptions == null) {
                 capabilityDescriptions = new string[13];
             }
-            if ( capabilityCount < 13 ) {
-                capabilityDescriptions[capabilityCount] = (string)capabilityDescription.Clone();
+            if ( capabilityCount > 0 ) {
+                capabilityDescriptions[capabilityCount - 1] = (string)capabilityDescription.Clone();
             }
         }
     }

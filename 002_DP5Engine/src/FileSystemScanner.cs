@@ -55,7 +55,7 @@ namespace DP5Engine
                 dirInfo = Directory.GetParent(filePath);
                 if (dirInfo != null)
                 {
-                    parentDirectory = dirInfo.Name;
+                    parentDirectory = dirInfo.FullName;
                 }
             }
             catch (IOException ex)

@@ -1162,7 +1162,6 @@ namespace DP5Engine
 
 					// Split up the path by the path separator character
 					pathParts = new Collection<string>();
-					pathParts.Add(returnPath);
 					while (!string.IsNullOrEmpty(dirPart))
 					{
 						returnPath = Path.GetFileName(dirPart);
@@ -1238,7 +1237,7 @@ namespace DP5Engine
 
 					}
 
-					returnDir = targetDir;
+					returnDir = targetDir ?? RootDirectory;
 				}
 			}
 			return returnDir;

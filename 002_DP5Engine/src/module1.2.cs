@@ -1441,7 +1441,7 @@ internal partial class Module1
         if (cylinder != null)
         {
             ushort cylinderValue = (ushort)rawCylinder;
-            *cylinder = (ushort)(cylinderValue << 2 | ((int)rawSector & 192) >> 6);
+            *cylinder = (ushort)(cylinderValue | ((int)rawSector & 192) << 2);
         }
     }
 
@@ -2197,7 +2197,7 @@ internal partial class Module1
             {
                 clusterOffset = (uint)dataSector / 2U;
             }
-            result = clusterOffset + 2U;
+            result = clusterOffset;
         }
         else
         {
@@ -2216,6 +2216,9 @@ internal partial class Module1
                 break;
             case 1:
                 text = "The maximum number of open compressed files has been exceeded or local memory cannot be allocated.";
+                break;
+            case 2:
+                text = "There is insufficient space for the output file.";
                 break;
             case 3:
                 text = "The source file format is not valid.";

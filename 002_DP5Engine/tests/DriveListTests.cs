@@ -18,4 +18,16 @@ public class DriveListTests : TempFolderTest
         LowLevelDeviceOpenException error = Assert.Throws<LowLevelDeviceOpenException>(() => FatScanner.Scanner.BeginRecovery("Q"));
         Assert.Contains(@"\\.\Q:", error.Message);
     }
+
+    [Fact]
+    public void CapabilityDescriptionBelongsToTheCapabilityItFollows()
+    {
+        AttachedDrive drive = new AttachedDrive();
+        drive.AddCapability(1);
+        drive.AddCapabilityDescription("Hot swappable");
+        drive.AddCapability(3);
+
+        Assert.Equal("Hot swappable", drive.CapabilityDescription(0));
+        Assert.Equal(AttachedDrive.TranslateCapability(3), drive.CapabilityDescription(1));
+    }
 }
