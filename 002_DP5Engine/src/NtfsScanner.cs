@@ -196,8 +196,7 @@ namespace DP5Engine
 					Module1.fileOpen(recoverFileName, false);
 					if (!ReadAttributeData(data, file.RealSize, delegate(IntPtr chunk, uint byteCount)
 						{
-							if (Module1.fileWrite((byte*)chunk, 0, byteCount) != byteCount)
-								throw new LowLevelFileWriteException(Module1.errnoMessage(Marshal.GetLastWin32Error()));
+							Module1.fileWrite((byte*)chunk, 0, byteCount);
 							OnRecoveryProgress(new ProgressEventArgs((uint)fileNumber));
 						}))
 						errStr = Module1.getLastErrorMessage();
