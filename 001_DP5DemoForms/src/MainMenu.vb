@@ -21,11 +21,11 @@ Public Class MainMenu
 
         ' load supported file types, from beside this program (Application.ExecutablePath names the
         ' host process instead when the forms run inside another, as under a test host)
-        Dim SupInXMLPath As String = Path.Combine(My.Application.Info.DirectoryPath, "settings.ir4")
+        Dim FileTypesPath As String = Path.Combine(My.Application.Info.DirectoryPath, "settings.ir4")
         ' File types are loaded in the constructor, before Load runs, so they are in place before
         ' any option can be chosen.
         GlobalItems.FileTypes = New SupportedFileTypeSet(True)
-        GlobalItems.FileTypes.LoadFromFile(SupInXMLPath)
+        GlobalItems.FileTypes.LoadFromFile(FileTypesPath)
 
         ' initialise 
         Me._closeConfirmed = False
@@ -75,7 +75,7 @@ Public Class MainMenu
             AboutDialog.ShowDialog()
             Me.Show()
         ElseIf (Me.optUpdates.Checked) Then
-            Forms.MainMenu._CheckForUpdates()
+            _CheckForUpdates()
         End If
 
         ' Both forms are created on every click, so both are disposed whichever option ran.
@@ -127,7 +127,7 @@ Public Class MainMenu
 
         ' Prompt and title are both filled with the assembly title, formatted with invariant
         ' culture.
-        Return MsgBox(String.Format(InvariantCulture, Forms.MainMenu.ExitConfirmPrompt, My.Application.Info.Title), MsgBoxStyle.Question Or MsgBoxStyle.YesNo, String.Format(InvariantCulture, Forms.MainMenu.ExitConfirmTitle, My.Application.Info.Title))
+        Return MsgBox(String.Format(InvariantCulture, ExitConfirmPrompt, My.Application.Info.Title), MsgBoxStyle.Question Or MsgBoxStyle.YesNo, String.Format(InvariantCulture, ExitConfirmTitle, My.Application.Info.Title))
 
     End Function
 

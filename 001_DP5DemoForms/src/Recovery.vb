@@ -1329,7 +1329,6 @@ Public Class Recovery
     ''' show as "True" or "False".
     ''' </summary>
     Private Sub _ShowDriveDetails(ByVal drive As AttachedDrive)
-        Dim fmt As String = "{0,29}" & vbTab & "{1}"
         Dim capStg As String
         Dim index As Integer
         Dim powerIndex As Integer
@@ -1339,7 +1338,7 @@ Public Class Recovery
 
         _AddItemToDriveDetailsView("Model name", drive.ModelName)
         _AddItemToDriveDetailsView("Volume name", drive.VolumeName)
-        _AddItemToDriveDetailsView("Disk type", CStr(drive.DiskType))
+        _AddItemToDriveDetailsView("Disk type", drive.DiskType)
         _AddItemToDriveDetailsView("Drive size", _FormatSize(drive.DriveSize))
         _AddItemToDriveDetailsView("Disk signature", String.Format(CultureInfo.InvariantCulture, "{0:X}", drive.DiskSignature))
         _AddItemToDriveDetailsView("Removable disk", drive.RemovableDisk())
@@ -1387,20 +1386,20 @@ Public Class Recovery
 
         For powerIndex = 0 To drive.PowerManagementCount() - 1
             If powerIndex = 0 Then
-                _AddItemToDriveDetailsView("Power management capability", CUInt(drive.PowerManagementCapability(powerIndex)))
+                _AddItemToDriveDetailsView("Power management capability", drive.PowerManagementCapability(powerIndex))
             Else
-                _AddItemToDriveDetailsView("", CUInt(drive.PowerManagementCapability(powerIndex)))
+                _AddItemToDriveDetailsView("", drive.PowerManagementCapability(powerIndex))
             End If
         Next powerIndex
 
         _AddItemToDriveDetailsView("Power management supported?", drive.PowerManagementSupported())
         _AddItemToDriveDetailsView("SCSI bus", drive.ScsiBus())
-        _AddItemToDriveDetailsView("SCSI logical unit", CUInt(drive.ScsiLogicalUnit()))
-        _AddItemToDriveDetailsView("SCSI port", CUInt(drive.ScsiPort()))
-        _AddItemToDriveDetailsView("SCSI target ID", CUInt(drive.ScsiTargetId()))
+        _AddItemToDriveDetailsView("SCSI logical unit", drive.ScsiLogicalUnit())
+        _AddItemToDriveDetailsView("SCSI port", drive.ScsiPort())
+        _AddItemToDriveDetailsView("SCSI target ID", drive.ScsiTargetId())
         _AddItemToDriveDetailsView("Sectors per track", drive.SectorsPerTrack())
         _AddItemToDriveDetailsView("Status", drive.Status())
-        _AddItemToDriveDetailsView("Status info", CUInt(drive.StatusInformation))
+        _AddItemToDriveDetailsView("Status info", drive.StatusInformation)
         _AddItemToDriveDetailsView("System creation class name", drive.SystemCreationClassName())
         _AddItemToDriveDetailsView("System name", drive.SystemName())
         _AddItemToDriveDetailsView("Total cylinders", drive.TotalCylinders())
@@ -1423,7 +1422,6 @@ Public Class Recovery
     End Sub
 
     Private Sub _ShowPartitionDetails(ByVal partition As DrivePartition)
-        Dim fmt As String = "{0,22}" & vbTab & "{1}"
         Dim clusterSize As ULong
         Dim col As ColumnHeader
 
@@ -1578,7 +1576,7 @@ Public Class Recovery
         ShowMessage(e.MessageText())
     End Sub
 
-    Private Sub _fileSystemScanner_Progress( _
+    Private Sub _fileSystemScanner_RecoveryProgress( _
         ByVal sender As Object, ByVal e As ProgressEventArgs) _
         Handles _fileSystemScanner.RecoveryProgress
         ' Setting Value above Maximum throws, so file numbers past the current maximum leave the
