@@ -1431,9 +1431,9 @@ Public Class Recovery
         _AddItemToDriveDetailsView("Partition size", _FormatSize(partition.PartitionSize))
         _AddItemToDriveDetailsView("Start sector", partition.StartSector())
         _AddItemToDriveDetailsView("End sector", partition.EndSector())
-        ' The product of ClusterSize and SectorSize is shown as bytes. For example, 8 and 512 give
+        ' The product of SectorsPerCluster and SectorSize is shown as bytes. For example, 8 and 512 give
         ' 4096, shown as "4.00KB".
-        clusterSize = partition.ClusterSize() * partition.SectorSize()
+        clusterSize = partition.SectorsPerCluster() * partition.SectorSize()
         _AddItemToDriveDetailsView("Cluster size (bytes)", _FormatSize(clusterSize))
         _AddItemToDriveDetailsView("Sector size (bytes)", partition.SectorSize())
         _AddItemToDriveDetailsView("Partition format", _PartitionFormat(partition))
@@ -1475,7 +1475,7 @@ Public Class Recovery
             ret = "Not applicable"
         ElseIf partition.DynamicDisk() Then
             ret = "Dynamic"
-        ElseIf partition.GDisk() Then
+        ElseIf partition.GptDisk() Then
             ret = "Basic, GPT"
         End If
         Return ret

@@ -100,8 +100,8 @@ namespace DP5Engine
         }
     }
 
-    private static unsafe uint ClusterSizeOf(void* handle, AttachedDrive drive, FPartRecType* record, ulong startSector) {
-        return (Module1.isFATPartition(record) || Module1.isNTFSPartition(record)) ? Module1.findPartitionClusterSize(handle, drive.BytesPerSector, startSector) : 0U;
+    private static unsafe uint SectorsPerClusterOf(void* handle, AttachedDrive drive, FPartRecType* record, ulong startSector) {
+        return (Module1.isFATPartition(record) || Module1.isNTFSPartition(record)) ? Module1.findPartitionSectorsPerCluster(handle, drive.BytesPerSector, startSector) : 0U;
     }
 
     // The used primary partitions of the drive's MBR, in table order, or null for a drive with no media.
@@ -122,7 +122,7 @@ namespace DP5Engine
                 else if (Module1.isGPTPartition(&record)) { drive.DiskType = DiskStyle.BasicDiskGP; }
                 ulong start = record.RelativeSector;
                 DrivePartition partition = new DrivePartition(null, (ulong)record.TotalSectors * drive.BytesPerSector, start, start, start + record.TotalSectors - 1UL,
-                    ClusterSizeOf(handle, drive, &record, start), drive.BytesPerSector, Module1.isFATPartition(&record), Module1.isFAT32Partition(&record), Module1.isNTFSPartition(&record),
+                    SectorsPerClusterOf(handle, drive, &record, start), drive.BytesPerSector, Module1.isFATPartition(&record), Module1.isFAT32Partition(&record), Module1.isNTFSPartition(&record),
                     Module1.isDynamicPartition(&record), Module1.isGPTPartition(&record), Module1.isExtendedPartition(&record), drive);
                 partition.PartitionNo = partitions.Count;
                 partitions.Add(partition);
@@ -148,7 +148,7 @@ namespace DP5Engine
                 if (Module1.isPartitionEntryUsed(&record)) {
                     ulong start = ebrSector + record.RelativeSector;
                     logicalDrives.Add(new LogicalDrive(null, (ulong)record.TotalSectors * drive.BytesPerSector, start, start, start + record.TotalSectors - 1UL,
-                        ClusterSizeOf(handle, drive, &record, start), drive.BytesPerSector, Module1.isFATPartition(&record), Module1.isFAT32Partition(&record), Module1.isNTFSPartition(&record),
+                        SectorsPerClusterOf(handle, drive, &record, start), drive.BytesPerSector, Module1.isFATPartition(&record), Module1.isFAT32Partition(&record), Module1.isNTFSPartition(&record),
                         drive, extended, logicalDrives.Count));
                 }
                 ReadPartitionRecord(ebr, 462, &record);

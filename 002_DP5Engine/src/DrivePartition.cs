@@ -34,9 +34,8 @@ namespace DP5Engine
     ulong _endSector;
     /// <summary>
     /// Sectors per cluster.
-    /// On NTFS, Clusters per sector.
     /// </summary>
-    uint _clusterSize;
+    uint _sectorsPerCluster;
     /// <summary>
     /// Bytes per sector.
     /// </summary>
@@ -85,7 +84,7 @@ namespace DP5Engine
     protected static ulong DefaultStartSector;
     protected static ulong DefaultBootSector;
     protected static ulong DefaultEndSector;
-    protected static uint DefaultClusterSize;
+    protected static uint DefaultSectorsPerCluster;
     protected static uint DefaultSectorSize;
     protected static bool DefaultFormattedFAT;
     protected static bool DefaultFormattedFAT32;
@@ -97,7 +96,7 @@ namespace DP5Engine
       DefaultFormattedFAT32 = false;
       DefaultFormattedFAT = false;
       DefaultSectorSize = 512;
-      DefaultClusterSize = 1;
+      DefaultSectorsPerCluster = 1;
       DefaultEndSector = 0;
       DefaultBootSector = 0;
       DefaultStartSector = 0;
@@ -110,22 +109,22 @@ namespace DP5Engine
 
 
     protected void InitialiseInstance(string driveLetter, ulong partitionSize, ulong startSector,
-      ulong bootSector, ulong endSector, uint clusterSize, uint sectorSize, [MarshalAs(UnmanagedType.U1)] bool isFatFormat,
+      ulong bootSector, ulong endSector, uint sectorsPerCluster, uint sectorSize, [MarshalAs(UnmanagedType.U1)] bool isFatFormat,
       [MarshalAs(UnmanagedType.U1)] bool isFat32Format, [MarshalAs(UnmanagedType.U1)] bool isNtfsFormat, [MarshalAs(UnmanagedType.U1)] bool isDynamicDisk,
-      [MarshalAs(UnmanagedType.U1)] bool isGStyle, [MarshalAs(UnmanagedType.U1)] bool isExtended, AttachedDrive parentDrive)
+      [MarshalAs(UnmanagedType.U1)] bool isGptDisk, [MarshalAs(UnmanagedType.U1)] bool isExtended, AttachedDrive parentDrive)
     {
       DriveLetter = driveLetter;
       PartitionSize = partitionSize;
       StartSector = startSector;
       BootSector = bootSector;
       EndSector = endSector;
-      ClusterSize = clusterSize;
+      SectorsPerCluster = sectorsPerCluster;
       SectorSize = sectorSize;
       FormattedAsFat = isFatFormat;
       FormattedAsFat32 = isFat32Format;
       FormattedAsNtfs = isNtfsFormat;
       DynamicDisk = isDynamicDisk;
-      GDisk = isGStyle;
+      GptDisk = isGptDisk;
       ExtendedPartition = isExtended;
       ParentDrive = parentDrive;
       PartitionNo = 0;
@@ -134,8 +133,8 @@ namespace DP5Engine
 
     public DrivePartition()
     {
-      InitialiseInstance(DefaultDrive, 0, 0, 0, 0,
-            1, 512, false, false, false,
+      InitialiseInstance(DefaultDrive, DefaultSize, DefaultStartSector, DefaultBootSector, DefaultEndSector,
+            DefaultSectorsPerCluster, DefaultSectorSize, DefaultFormattedFAT, DefaultFormattedFAT32, DefaultFormattedNTFS,
             false, false, false, null);
     }
 
@@ -145,18 +144,18 @@ namespace DP5Engine
     public DrivePartition(string driveLetter,
       ulong partitionSize,
       ulong startSector, ulong bootSector, ulong endSector,
-      uint clusterSize, uint sectorSize,
+      uint sectorsPerCluster, uint sectorSize,
       [MarshalAs(UnmanagedType.U1)] bool isFatFormat,
       [MarshalAs(UnmanagedType.U1)] bool isFat32Format,
       [MarshalAs(UnmanagedType.U1)] bool isNtfsFormat,
       [MarshalAs(UnmanagedType.U1)] bool isDynamicDisk,
-      [MarshalAs(UnmanagedType.U1)] bool isGStyle,
+      [MarshalAs(UnmanagedType.U1)] bool isGptDisk,
       [MarshalAs(UnmanagedType.U1)] bool isExtended,
       AttachedDrive parentDrive)
     {
       InitialiseInstance(driveLetter, partitionSize, startSector, bootSector, endSector,
-            clusterSize, sectorSize, isFatFormat, isFat32Format, isNtfsFormat,
-            isDynamicDisk, isGStyle, isExtended, parentDrive);
+            sectorsPerCluster, sectorSize, isFatFormat, isFat32Format, isNtfsFormat,
+            isDynamicDisk, isGptDisk, isExtended, parentDrive);
     }
 
     #endregion
@@ -216,13 +215,12 @@ namespace DP5Engine
     }
 
     /// <summary>
-    /// For FAT32: Get or set the number of sectors in a cluster.
-    /// For NTFS:  Get or set the number of clusters in a sector.
+    /// Get or set the number of sectors in a cluster.
     /// </summary>
-    public uint ClusterSize
+    public uint SectorsPerCluster
     {
-      get { return _clusterSize; }
-      set { _clusterSize = value; }
+      get { return _sectorsPerCluster; }
+      set { _sectorsPerCluster = value; }
     }
 
     /// <summary>
@@ -281,7 +279,7 @@ namespace DP5Engine
     /// <summary>
     /// Get or set the GPT style of partition.
     /// </summary>
-    public bool GDisk
+    public bool GptDisk
     {
       [return: MarshalAs(UnmanagedType.U1)]
       get { return _gpt; }

@@ -1,23 +1,23 @@
 namespace DP5Engine
 {
 	/// <summary>
-	/// ﻿Helper class used to map drives to their respective partitions.
+	/// Helper class used to map drives to their respective partitions.
     /// </summary>
     internal class PartitionDriveMap
     {
         private string antecedent;
         private string dependent;
 
-        private ulong lngStartAddress;
-        private ulong lngEndAddress;
+        private ulong startAddress;
+        private ulong endAddress;
 
-        public PartitionDriveMap(string ant, string dep, ulong sa, ulong ea)
+        public PartitionDriveMap(string antecedent, string dependent, ulong startAddress, ulong endAddress)
         {
-            antecedent = ant;
-            dependent = dep;
+            this.antecedent = antecedent;
+            this.dependent = dependent;
 
-            lngStartAddress = sa;
-            lngEndAddress = ea;
+            this.startAddress = startAddress;
+            this.endAddress = endAddress;
         }
 
         public string Antecedent
@@ -48,11 +48,11 @@ namespace DP5Engine
         {
             get
             {
-                return lngStartAddress;
+                return startAddress;
             }
             set
             {
-                lngStartAddress = value;
+                startAddress = value;
             }
         }
 
@@ -60,11 +60,11 @@ namespace DP5Engine
         {
             get
             {
-                return lngEndAddress;
+                return endAddress;
             }
             set
             {
-                lngEndAddress = value;
+                endAddress = value;
             }
         }
     }

@@ -1362,7 +1362,7 @@ internal partial class Module1
         return result;
     }
 
-    internal static unsafe uint findPartitionClusterSize(void* driveHandle, uint bytesPerSector, ulong sector)
+    internal static unsafe uint findPartitionSectorsPerCluster(void* driveHandle, uint bytesPerSector, ulong sector)
     {
         uint result = 0U;
         DP5Engine.FatBootSector fatBootSector = null;
