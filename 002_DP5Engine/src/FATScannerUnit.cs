@@ -158,7 +158,7 @@ namespace DP5Engine
     [return: MarshalAs(UnmanagedType.U1)]
     private unsafe Boolean ReadClusterChains()
         {
-        UInt32 blackLong;
+        UInt32 fatEntry;
         UInt32 j, k;
 
         Module1.fFATSec = 0;
@@ -173,10 +173,10 @@ namespace DP5Engine
         // for each cluster...
         for (j = 2; j < Module1.numClusters; j++)
             {
-            blackLong = Module1.ReadFatEntry(j, 0);
+            fatEntry = Module1.ReadFatEntry(j, 0);
             if (errorNumber != 0)
                 {
-                blackLong = 0;
+                fatEntry = 0;
                 }
 
             if (j >= clusterChains.FATlist1Count)
@@ -187,7 +187,7 @@ namespace DP5Engine
                 clusterChains.FATlist1Count = j + 1;
                 }
 
-            *(clusterChains.FATlist1 + j) = blackLong;
+            *(clusterChains.FATlist1 + j) = fatEntry;
             OnTurboScanProgress(null);
             }                                              // For j := 2 to NumClusters
 
@@ -200,10 +200,10 @@ namespace DP5Engine
         // for each cluster...
         for (j = 2; j < Module1.numClusters; j++)
             {
-            blackLong = Module1.ReadFatEntry(j, 1);
+            fatEntry = Module1.ReadFatEntry(j, 1);
             if (errorNumber != 0)
                 {
-                blackLong = 0;
+                fatEntry = 0;
                 }
 
             if (j >= clusterChains.FATlist2Count)
@@ -214,7 +214,7 @@ namespace DP5Engine
                 clusterChains.FATlist2Count = j + 1;
                 }
 
-            *(clusterChains.FATlist2 + j) = blackLong;
+            *(clusterChains.FATlist2 + j) = fatEntry;
             OnTurboScanProgress(null);
             }                                              // For j := 2 to NumClusters
 
@@ -335,7 +335,7 @@ namespace DP5Engine
             *(fatfilelist + lr) = fatClus;
             lr++;           // lr points past the last element of the fatfilelist array
 
-            Boolean chainIsCorrupt = (fileSystemFile.Condition == 1);
+            Boolean chainIsCorrupt = (fileSystemFile.Condition == RecordConditionGood);
 
             if (fileSystemFile.Size != 0)
                 {
@@ -349,7 +349,7 @@ namespace DP5Engine
                     lastCluster = fatClus;
                     fatClus     = *(clusterChains.FATlist1 + lastCluster);
 
-                    if (Module1.clusterValueType(Module1.FATType, fatClus) == 8)
+                    if (Module1.isEndOfClusterChain(fatClus))
                         {
                         timeOut = true;
                         }
@@ -481,7 +481,7 @@ namespace DP5Engine
 
                 if (fileSystemFile.Size == 0)
                     {
-                    fileSystemFile.Size = (UInt32) Module1.fatBytesPerSector * (UInt32) Module1.fatSectorsPerCluster * lr;
+                    fileSystemFile.Size = Module1.fatBytesPerSector * Module1.fatSectorsPerCluster * lr;
                     }
                 }                              //  (fileSystemFile.Size != 0)
 
@@ -588,7 +588,7 @@ namespace DP5Engine
 
                     if (!tmpBool)
                         {
-                        countAttempts = (Int16) (countAttempts + 1);
+                        countAttempts++;
 
                         if (countAttempts == 3)
                             {
@@ -723,7 +723,7 @@ namespace DP5Engine
             UInt32 fileSize    = fileSystemFile.Size;
             startSector        = fileSystemFile.StartSector;
             fileClusterSize    = fileSize;
-            UInt32 sectorSize  = (Module1.fatBytesPerSector > 0) ? (UInt32) Module1.fatBytesPerSector : 512u;
+            UInt32 sectorSize  = (Module1.fatBytesPerSector > 0) ? Module1.fatBytesPerSector : 512u;
 
             if (Module1.fatBytesPerSector > 0)
                 {
@@ -828,7 +828,7 @@ namespace DP5Engine
                                   deepSectorsPerChunk,
                                   pBuf);
 
-                    j = (Int16)(j + 1);
+                    j++;
                     }
 
                 if (!tmpBool)
