@@ -24,25 +24,19 @@ namespace DP5Engine
             }
             else
             {
-                byte tmp = (byte)Module1.abs(clusters);
-                uint clusterSize = 1u << tmp;
-                uint num;
+                uint clusterSize = 1u << Module1.abs(clusters);
 
                 if (this.bytesPerSector != 0)
                 {
-                    num = clusterSize / this.bytesPerSector;
+                    result = clusterSize / this.bytesPerSector;
                 }
                 else
                 {
-                    num = clusterSize / 512u;
+                    result = clusterSize / 512u;
                 }
-
-                result = num;
             }
 
-            uint interpretClusterCount = result;
-
-            return interpretClusterCount;
+            return result;
         }
 
         public NtfsBootSector()
@@ -52,18 +46,14 @@ namespace DP5Engine
 
         public byte[] JumpBoot()
         {
-            byte[] jumpBoot = this.jumpBoot;
-
-            return jumpBoot;
+            return this.jumpBoot;
         }
 
         public ushort BytesPerSector
         {
             get
             {
-                ushort bytesPerSector = this.bytesPerSector;
-
-                return bytesPerSector;
+                return this.bytesPerSector;
             }
         }
 
@@ -71,9 +61,7 @@ namespace DP5Engine
         {
             get
             {
-                byte sectorsPerCluster = this.sectorsPerCluster;
-
-                return sectorsPerCluster;
+                return this.sectorsPerCluster;
             }
         }
 
@@ -81,9 +69,7 @@ namespace DP5Engine
         {
             get
             {
-                byte media = this.media;
-
-                return media;
+                return this.media;
             }
         }
 
@@ -91,39 +77,31 @@ namespace DP5Engine
         {
             get
             {
-                ulong totalSectors = this.totalSectors;
-
-                return totalSectors;
+                return this.totalSectors;
             }
         }
 
-        public ulong MTLogicalCluster
+        public ulong MftLogicalCluster
         {
             get
             {
-                ulong mftLogicalCluster = this.mftLogicalCluster;
-
-                return mftLogicalCluster;
+                return this.mftLogicalCluster;
             }
         }
 
-        public ulong MTMirrorLogicalCluster
+        public ulong MftMirrorLogicalCluster
         {
             get
             {
-                ulong mftMirrLogicalCluster = this.mftMirrLogicalCluster;
-
-                return mftMirrLogicalCluster;
+                return this.mftMirrLogicalCluster;
             }
         }
 
-        public uint SectorsPerMTRecord
+        public uint SectorsPerMftRecord
         {
             get
             {
-                uint sectorsPerMTRecord = this.interpretClusterCount(this.clustersPerMFTRecord);
-
-                return sectorsPerMTRecord;
+                return this.interpretClusterCount(this.clustersPerMFTRecord);
             }
         }
 
@@ -131,9 +109,7 @@ namespace DP5Engine
         {
             get
             {
-                uint sectorsPerIndexBuffer = this.interpretClusterCount(this.clustersPerIndexBuffer);
-
-                return sectorsPerIndexBuffer;
+                return this.interpretClusterCount(this.clustersPerIndexBuffer);
             }
         }
 
@@ -141,9 +117,7 @@ namespace DP5Engine
         {
             get
             {
-                ulong volumeSerialNo = this.volumeSerialNo;
-
-                return volumeSerialNo;
+                return this.volumeSerialNo;
             }
         }
     }

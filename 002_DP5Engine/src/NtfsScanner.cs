@@ -149,7 +149,7 @@ namespace DP5Engine
 			byte* data = null;
 			byte* rec = (byte*)Module1.malloc(Module1.lngMFTRecLen);
 
-			if (Module1.readSectors(Module1.driveHandle, Module1.bytesPerSector, bootSector.MTLogicalCluster * Module1.sectorsPerCluster, Module1.lngMFTRecLen / Module1.bytesPerSector, rec) &&
+			if (Module1.readSectors(Module1.driveHandle, Module1.bytesPerSector, bootSector.MftLogicalCluster * Module1.sectorsPerCluster, Module1.lngMFTRecLen / Module1.bytesPerSector, rec) &&
 				Module1.applyFixups(rec, Module1.lngMFTRecLen, 0x454C4946U))
 				data = FindAttribute((MFTFileRecGenericType*)rec, null, 0x80, "");
 			if ((data != null) && (data[8] != 0))
@@ -596,7 +596,7 @@ namespace DP5Engine
 		        // Yes we do
 		        BootSectorAvailable = true;
 		        Module1.initNTFSScannerLocal(
-		            bootSector.SectorsPerMTRecord*Module1.bytesPerSector,
+		            bootSector.SectorsPerMftRecord*Module1.bytesPerSector,
 		            Module1.bytesPerSector,
 		            Module1.sectorsPerCluster);
 		        // Continue only if not user stopped
