@@ -39,16 +39,14 @@ namespace DP5Engine
 
         public byte[] JumpBoot()
         {
-            byte[] jumpBoot = this._jumpBoot;
-            return jumpBoot;
+            return this._jumpBoot;
         }
 
         public ushort BytesPerSector
         {
             get
             {
-                ushort bytesPerSector = this._bytesPerSector;
-                return bytesPerSector;
+                return this._bytesPerSector;
             }
         }
 
@@ -56,8 +54,7 @@ namespace DP5Engine
         {
             get
             {
-                byte sectorsPerCluster = this._sectorsPerCluster;
-                return sectorsPerCluster;
+                return this._sectorsPerCluster;
             }
         }
 
@@ -65,8 +62,7 @@ namespace DP5Engine
         {
             get
             {
-                ushort reservedSectors = this._reservedSectors;
-                return reservedSectors;
+                return this._reservedSectors;
             }
         }
 
@@ -74,8 +70,7 @@ namespace DP5Engine
         {
             get
             {
-                byte numberOfFats = this._numberOfFats;
-                return numberOfFats;
+                return this._numberOfFats;
             }
         }
 
@@ -83,8 +78,7 @@ namespace DP5Engine
         {
             get
             {
-                ushort rootEntryCount = this._rootEntryCount;
-                return rootEntryCount;
+                return this._rootEntryCount;
             }
         }
 
@@ -92,8 +86,7 @@ namespace DP5Engine
         {
             get
             {
-                uint totalSectors = this._totalSectors;
-                return totalSectors;
+                return this._totalSectors;
             }
         }
 
@@ -101,8 +94,7 @@ namespace DP5Engine
         {
             get
             {
-                byte media = this._media;
-                return media;
+                return this._media;
             }
         }
 
@@ -110,8 +102,7 @@ namespace DP5Engine
         {
             get
             {
-                ushort fatSize = this._fatSize;
-                return fatSize;
+                return this._fatSize;
             }
         }
 
@@ -119,8 +110,7 @@ namespace DP5Engine
         {
             get
             {
-                ushort sectorsPerTrack = this._sectorsPerTrack;
-                return sectorsPerTrack;
+                return this._sectorsPerTrack;
             }
         }
 
@@ -128,8 +118,7 @@ namespace DP5Engine
         {
             get
             {
-                ushort numberOfHeads = this._numberOfHeads;
-                return numberOfHeads;
+                return this._numberOfHeads;
             }
         }
 
@@ -137,8 +126,7 @@ namespace DP5Engine
         {
             get
             {
-                uint hiddenSectors = this._hiddenSectors;
-                return hiddenSectors;
+                return this._hiddenSectors;
             }
         }
 
@@ -146,8 +134,7 @@ namespace DP5Engine
         {
             get
             {
-                uint totalSectors = this._totalSectors32;
-                return totalSectors;
+                return this._totalSectors32;
             }
         }
 
@@ -155,8 +142,7 @@ namespace DP5Engine
         {
             get
             {
-                uint fatSize = this._fatSize32;
-                return fatSize;
+                return this._fatSize32;
             }
         }
 
@@ -164,8 +150,7 @@ namespace DP5Engine
         {
             get
             {
-                ushort extendedFlags = this._extendedFlags;
-                return extendedFlags;
+                return this._extendedFlags;
             }
         }
 
@@ -173,8 +158,7 @@ namespace DP5Engine
         {
             get
             {
-                ushort fileSystemVersion = this._fileSystemVersion;
-                return fileSystemVersion;
+                return this._fileSystemVersion;
             }
         }
 
@@ -182,8 +166,7 @@ namespace DP5Engine
         {
             get
             {
-                uint rootCluster = this._rootCluster;
-                return rootCluster;
+                return this._rootCluster;
             }
         }
 
@@ -191,8 +174,7 @@ namespace DP5Engine
         {
             get
             {
-                ushort fileSystemInfo = this._fileSystemInfo;
-                return fileSystemInfo;
+                return this._fileSystemInfo;
             }
         }
 
@@ -200,23 +182,20 @@ namespace DP5Engine
         {
             get
             {
-                ushort backupBootSector = this._backupBootSector;
-                return backupBootSector;
+                return this._backupBootSector;
             }
         }
 
         public byte[] Reserved1()
         {
-            byte[] reserved1 = this._reserved1;
-            return reserved1;
+            return this._reserved1;
         }
 
         public byte DriveNumber
         {
             get
             {
-                byte driveNumber = this._driveNumber;
-                return driveNumber;
+                return this._driveNumber;
             }
         }
 
@@ -224,8 +203,7 @@ namespace DP5Engine
         {
             get
             {
-                byte reserved = this._reserved2;
-                return reserved;
+                return this._reserved2;
             }
         }
 
@@ -233,8 +211,7 @@ namespace DP5Engine
         {
             get
             {
-                byte bootSignature = this._bootSignature;
-                return bootSignature;
+                return this._bootSignature;
             }
         }
     }

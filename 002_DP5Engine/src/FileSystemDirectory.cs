@@ -20,8 +20,7 @@ namespace DP5Engine
             [return: MarshalAs(UnmanagedType.U1)]
             get
             {
-                bool scanned2 = this.scanned;
-                return scanned2;
+                return this.scanned;
             }
             [param: MarshalAs(UnmanagedType.U1)]
             set
@@ -34,8 +33,7 @@ namespace DP5Engine
         {
             get
             {
-                ArrayList dirContents2 = this.dirContents;
-                return dirContents2;
+                return this.dirContents;
             }
         }
         public bool HasSubdirectories
@@ -43,8 +41,7 @@ namespace DP5Engine
             [return: MarshalAs(UnmanagedType.U1)]
             get
             {
-                bool hasSubdirs2 = this.hasSubdirs;
-                return hasSubdirs2;
+                return this.hasSubdirs;
             }
             [param: MarshalAs(UnmanagedType.U1)]
             set
@@ -56,8 +53,7 @@ namespace DP5Engine
         {
             get
             {
-                uint sector2 = this.sector;
-                return sector2;
+                return this.sector;
             }
             set
             {

@@ -24,8 +24,7 @@ namespace DP5Engine
             [return: MarshalAs(UnmanagedType.U1)]
             get
             {
-                bool corrupted2 = this.corrupted;
-                return corrupted2;
+                return this.corrupted;
             }
             [param: MarshalAs(UnmanagedType.U1)]
             set
@@ -38,8 +37,7 @@ namespace DP5Engine
             [return: MarshalAs(UnmanagedType.U1)]
             get
             {
-                bool recover2 = this.recover;
-                return recover2;
+                return this.recover;
             }
             [param: MarshalAs(UnmanagedType.U1)]
             set
@@ -51,8 +49,7 @@ namespace DP5Engine
         {
             get
             {
-                byte attribute2 = this.attribute;
-                return attribute2;
+                return this.attribute;
             }
             set
             {
@@ -63,8 +60,7 @@ namespace DP5Engine
         {
             get
             {
-                ushort timeStamp2 = this.timeStamp;
-                return timeStamp2;
+                return this.timeStamp;
             }
             set
             {
@@ -75,8 +71,7 @@ namespace DP5Engine
         {
             get
             {
-                ushort dateStamp2 = this.dateStamp;
-                return dateStamp2;
+                return this.dateStamp;
             }
             set
             {
@@ -87,8 +82,7 @@ namespace DP5Engine
         {
             get
             {
-                uint size2 = this.size;
-                return size2;
+                return this.size;
             }
             set
             {
@@ -99,8 +93,7 @@ namespace DP5Engine
         {
             get
             {
-                uint dosAttrib2 = this.dosAttrib;
-                return dosAttrib2;
+                return this.dosAttrib;
             }
             set
             {
@@ -111,8 +104,7 @@ namespace DP5Engine
         {
             get
             {
-                ulong createTime2 = this.createTime;
-                return createTime2;
+                return this.createTime;
             }
             set
             {
@@ -123,8 +115,7 @@ namespace DP5Engine
         {
             get
             {
-                ulong modTime2 = this.modTime;
-                return modTime2;
+                return this.modTime;
             }
             set
             {
@@ -135,8 +126,7 @@ namespace DP5Engine
         {
             get
             {
-                ulong realSize2 = this.realSize;
-                return realSize2;
+                return this.realSize;
             }
             set
             {
@@ -149,8 +139,7 @@ namespace DP5Engine
             [return: MarshalAs(UnmanagedType.U1)]
             get
             {
-                bool deepScanned2 = this.deepScanned;
-                return deepScanned2;
+                return this.deepScanned;
             }
             [param: MarshalAs(UnmanagedType.U1)]
             set
@@ -163,8 +152,7 @@ namespace DP5Engine
         {
             get
             {
-                ulong startSector2 = this.startSector;
-                return startSector2;
+                return this.startSector;
             }
             set
             {
