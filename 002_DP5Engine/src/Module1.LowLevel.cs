@@ -67,12 +67,12 @@ internal partial class Module1
     [DllImport("System", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern void bmw(string str, Exception ex);
+    public static extern void ThrowModuleLoadException(string str, Exception ex);
 
     [DllImport("System", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern void bmw(string str);
+    public static extern void ThrowModuleLoadException(string str);
 
     [DllImport("System", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
@@ -82,12 +82,12 @@ internal partial class Module1
     [DllImport("System", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern void bmy(Exception ex1, Exception ex2);
+    public static extern void ThrowNestedModuleLoadException(Exception ex1, Exception ex2);
 
     [DllImport("System.Core", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern void bmz(EventHandler value);
+    public static extern void AddDomainUnloadHandler(EventHandler value);
 
     [DllImport("MSVCR110", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
@@ -107,17 +107,17 @@ internal partial class Module1
     [DllImport("MSVCP110", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe std.ac* bnc(std.ac* obj, std.ac* other);
+    public static extern unsafe std.basic_string* bnc(std.basic_string* obj, std.basic_string* other);
 
     [DllImport("MSVCP110", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe void bnd(std.ac* obj);
+    public static extern unsafe void bnd(std.basic_string* obj);
 
     [DllImport("MSVCP110", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe sbyte* bne(std.ac* obj);
+    public static extern unsafe sbyte* c_str(std.basic_string* obj);
 
     [DllImport("MSVCR110", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
@@ -132,17 +132,17 @@ internal partial class Module1
     [DllImport("MSVCR110", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe void bnf(void* ptr);
+    public static extern unsafe void deleteArray(void* ptr);
 
     [DllImport("MSVCR110", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern void bng(int obj);
+    public static extern void _lock(int obj);
 
     [DllImport("MSVCR110", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern void bnh(int obj);
+    public static extern void _unlock(int obj);
 
     [DllImport("MSVCP110", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
@@ -230,7 +230,7 @@ internal partial class Module1
 
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe char* bnl(sbyte* pachName);
+    public static extern unsafe char* ConvertStringToBSTR(sbyte* pachName);
 
     [DllImport("ADVAPI32", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
@@ -377,10 +377,10 @@ internal partial class Module1
     [SuppressUnmanagedCodeSecurity]
     public static extern unsafe void* memcpy(void* dest, void* src, uint count);
 
-    [DllImport("ntdll", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
+    [DllImport("ntdll", EntryPoint = "memchr", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe void* bps(void* buf, int val, uint size);
+    public static extern unsafe void* constMemchr(void* buf, int val, uint size);
 
     [DllImport("KERNEL32", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
@@ -795,7 +795,7 @@ internal partial class Module1
     internal static unsafe void InitializeUninitializer(LanguageSupport* target)
     {
         Module1.SetMessage(target, "The C++ module failed to load during registration for the unload events.\n");
-        Module1.bmz(new EventHandler(Module1.DomainUnload));
+        Module1.AddDomainUnloadHandler(new EventHandler(Module1.DomainUnload));
     }
 
     internal static void UninitializeAppDomain()
@@ -847,11 +847,11 @@ internal partial class Module1
         }
         catch (Exception ex)
         {
-            Module1.bmy(innerException, ex);
+            Module1.ThrowNestedModuleLoadException(innerException, ex);
         }
         catch
         {
-            Module1.bmy(innerException, null);
+            Module1.ThrowNestedModuleLoadException(innerException, null);
         }
     }
 
@@ -881,7 +881,7 @@ internal partial class Module1
             {
                 Module1.Cleanup(target, ex);
             }
-            Module1.bmw(Module1.GetMessage(target), ex);
+            Module1.ThrowModuleLoadException(Module1.GetMessage(target), ex);
         }
         catch
         {
@@ -889,7 +889,7 @@ internal partial class Module1
             {
                 Module1.Cleanup(target, null);
             }
-            Module1.bmw(Module1.GetMessage(target), (Exception)null);
+            Module1.ThrowModuleLoadException(Module1.GetMessage(target), null);
         }
     }
 
@@ -946,12 +946,12 @@ internal partial class Module1
 
     internal static unsafe sbyte* LogicErrorWhat(std.logic_error* obj)
     {
-        return Module1.bne((std.ac*)((byte*)obj + 12));
+        return Module1.c_str((std.basic_string*)((byte*)obj + 12));
     }
 
     internal static unsafe sbyte* RuntimeErrorWhat(std.runtime_error* obj)
     {
-        return Module1.bne((std.ac*)((byte*)obj + 12));
+        return Module1.c_str((std.basic_string*)((byte*)obj + 12));
     }
 
     internal static unsafe void _AtModuleExit_m(delegate*<void> pf)
@@ -984,7 +984,7 @@ internal partial class Module1
             }
             finally
             {
-                Module1.bng(lockId);
+                Module1._lock(lockId);
                 locked = true;
             }
             while (Module1.facetHead != null)
@@ -998,7 +998,7 @@ internal partial class Module1
         {
             if (locked)
             {
-                Module1.bnh(lockId);
+                Module1._unlock(lockId);
             }
         }
     }
@@ -1261,7 +1261,7 @@ internal partial class Module1
     {
         *(int*)((byte*)__this + 4) = 0;
         *(int*)((byte*)__this + 8) = 1;
-        *(char**)__this = Module1.bnl(s);
+        *(char**)__this = Module1.ConvertStringToBSTR(s);
         return __this;
     }
 
@@ -1330,7 +1330,7 @@ internal partial class Module1
         }
         if (*(void**)((byte*)__this + 4) != null)
         {
-            Module1.bnf(*(void**)((byte*)__this + 4));
+            Module1.deleteArray(*(void**)((byte*)__this + 4));
         }
     }
 
@@ -1454,7 +1454,7 @@ internal partial class Module1
             result = false;
             return result;
         }
-        bool unused = *(byte*)((byte*)partitionRec + 1L) == 0 && *(byte*)((byte*)partitionRec + 2L) == 0 && *(ushort*)((byte*)partitionRec + 4L) == 0 && *(byte*)((byte*)partitionRec + 7L) == 0 && *(byte*)((byte*)partitionRec + 8L) == 0 && *(ushort*)((byte*)partitionRec + 10L) == 0 && *(int*)((byte*)partitionRec + 12L) == 0 && *(int*)((byte*)partitionRec + 16L) == 0;
+        bool unused = partitionRec->StartHead == 0 && partitionRec->StartSector == 0 && partitionRec->StartCylinder == 0 && partitionRec->EndHead == 0 && partitionRec->EndSector == 0 && partitionRec->EndCylinder == 0 && partitionRec->RelativeSector == 0 && partitionRec->TotalSectors == 0;
         if (unused)
         {
             result = false;
@@ -1473,7 +1473,7 @@ internal partial class Module1
             result = false;
             return result;
         }
-        if (*(byte*)partitionRec == 128)
+        if (partitionRec->BootIndicator == 128)
         {
             result = true;
             return result;
@@ -1491,7 +1491,7 @@ internal partial class Module1
             result = false;
             return result;
         }
-        if (*(byte*)((byte*)partitionRec + 6L) == 1 || *(byte*)((byte*)partitionRec + 6L) == 4 || *(byte*)((byte*)partitionRec + 6L) == 6 || *(byte*)((byte*)partitionRec + 6L) == 14 || Module1.isFAT32Partition(partitionRec))
+        if (partitionRec->SystemId == 1 || partitionRec->SystemId == 4 || partitionRec->SystemId == 6 || partitionRec->SystemId == 14 || Module1.isFAT32Partition(partitionRec))
         {
             result = true;
             return result;
@@ -1509,7 +1509,7 @@ internal partial class Module1
             result = false;
             return result;
         }
-        if (*(byte*)((byte*)partitionRec + 6L) == 11 || *(byte*)((byte*)partitionRec + 6L) == 12)
+        if (partitionRec->SystemId == 11 || partitionRec->SystemId == 12)
         {
             result = true;
             return result;
@@ -1527,7 +1527,7 @@ internal partial class Module1
             result = false;
             return result;
         }
-        if (*(byte*)((byte*)partitionRec + 6L) == 7)
+        if (partitionRec->SystemId == 7)
         {
             result = true;
             return result;
@@ -1545,7 +1545,7 @@ internal partial class Module1
             result = false;
             return result;
         }
-        if (*(byte*)((byte*)partitionRec + 6L) == 5 || *(byte*)((byte*)partitionRec + 6L) == 15)
+        if (partitionRec->SystemId == 5 || partitionRec->SystemId == 15)
         {
             result = true;
             return result;
@@ -1563,7 +1563,7 @@ internal partial class Module1
             result = false;
             return result;
         }
-        if (*(byte*)((byte*)partitionRec + 6L) == 66)
+        if (partitionRec->SystemId == 66)
         {
             result = true;
             return result;
@@ -1581,7 +1581,7 @@ internal partial class Module1
             result = false;
             return result;
         }
-        if (*(byte*)((byte*)partitionRec + 6L) == 238)
+        if (partitionRec->SystemId == 238)
         {
             result = true;
             return result;
@@ -1711,27 +1711,27 @@ internal partial class Module1
                 entry[i] = bytData[pos];
                 pos++;
             }
-            entry[11] = bytData[pos];
+            varDirEntry->Attr = bytData[pos];
             pos++;
-            entry[12] = bytData[pos];
+            varDirEntry->NTRes = bytData[pos];
             pos++;
-            entry[13] = bytData[pos];
+            varDirEntry->CrtTimeTenth = bytData[pos];
             pos++;
-            *(ushort*)(entry + 14) = *(ushort*)(bytData + pos);
+            varDirEntry->CrtTime = *(ushort*)(bytData + pos);
             pos += 2;
-            *(ushort*)(entry + 16) = *(ushort*)(bytData + pos);
+            varDirEntry->CrtDate = *(ushort*)(bytData + pos);
             pos += 2;
-            *(ushort*)(entry + 18) = *(ushort*)(bytData + pos);
+            varDirEntry->LstAccDate = *(ushort*)(bytData + pos);
             pos += 2;
-            *(ushort*)(entry + 20) = *(ushort*)(bytData + pos);
+            varDirEntry->FstClusHI = *(ushort*)(bytData + pos);
             pos += 2;
-            *(ushort*)(entry + 22) = *(ushort*)(bytData + pos);
+            varDirEntry->WrtTime = *(ushort*)(bytData + pos);
             pos += 2;
-            *(ushort*)(entry + 24) = *(ushort*)(bytData + pos);
+            varDirEntry->WrtDate = *(ushort*)(bytData + pos);
             pos += 2;
-            *(ushort*)(entry + 26) = *(ushort*)(bytData + pos);
+            varDirEntry->FstClusLO = *(ushort*)(bytData + pos);
             pos += 2;
-            *(int*)(entry + 28) = *(int*)(bytData + pos);
+            varDirEntry->FileSize = *(uint*)(bytData + pos);
         }
     }
 
@@ -1741,25 +1741,25 @@ internal partial class Module1
         {
             byte* entry = (byte*)varLngEntry;
             int pos = 0;
-            entry[0] = bytData[pos];
+            varLngEntry->Ord = bytData[pos];
             pos++;
             for (int i = 0; i < 5; i++)
             {
                 *(ushort*)(entry + 2 + i * 2) = *(ushort*)(bytData + pos);
                 pos += 2;
             }
-            entry[12] = bytData[pos];
+            varLngEntry->Attr = bytData[pos];
             pos++;
-            entry[13] = bytData[pos];
+            varLngEntry->Type = bytData[pos];
             pos++;
-            entry[14] = bytData[pos];
+            varLngEntry->Chksum = bytData[pos];
             pos++;
             for (int j = 0; j < 6; j++)
             {
                 *(ushort*)(entry + 16 + j * 2) = *(ushort*)(bytData + pos);
                 pos += 2;
             }
-            *(ushort*)(entry + 28) = *(ushort*)(bytData + pos);
+            varLngEntry->FstClusLO = *(ushort*)(bytData + pos);
             pos += 2;
             for (int k = 0; k < 2; k++)
             {
@@ -1821,11 +1821,11 @@ internal partial class Module1
         uint sectorCount;
         if (Module1.fatBytesPerSector > 0)
         {
-            sectorCount = (uint)(*(int*)(entry + 28)) / Module1.fatBytesPerSector;
+            sectorCount = varDirEntry->FileSize / Module1.fatBytesPerSector;
         }
         else
         {
-            sectorCount = (uint)(*(int*)(entry + 28)) / 512U;
+            sectorCount = varDirEntry->FileSize / 512U;
         }
         if (sectorCount > Module1.totalDataSectors)
         {
@@ -1833,8 +1833,8 @@ internal partial class Module1
         }
         else
         {
-            uint firstCluster = ((uint)(*(ushort*)(entry + 20)) << 16) + (uint)(*(ushort*)(entry + 26));
-            if ((entry[11] & 8) != 0)
+            uint firstCluster = ((uint)varDirEntry->FstClusHI << 16) + varDirEntry->FstClusLO;
+            if ((varDirEntry->Attr & 8) != 0)
             {
                 if (firstCluster != 0U)
                 {
@@ -1842,9 +1842,9 @@ internal partial class Module1
                     return result;
                 }
             }
-            else if (*(int*)(entry + 28) == 0)
+            else if (varDirEntry->FileSize == 0)
             {
-                if (firstCluster != 0U && (entry[11] & 16) == 0)
+                if (firstCluster != 0U && (varDirEntry->Attr & 16) == 0)
                 {
                     result = false;
                     return result;
@@ -1862,7 +1862,7 @@ internal partial class Module1
 
     internal static unsafe void* memchr(void* _Pv, int _C, uint _N)
     {
-        return Module1.bps(_Pv, _C, _N);
+        return Module1.constMemchr(_Pv, _C, _N);
     }
 
     internal static unsafe uint FormatMessage(uint dwFlags, void* lpSource, uint dwMessageId, uint dwLanguageId, char* lpBuffer, uint nSize, sbyte** Arguments)

@@ -25,7 +25,7 @@ namespace DP5Engine
 
 internal partial class Module1
 {
-    // The C++ runtime's start-up glue: declared only, it runs in no job.
+    // The C++ runtime's start-up glue: declared only, nothing calls it.
     internal static uint __native_dllmain_reason = uint.MaxValue;
     internal static uint __native_vcclrit_reason = uint.MaxValue;
     internal static bool defaultDomainInitializedPerProcess;

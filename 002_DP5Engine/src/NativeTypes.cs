@@ -6,7 +6,7 @@ using System.Runtime.InteropServices;
 namespace std
 {
     internal struct locale { internal struct facet { } internal struct id { } }
-    internal struct ac { }
+    internal struct basic_string { }
     internal struct ag { }
     internal struct ap { internal struct sentry { } }
     internal struct aq { }
