@@ -82,8 +82,8 @@ namespace DP5Engine
         DrivePartition[]    refDrivesPartition = null;
         LogicalDrive[]      refPartitionDrives = null;
         int i;
-        int propCount;
-        ulong soFarSoGood;
+        int partitionIndex;
+        ulong partitionSizeTotal;
         String driveLetter = null;
 
         driveLetter = null;
@@ -96,35 +96,35 @@ namespace DP5Engine
         // Determine the allocation of drive letters and mount points to the partitions on the disks.
         refPartitionDriveMap = Module1.collectPartitionDriveMappings();
         if ((refDriveArray != null) && (refPartitionDriveMap != null)) {  // We have both mappings and a list of drives
-            for (i = 0; i < (int)refDriveArray.Length; i++) {    // Process each found drive in turn
+            for (i = 0; i < refDriveArray.Length; i++) {    // Process each found drive in turn
                 refDrive = refDriveArray[i];
                 refDrivesPartition = GetPartitionList(refDrive);
                 if (refDrivesPartition != null) {
-                    soFarSoGood = 0;
-                    propCount = 0;
-                    while (propCount < (int)refDrivesPartition.Length) {
-                        if (refDrivesPartition[propCount].ExtendedPartition) {
-                            refPartitionDrives = GetLogicalDriveList(refDrive, refDrivesPartition[propCount]);
+                    partitionSizeTotal = 0;
+                    partitionIndex = 0;
+                    while (partitionIndex < refDrivesPartition.Length) {
+                        if (refDrivesPartition[partitionIndex].ExtendedPartition) {
+                            refPartitionDrives = GetLogicalDriveList(refDrive, refDrivesPartition[partitionIndex]);
                             if (refPartitionDrives != null) {
-                                for (int ldcount = 0; ldcount < (int)refPartitionDrives.Length; ldcount++) {
-                                    driveLetter = Module1.findPartitionDriveLetter(refPartitionDriveMap, refDrive, refPartitionDrives[ldcount], propCount);
-                                    refPartitionDrives[ldcount].DriveLetter = driveLetter;
-                                    refDrivesPartition[propCount].AddLogicalDrive(refPartitionDrives[ldcount]);
-                                    soFarSoGood += refPartitionDrives[ldcount].PartitionSize;
+                                for (int logicalIndex = 0; logicalIndex < refPartitionDrives.Length; logicalIndex++) {
+                                    driveLetter = Module1.findPartitionDriveLetter(refPartitionDriveMap, refDrive, refPartitionDrives[logicalIndex], partitionIndex);
+                                    refPartitionDrives[logicalIndex].DriveLetter = driveLetter;
+                                    refDrivesPartition[partitionIndex].AddLogicalDrive(refPartitionDrives[logicalIndex]);
+                                    partitionSizeTotal += refPartitionDrives[logicalIndex].PartitionSize;
                                 }
-                                refDrive.AddPartition(refDrivesPartition[propCount]); // Add the extended partition to the list of partitions on this disk.
+                                refDrive.AddPartition(refDrivesPartition[partitionIndex]); // Add the extended partition to the list of partitions on this disk.
                             }
                         } else {
-                            driveLetter = Module1.findPartitionDriveLetter(refPartitionDriveMap, refDrive, refDrivesPartition[propCount], propCount);
-                            refDrivesPartition[propCount].DriveLetter = driveLetter;
-                            refDrive.AddPartition(refDrivesPartition[propCount]);
-                            soFarSoGood += refDrivesPartition[propCount].PartitionSize;
+                            driveLetter = Module1.findPartitionDriveLetter(refPartitionDriveMap, refDrive, refDrivesPartition[partitionIndex], partitionIndex);
+                            refDrivesPartition[partitionIndex].DriveLetter = driveLetter;
+                            refDrive.AddPartition(refDrivesPartition[partitionIndex]);
+                            partitionSizeTotal += refDrivesPartition[partitionIndex].PartitionSize;
 
                         }
-                        propCount++;
+                        partitionIndex++;
                     }
-                    if (soFarSoGood > refDrive.DriveSize) { // If the partition sizes add up to more than the drive size, grow the drive size to match.
-                        refDrive.DriveSize = soFarSoGood;
+                    if (partitionSizeTotal > refDrive.DriveSize) { // If the partition sizes add up to more than the drive size, grow the drive size to match.
+                        refDrive.DriveSize = partitionSizeTotal;
                     }
                 }
             }
@@ -139,14 +139,14 @@ namespace DP5Engine
     /// <param name="availabilityCode">ushort availability</param>
     /// <returns>Textual representation of the availability</returns>
     public static String TranslateAvailability(ushort availabilityCode) {
-        int refCapFlags = availabilityCode;
+        int zeroBasedCode = availabilityCode;
         String FunctionResult;
 
         // ------------------------------------------
         // The availability and status of the device.
         // ------------------------------------------
-        refCapFlags--;
-        switch (refCapFlags) {
+        zeroBasedCode--;
+        switch (zeroBasedCode) {
 
             case 0:
                 FunctionResult = "Other";
@@ -372,13 +372,13 @@ namespace DP5Engine
     /// <returns>str - textual representation of the status information</returns>
     public static String TranslateStatusInformation(ushort statusCode) {
         String FunctionResult;
-        int refCapFlags = statusCode;
+        int zeroBasedCode = statusCode;
         // -----------------
         // Information about the device status.
         // -----------------
 
-        refCapFlags--;
-        switch (refCapFlags) {
+        zeroBasedCode--;
+        switch (zeroBasedCode) {
 
             case 0:
                 FunctionResult = "Other";
@@ -555,8 +555,7 @@ namespace DP5Engine
     public DrivePartition Partition(uint item) {
         DrivePartition FunctionResult;
         if (item < 0 || item >= partitionCount) {
-            object[] argv = new object[] { partitionCount };
-            throw new ArgumentOutOfRangeException(string.Format(CultureInfo.InvariantCulture, "Index passed to Partition is outside the range 0 to {0}", argv));
+            throw new ArgumentOutOfRangeException(string.Format(CultureInfo.InvariantCulture, "Index passed to Partition is outside the range 0 to {0}", partitionCount));
         }
         if (partitionList == null) {
             FunctionResult = null;
@@ -624,7 +623,7 @@ namespace DP5Engine
                 capabilityDescriptions = new string[13];
             }
             if ( capabilityCount > 0 ) {
-                capabilityDescriptions[capabilityCount - 1] = (string)capabilityDescription.Clone();
+                capabilityDescriptions[capabilityCount - 1] = capabilityDescription;
             }
         }
     }
@@ -633,20 +632,16 @@ namespace DP5Engine
 
     public ushort Capability(int item) {
         ushort FunctionResult;
-        object[] argv2;
         if (item < 0 || item >= capabilityCount) {
-            argv2 = new object[] { capabilityCount };
-            throw new ArgumentOutOfRangeException(string.Format(CultureInfo.InvariantCulture, "Index to Capability property out of range 0 to {0}", argv2));
+            throw new ArgumentOutOfRangeException(string.Format(CultureInfo.InvariantCulture, "Index to Capability property out of range 0 to {0}", capabilityCount));
         }
         FunctionResult = capabilities[item];
         return FunctionResult;
     }
     public string CapabilityDescription(int item) {
         string FunctionResult;
-        object[] argv;
         if (item < 0 || item >= capabilityCount) {
-            argv = new object[] { capabilityCount };
-            throw new ArgumentOutOfRangeException(string.Format(CultureInfo.InvariantCulture, "Index to CapabilityDescription property is outside of range 0 to {0}", argv));
+            throw new ArgumentOutOfRangeException(string.Format(CultureInfo.InvariantCulture, "Index to CapabilityDescription property is outside of range 0 to {0}", capabilityCount));
         }
         if ( capabilityDescriptions != null && !String.IsNullOrEmpty(capabilityDescriptions[item]) ) {
             FunctionResult = capabilityDescriptions[item];
@@ -945,10 +940,8 @@ namespace DP5Engine
     public ushort this[int item] {
         get {
             ushort FunctionResult;
-            object[] argv3;
             if (item < 0 || item >= powerManagementCount) {
-                argv3 = new object[] { powerManagementCount };
-                throw new ArgumentOutOfRangeException(string.Format(CultureInfo.InvariantCulture, "Index to PowerManagementCapability property is outside of range 0 to {0}", argv3));
+                throw new ArgumentOutOfRangeException(string.Format(CultureInfo.InvariantCulture, "Index to PowerManagementCapability property is outside of range 0 to {0}", powerManagementCount));
             }
             FunctionResult = powerManagementCapabilities[item];
             return FunctionResult;
