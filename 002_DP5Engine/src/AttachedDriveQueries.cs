@@ -113,13 +113,13 @@ namespace DP5Engine
             byte* mbr = stackalloc byte[(int)drive.BytesPerSector];
             ReadDriveSector(handle, drive, 0UL, mbr);
             drive.DiskSignature = Module1.extractDiskSignature(mbr);
-            drive.DiskType = DiskStyle.BasicDiskMB;
+            drive.DiskType = DiskStyle.BasicDiskMbr;
             FPartRecType record;
             for (int entry = 0; entry < 4; entry++) {
                 ReadPartitionRecord(mbr, 446 + entry * 16, &record);
                 if (!Module1.isPartitionEntryUsed(&record)) { continue; }
                 if (Module1.isDynamicPartition(&record)) { drive.DiskType = DiskStyle.DynamicDisk; }
-                else if (Module1.isGPTPartition(&record)) { drive.DiskType = DiskStyle.BasicDiskGP; }
+                else if (Module1.isGPTPartition(&record)) { drive.DiskType = DiskStyle.BasicDiskGpt; }
                 ulong start = record.RelativeSector;
                 DrivePartition partition = new DrivePartition(null, (ulong)record.TotalSectors * drive.BytesPerSector, start, start, start + record.TotalSectors - 1UL,
                     SectorsPerClusterOf(handle, drive, &record, start), drive.BytesPerSector, Module1.isFATPartition(&record), Module1.isFAT32Partition(&record), Module1.isNTFSPartition(&record),

@@ -17,8 +17,8 @@ namespace DP5Engine
     public enum DiskStyle
     {
         UnknownDiskType = 0,
-        BasicDiskMB = 1,
-        BasicDiskGP = 2,
+        BasicDiskMbr = 1,
+        BasicDiskGpt = 2,
         DynamicDisk = 3
     }
 }
