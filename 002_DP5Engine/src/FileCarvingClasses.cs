@@ -316,7 +316,7 @@ namespace DP5Engine
       }
       else
       {
-        value = (UInt16)_byteValue;
+        value = _byteValue;
       }
 
       return value;

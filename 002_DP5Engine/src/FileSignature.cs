@@ -5,7 +5,7 @@ using System.Collections.ObjectModel;
 namespace DP5Engine
 {
 	/// <summary>
-	/// ﻿Used to describe the signature for a particular file type.
+	/// Used to describe the signature for a particular file type.
     /// </summary>
     public class FileSignature : IDisposable
     {
@@ -61,7 +61,7 @@ namespace DP5Engine
                 int i;
                 for (i = 0; i < byteValueArray.Length; i++)
                 {
-                    if (byteValueArray[i] != (ushort)byteArray[i])
+                    if (byteValueArray[i] != byteArray[i])
                     {
                         if (!ByteValue.ValueMeansDontCare(byteValueArray[i]))
                         {
@@ -88,7 +88,7 @@ namespace DP5Engine
                 int i;
                 for (i = 0; i < byteValueCollection.Count; i++)
                 {
-                    if (byteValueCollection[i] != (ushort)byteArray[i])
+                    if (byteValueCollection[i] != byteArray[i])
                     {
                         if (!ByteValue.ValueMeansDontCare(byteValueCollection[i]))
                         {
@@ -115,7 +115,7 @@ namespace DP5Engine
                 int i;
                 for (i = 0; i <= byteValueArrayEnd; i++)
                 {
-                    if (byteValueArray[i] != (ushort)byteArray[i])
+                    if (byteValueArray[i] != byteArray[i])
                     {
                         if (!ByteValue.ValueMeansDontCare(byteValueArray[i]))
                         {
@@ -620,8 +620,8 @@ namespace DP5Engine
                         }
 
                         // Start searching in the data sequence
-                        byte * tempPtr = (byte *)(byteSequence + startAt);
-                        byte* resultPtr = (byte*)memchr((void*)tempPtr, endSeqChar, (UIntPtr)byteArraySize);
+                        byte * tempPtr = byteSequence + startAt;
+                        byte* resultPtr = (byte*)memchr(tempPtr, endSeqChar, (UIntPtr)byteArraySize);
                         // Update the remaining search space available in the sequence
                         byteArraySize -= (uint)((resultPtr - tempPtr) + 1);
 
@@ -644,7 +644,7 @@ namespace DP5Engine
 
                             // No match - resume the search if possible.
                             tempPtr = resultPtr + 1;
-                            resultPtr = (byte*)memchr((void*)tempPtr, endSeqChar, (UIntPtr)byteArraySize);
+                            resultPtr = (byte*)memchr(tempPtr, endSeqChar, (UIntPtr)byteArraySize);
                             // Update the remaining search space available in the sequence
                             byteArraySize -= (uint)((resultPtr - tempPtr) + 1);
                         }

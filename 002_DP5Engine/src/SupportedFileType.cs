@@ -50,7 +50,7 @@ namespace DP5Engine
 
 
         /// <summary>
-        /// ﻿Initialise an instance.
+        /// Initialise an instance.
         /// </summary>
         public SupportedFileType()
         {
@@ -100,7 +100,7 @@ namespace DP5Engine
         }
 
         /// <summary>
-        /// ﻿The file type's description.
+        /// The file type's description.
         /// </summary>
         public string Description
         {
@@ -188,7 +188,7 @@ namespace DP5Engine
         }
 
         /// <summary>
-        /// ﻿Used to set/get the file enabled/disabled flag.
+        /// Used to set/get the file enabled/disabled flag.
         /// </summary>
         public bool AllowSearch
         {
@@ -205,7 +205,7 @@ namespace DP5Engine
 
         #region Public Methods
         /// <summary>
-        /// ﻿Add a signature record to the set for the file type.
+        /// Add a signature record to the set for the file type.
         /// </summary>
         /// <param name="signature">The signature record to add.</param>
         public void AddSignature(FileSignature signature)
@@ -225,7 +225,7 @@ namespace DP5Engine
         }
 
         /// <summary>
-        /// ﻿Remove the specified signature if it exists in the type's set.
+        /// Remove the specified signature if it exists in the type's set.
         /// </summary>
         /// <param name="signature">The signature to remove.</param>
         public void RemoveSignature(FileSignature signature)
@@ -254,7 +254,7 @@ namespace DP5Engine
         }
 
         /// <summary>
-        /// ﻿Check if the file's fixed or variable length signature sequence matches the byte sequence passed in at offset startAt
+        /// Check if the file's fixed or variable length signature sequence matches the byte sequence passed in at offset startAt
         /// </summary>
         /// <param name="byteSequence">The byte sequence to match</param>
         /// <param name="startAt">The index in the byte sequence to start matching from</param>

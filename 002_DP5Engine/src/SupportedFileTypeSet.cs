@@ -311,7 +311,7 @@ namespace DP5Engine
         }
 
         /// <summary>
-        /// ﻿Search the supported file type signatures for a match with the byte sequence passed in at offset startAt.
+        /// Search the supported file type signatures for a match with the byte sequence passed in at offset startAt.
         /// Returns the located signature if a match was found or null if no match was found.
         /// </summary>
         /// <param name="byteSequence">The byte sequence to match</param>
