@@ -678,9 +678,6 @@ namespace DP5Engine
 			string exceptionStackTrace = null;
 			uint retriesLeft;
 
-			LowLevelFileOpenException err1 = null;
-			LowLevelSectorReadException err2 = null;
-			LowLevelFileWriteException err3 = null;
 
 			try {
 
@@ -800,23 +797,20 @@ namespace DP5Engine
 			catch (LowLevelFileOpenException e1)
 			{
 				errFlag = true;
-				err1 = e1;
-			    errStr = err1.Message;
-                exceptionStackTrace = err1.StackTrace;
+			    errStr = e1.Message;
+                exceptionStackTrace = e1.StackTrace;
 			}
 			catch (LowLevelSectorReadException e2)
 			{
 				errFlag = true;
-				err2 = e2;
-				errStr = err2.Message;
-				exceptionStackTrace = err2.StackTrace;
+				errStr = e2.Message;
+				exceptionStackTrace = e2.StackTrace;
 			}
 			catch (LowLevelFileWriteException e3)
 			{
 				errFlag = true;
-				err3 = e3;
-				errStr = err3.Message;
-				exceptionStackTrace = err3.StackTrace;
+				errStr = e3.Message;
+				exceptionStackTrace = e3.StackTrace;
 			}
 
 			if (errFlag)
@@ -1264,8 +1258,7 @@ namespace DP5Engine
 		[return: MarshalAs(UnmanagedType.U1)]
 		protected override bool WasItQuickFormatted()
 		{
-			bool returnValue = false;
-			return returnValue;
+			return false;
 		}
 
 
