@@ -81,7 +81,7 @@ namespace DP5Engine
 
             if (requiredSpace == 0)
             {
-                if (freeSpace > 1024UL * 1024UL)
+                if (freeSpace > DefaultSpaceRequirement)
                 {
                     result = true;
                 }
@@ -357,35 +357,35 @@ namespace DP5Engine
             path = path.Replace('\\', Path.DirectorySeparatorChar);
             try
             {
-                DirectoryInfo dir = Directory.CreateDirectory(path);
+                Directory.CreateDirectory(path);
             }
             catch (UnauthorizedAccessException ex)
             {
-                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", new object[2] { path, ex.Message });
+                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", path, ex.Message);
             }
             catch (System.ArgumentNullException ex)
             {
-                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", new object[2] { path, ex.Message });
+                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", path, ex.Message);
             }
             catch (System.ArgumentException ex)
             {
-                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", new object[2] { path, ex.Message });
+                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", path, ex.Message);
             }
             catch (PathTooLongException ex)
             {
-                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", new object[2] { path, ex.Message });
+                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", path, ex.Message);
             }
             catch (System.IO.DirectoryNotFoundException ex)
             {
-                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", new object[2] { path, ex.Message });
+                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", path, ex.Message);
             }
             catch (NotSupportedException ex)
             {
-                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", new object[2] { path, ex.Message });
+                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", path, ex.Message);
             }
             catch (IOException ex)
             {
-                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", new object[2] { path, ex.Message });
+                error = string.Format(CultureInfo.InvariantCulture, "Failed to create output directory {0}: {1}", path, ex.Message);
             }
             finally
             {
@@ -403,7 +403,7 @@ namespace DP5Engine
         }
         unsafe public void BeginRecovery(string driveLetter)
         {
-            string drive = string.Format(CultureInfo.InvariantCulture, @"\\.\{0}:", new object[1] { driveLetter });
+            string drive = string.Format(CultureInfo.InvariantCulture, @"\\.\{0}:", driveLetter);
             Module1.driveHandle = Module1.CreateFile(drive, false);
             RecoverFileNo = 0;
             RecoveringFiles = true;
@@ -492,7 +492,7 @@ namespace DP5Engine
                 }
                 filesFound++;
                 FileSystemFile file = new FileSystemFile();
-                file.Name = string.Format(CultureInfo.InvariantCulture, "File{0:D4}.{1}", new object[2] { filesFound, extension });
+                file.Name = string.Format(CultureInfo.InvariantCulture, "File{0:D4}.{1}", filesFound, extension);
                 file.ParentDirectory = deepScanDir;
                 file.DeepScanned = true;
                 file.StartSector = sector;

@@ -1385,11 +1385,7 @@ internal partial class Module1
         }
         bool found = false;
         string partitionName = null;
-        partitionName = string.Format(CultureInfo.InvariantCulture, "Disk #{0}, Partition #{1}", new object[]
-        {
-            attachedDrive.Index,
-            partitionIndex
-        });
+        partitionName = string.Format(CultureInfo.InvariantCulture, "Disk #{0}, Partition #{1}", attachedDrive.Index, partitionIndex);
         int index = 0;
         while (index < partitionDriveMapArray.Length && !found)
         {
@@ -1929,10 +1925,7 @@ internal partial class Module1
             }
             else
             {
-                message = string.Format(CultureInfo.InvariantCulture, "Attempt to close handle failed: {0}", new object[]
-                {
-                    Module1.getWin32ErrorMessage(Module1.GetLastError())
-                });
+                message = string.Format(CultureInfo.InvariantCulture, "Attempt to close handle failed: {0}", Module1.getWin32ErrorMessage(Module1.GetLastError()));
                 Module1.setLastErrorMessage(message);
                 throw new DP5Engine.LowLevelDeviceCloseException(message);
             }
@@ -2145,10 +2138,7 @@ internal partial class Module1
                 result = "String was truncated";
                 return result;
         }
-        result = string.Format(CultureInfo.InvariantCulture, "Error code {0}", new object[]
-        {
-            errorCode
-        });
+        result = string.Format(CultureInfo.InvariantCulture, "Error code {0}", errorCode);
         return result;
     }
 

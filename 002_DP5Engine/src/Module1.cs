@@ -124,7 +124,7 @@ internal partial class Module1
     {
         char* buffer = stackalloc char[512];
         uint length = Module1.FormatMessage(0x1200U, null, errorCode, 0U, buffer, 512U, null);
-        return length != 0U ? new string(buffer, 0, (int)length).TrimEnd() : string.Format(CultureInfo.InvariantCulture, "Error {0}", new object[] { errorCode });
+        return length != 0U ? new string(buffer, 0, (int)length).TrimEnd() : string.Format(CultureInfo.InvariantCulture, "Error {0}", errorCode);
     }
 
     internal static unsafe void* CreateFile(string deviceName, bool writeAccess)
@@ -136,7 +136,7 @@ internal partial class Module1
         }
         if (handle == (void*)-1)
         {
-            string message = string.Format(CultureInfo.InvariantCulture, "Unable to open {0}: {1}", new object[] { deviceName, Module1.getWin32ErrorMessage(Module1.GetLastError()) });
+            string message = string.Format(CultureInfo.InvariantCulture, "Unable to open {0}: {1}", deviceName, Module1.getWin32ErrorMessage(Module1.GetLastError()));
             Module1.setLastErrorMessage(message);
             throw new DP5Engine.LowLevelDeviceOpenException(message);
         }
@@ -151,7 +151,7 @@ internal partial class Module1
         uint byteCount = sectorCount * sectorBytes;
         _LARGE_INTEGER position = new _LARGE_INTEGER { QuadPart = (long)(sector * sectorBytes) };
         bool result = devHandle != null && buffer != null && Module1.SetFilePointerEx(devHandle, position, null, 0U) != 0 && Module1.ReadFile(devHandle, buffer, byteCount, &bytesRead, null) != 0 && bytesRead == byteCount;
-        Module1.setLastErrorMessage(result ? null : string.Format(CultureInfo.InvariantCulture, "Unable to read {0} sectors at sector {1}: {2}", new object[] { sectorCount, sector, Module1.getWin32ErrorMessage(Module1.GetLastError()) }));
+        Module1.setLastErrorMessage(result ? null : string.Format(CultureInfo.InvariantCulture, "Unable to read {0} sectors at sector {1}: {2}", sectorCount, sector, Module1.getWin32ErrorMessage(Module1.GetLastError())));
         return result;
     }
 
@@ -208,7 +208,7 @@ internal partial class Module1
         Module1.openFile = Module1.fopen(fileName, forReading ? "rb" : "wb");
         if (Module1.openFile == null)
         {
-            string message = string.Format(CultureInfo.InvariantCulture, "Unable to open {0}: {1}", new object[] { fileName, Module1.errnoMessage(Marshal.GetLastWin32Error()) });
+            string message = string.Format(CultureInfo.InvariantCulture, "Unable to open {0}: {1}", fileName, Module1.errnoMessage(Marshal.GetLastWin32Error()));
             Module1.setLastErrorMessage(message);
             throw new DP5Engine.LowLevelFileOpenException(message);
         }
