@@ -276,10 +276,10 @@ namespace DP5Engine
         {
         UInt32 * fatfilelist;
         UInt32 fatClus, i, k, n;
-        UInt32 lastCluster, sectorsWritten, sectorsToRead, bytesWritten, bytesToRead;
-        UInt32 lr, fileClusterSize, fileClusterSizeWithGaps, nextCluster;
+        UInt32 lastCluster, runSectors, sectorsToRead, bytesWritten, bytesToRead;
+        UInt32 chainLength, fileClusterSize, fileClusterSizeWithGaps, runSector;
         Byte * pBuf;
-        Boolean timeOut, tmpBool, lResult;
+        Boolean done, tmpBool, lResult;
         Int16 countAttempts;
 
         lastCluster             = 0;
@@ -320,8 +320,8 @@ namespace DP5Engine
                 }
 
             fatClus        = fileSystemFile.Cluster;
-            lr             = 0;
-            sectorsWritten = 0;
+            chainLength             = 0;
+            runSectors = 0;
             fatfilelist    = (UInt32 *) Module1.malloc(4);
 
             if (fatfilelist == null)
@@ -332,18 +332,18 @@ namespace DP5Engine
                 return false;
                 }
 
-            *(fatfilelist + lr) = fatClus;
-            lr++;           // lr points past the last element of the fatfilelist array
+            *(fatfilelist + chainLength) = fatClus;
+            chainLength++;           // chainLength points past the last element of the fatfilelist array
 
             Boolean chainIsCorrupt = (fileSystemFile.Condition == RecordConditionGood);
 
             if (fileSystemFile.Size != 0)
                 {
                 UInt32 clcount = clusterChains.FATlist1Count;
-                sectorsWritten = sectorsWritten + Module1.fatSectorsPerCluster;
+                runSectors = runSectors + Module1.fatSectorsPerCluster;
 
-                timeOut = false;
-                while (!timeOut && (fatClus < clcount))
+                done = false;
+                while (!done && (fatClus < clcount))
                     {
                     // Get next cluster
                     lastCluster = fatClus;
@@ -351,7 +351,7 @@ namespace DP5Engine
 
                     if (Module1.isEndOfClusterChain(fatClus))
                         {
-                        timeOut = true;
+                        done = true;
                         }
                     else
                         {
@@ -363,7 +363,7 @@ namespace DP5Engine
                                 fatClus = lastCluster + 1;
 
                                 fatfilelist = (UInt32 *) Module1.realloc(fatfilelist,
-                                                                      (lr + 1)
+                                                                      (chainLength + 1)
                                                                       * 4);
 
                                 if (fatfilelist == null)
@@ -379,16 +379,16 @@ namespace DP5Engine
                                     return false;
                                     }
 
-                                *(fatfilelist + lr) = fatClus;
-                                lr = lr + 1;
+                                *(fatfilelist + chainLength) = fatClus;
+                                chainLength = chainLength + 1;
 
-                                sectorsWritten = sectorsWritten + Module1.fatSectorsPerCluster;
+                                runSectors = runSectors + Module1.fatSectorsPerCluster;
                                 }
                             else
                                 {
                                 if (chainIsCorrupt)
                                     {
-                                    timeOut = true;
+                                    done = true;
                                     }
 
                                 // the second and third conditions here check for
@@ -398,7 +398,7 @@ namespace DP5Engine
                                        (fatClus > lastCluster + 1))
                                     {
                                     fatfilelist = (UInt32 *) Module1.realloc(fatfilelist,
-                                                                          (lr + 1)
+                                                                          (chainLength + 1)
                                                                           * 4);
                                     if (fatfilelist == null)
                                         {
@@ -418,15 +418,15 @@ namespace DP5Engine
                                         fatClus = lastCluster + 1;
                                         }
 
-                                    *(fatfilelist + lr) = fatClus;
-                                    lr = lr + 1;
+                                    *(fatfilelist + chainLength) = fatClus;
+                                    chainLength = chainLength + 1;
 
-                                    sectorsWritten = sectorsWritten + Module1.fatSectorsPerCluster;
+                                    runSectors = runSectors + Module1.fatSectorsPerCluster;
                                     }
                                 else
                                     {
                                     fatfilelist = (UInt32 *) Module1.realloc(fatfilelist,
-                                                                          (lr + 1)
+                                                                          (chainLength + 1)
                                                                           * 4);
 
                                     if (fatfilelist == null)
@@ -442,10 +442,10 @@ namespace DP5Engine
                                         return false;
                                         }
 
-                                    *(fatfilelist + lr) = fatClus;
-                                    lr = lr + 1;
+                                    *(fatfilelist + chainLength) = fatClus;
+                                    chainLength = chainLength + 1;
 
-                                    sectorsWritten = sectorsWritten + Module1.fatSectorsPerCluster;
+                                    runSectors = runSectors + Module1.fatSectorsPerCluster;
                                     }
                                 }
                             }
@@ -456,21 +456,21 @@ namespace DP5Engine
                         // this number of bytes, don't worry, we will deal with them
                         // later); if less and we hit the end of the FAT list, we
                         // will need more data anyway...
-                        if (sectorsWritten * Module1.fatBytesPerSector >= fileSystemFile.Size)
+                        if (runSectors * Module1.fatBytesPerSector >= fileSystemFile.Size)
                             {
-                            timeOut = true;
+                            done = true;
                             }
 
                         if (fatClus > clusterChains.FATlist1Count)
                             {
-                            timeOut = true;
+                            done = true;
                             }
                         }
-                    }                          // While not timeOut
+                    }                          // While not done
 
                 // The space required to hold all the cluster data found, ie. a
                 // file size estimate.
-                fileClusterSizeWithGaps = lr * Module1.fatSectorsPerCluster * Module1.fatBytesPerSector;
+                fileClusterSizeWithGaps = chainLength * Module1.fatSectorsPerCluster * Module1.fatBytesPerSector;
                 if (fileSystemFile.Size > fileClusterSizeWithGaps)
                     {
                     if (fileSystemFile.Size - fileClusterSizeWithGaps > 512)
@@ -481,7 +481,7 @@ namespace DP5Engine
 
                 if (fileSystemFile.Size == 0)
                     {
-                    fileSystemFile.Size = Module1.fatBytesPerSector * Module1.fatSectorsPerCluster * lr;
+                    fileSystemFile.Size = Module1.fatBytesPerSector * Module1.fatSectorsPerCluster * chainLength;
                     }
                 }                              //  (fileSystemFile.Size != 0)
 
@@ -494,30 +494,30 @@ namespace DP5Engine
             // Write each run of consecutive clusters as consecutive sectors
             bytesToRead      = fileSystemFile.Size;
             i                = 0;
-            sectorsWritten   = 0;
-            timeOut          = false;
+            runSectors   = 0;
+            done          = false;
 
             while ((bytesToRead > 0) && (bytesToRead <= fileSystemFile.Size))
                 {
                 k = i;
-                timeOut = false;
+                done = false;
 
                 // Check for a count of sectors
-                while (!timeOut)
+                while (!done)
                     {
-                    if (sectorsWritten < ReadSectorsAtOnce)
+                    if (runSectors < ReadSectorsAtOnce)
                         {
-                        sectorsWritten = sectorsWritten + Module1.fatSectorsPerCluster;
+                        runSectors = runSectors + Module1.fatSectorsPerCluster;
 
-                        if (k == lr - 1)
+                        if (k == chainLength - 1)
                             {
-                            timeOut = true;
+                            done = true;
                             }
                         else if (*(fatfilelist + (k + 1)) != (*(fatfilelist + k) + 1))
                             {
                             // The next run starts at the next cluster in the list
                             k++;
-                            timeOut = true;
+                            done = true;
                             }
                         else
                             {
@@ -526,39 +526,39 @@ namespace DP5Engine
                         }
                     else
                         {
-                        timeOut = true;
+                        done = true;
                         }
-                    }                // While not timeOut DO
+                    }                // While not done DO
 
                 lastCluster = *(fatfilelist + k);
 
                 // Do not read more than the cluster data found, reject this value...
-                if ((sectorsWritten * Module1.fatBytesPerSector) > fileClusterSizeWithGaps)
+                if ((runSectors * Module1.fatBytesPerSector) > fileClusterSizeWithGaps)
                     {
                     if (Module1.fatBytesPerSector > 0)
                         {
-                        sectorsWritten = fileClusterSizeWithGaps / Module1.fatBytesPerSector + 1;
+                        runSectors = fileClusterSizeWithGaps / Module1.fatBytesPerSector + 1;
                         }
                     else
                         {
-                        sectorsWritten = fileClusterSizeWithGaps / 512 + 1;
+                        runSectors = fileClusterSizeWithGaps / 512 + 1;
                         }
                     }
 
-                if ((k == lr - 1) && (sectorsWritten == 0))
+                if ((k == chainLength - 1) && (runSectors == 0))
                     {
                     break;
                     }
 
-                nextCluster     = Module1.clusterToSector(*(fatfilelist + i));
-                sectorsToRead   = sectorsWritten;
+                runSector     = Module1.clusterToSector(*(fatfilelist + i));
+                sectorsToRead   = runSectors;
                 fileClusterSize = sectorsToRead * Module1.fatBytesPerSector;
 
-                if ((sectorsWritten == 0) &&
+                if ((runSectors == 0) &&
                        ((Int32) bytesToRead == Module1.fatSectorsPerCluster * Module1.fatBytesPerSector))
                     {
                     sectorsToRead = Module1.fatSectorsPerCluster;
-                    nextCluster   = Module1.clusterToSector(lastCluster + 1);
+                    runSector   = Module1.clusterToSector(lastCluster + 1);
                     }
 
 
@@ -582,7 +582,7 @@ namespace DP5Engine
                     {
                     tmpBool = Module1.readSectors(Module1.driveHandle,
                                   Module1.driveBytesPerSector,
-                                  nextCluster,
+                                  runSector,
                                   sectorsToRead,
                                   pBuf);
 
@@ -612,9 +612,9 @@ namespace DP5Engine
 
                 bytesToRead = bytesToRead - bytesWritten;
 
-                timeOut        = false;
+                done        = false;
                 i              = k;
-                sectorsWritten = 0;
+                runSectors = 0;
 
                 Module1.free(pBuf);
                 }                       // While BytesToRead and BytesToRead <= FileSystemFile.Size
