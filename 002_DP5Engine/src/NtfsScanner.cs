@@ -656,7 +656,7 @@ namespace DP5Engine
 		{
 
             // Byte length of file
-            uint bytesToWrite, clustersToRead;
+            uint bytesToWrite, sectorsToRead;
 
             // Get a pointer to file data
 			byte *fileBytes = null; // Pointer to this files memory
@@ -692,23 +692,23 @@ namespace DP5Engine
 			    uint fsFileFileSize = fileSystemFile.Size;
 			    ulong fileSystemFileStartSector = fileSystemFile.StartSector;
 			    bytesToWrite = fsFileFileSize;
-			    clustersToRead = 
+			    sectorsToRead = 
 					(Module1.bytesPerSector > 0 ? (bytesToWrite + Module1.bytesPerSector - 1) / Module1.bytesPerSector : (bytesToWrite + 511) / 512);
 
                 // Point to the file's memory block, whole sectors
-                fileBytes = (byte*)Module1.malloc(clustersToRead * (Module1.bytesPerSector > 0 ? Module1.bytesPerSector : 512));
+                fileBytes = (byte*)Module1.malloc(sectorsToRead * (Module1.bytesPerSector > 0 ? Module1.bytesPerSector : 512));
 
                 // Assume that we can allocate more memory to handle this
                 // It's just that the whole thing can't fit in one slurp
                 if (fileBytes == null)
                 {
-                    clustersToRead = 4000;
-                    bytesToWrite = clustersToRead * (Module1.bytesPerSector > 0 ? Module1.bytesPerSector : 512);
+                    sectorsToRead = 4000;
+                    bytesToWrite = sectorsToRead * (Module1.bytesPerSector > 0 ? Module1.bytesPerSector : 512);
                     fileBytes = (byte*)Module1.malloc(bytesToWrite);
                     if (fileBytes == null)
                     {
-                        clustersToRead = 1;
-                        bytesToWrite = clustersToRead * (Module1.bytesPerSector > 0 ? Module1.bytesPerSector : 512);
+                        sectorsToRead = 1;
+                        bytesToWrite = sectorsToRead * (Module1.bytesPerSector > 0 ? Module1.bytesPerSector : 512);
                         fileBytes = (byte*)Module1.malloc(bytesToWrite);
                         if (fileBytes == null)
                         {
@@ -730,16 +730,16 @@ namespace DP5Engine
                     if (remainingBytesToWrite < bytesToWrite)
                     {
                         bytesToWrite = remainingBytesToWrite;
-                        clustersToRead = 
+                        sectorsToRead = 
 							(Module1.bytesPerSector > 0 ? bytesToWrite / Module1.bytesPerSector : bytesToWrite / 512);
                         if ((Module1.bytesPerSector > 0 ? bytesToWrite % Module1.bytesPerSector : bytesToWrite % 512) != 0)
-                            clustersToRead += 1;
+                            sectorsToRead += 1;
                     }
 
                     // Read file from media
                     // Multiple retries
                     retriesLeft = 3;
-                    while (retriesLeft > 0 && !Module1.readSectors(Module1.driveHandle, Module1.driveBytesPerSector, fileSystemFileStartSector, clustersToRead, fileBytes))
+                    while (retriesLeft > 0 && !Module1.readSectors(Module1.driveHandle, Module1.driveBytesPerSector, fileSystemFileStartSector, sectorsToRead, fileBytes))
                     {
                         retriesLeft--;
                     }
@@ -755,7 +755,7 @@ namespace DP5Engine
 
                     // Update RemainingBytesToWrite etc
                     remainingBytesToWrite -= bytesToWrite;
-                    fileSystemFileStartSector += clustersToRead;
+                    fileSystemFileStartSector += sectorsToRead;
 
 					// Write to Recover File
 					uint bytesLeftToWrite = bytesToWrite;
