@@ -876,7 +876,7 @@ namespace DP5Engine
         set => minBlockSize = value;
     }
     //-------------------
-    // name of the device.  Often this is the drive numpber, so check the caption property to get the label of the drive.
+    // name of the device.  Often this is the drive number, so check the caption property to get the label of the drive.
     //-------------------
     public string Name {
         get => (String.IsNullOrEmpty(name)) ? String.Empty : name;

@@ -850,9 +850,8 @@ namespace DP5Engine
 						RootDirectory.Name = driveLetter + ":";
 
 				//***************************************//
-				// This function will call in turn will
-				// walk the rest of the FS by called 
-				// End of the recursive calls   
+				// This call walks the rest of the file
+				// system, recursing into each directory
 				//***************************************//
 				FindChildren(RootDirectory, mftEntry);
 			}
@@ -1378,7 +1377,7 @@ namespace DP5Engine
 							}
 							else
 							{
-								// Zero length files yopen to no such issue so always ok to flag recover
+								// Zero length files have no such issue so always ok to flag recover
 								recoverFlag = true;
 							}
 						}
@@ -1398,7 +1397,7 @@ namespace DP5Engine
 							proceedToRecover = RecoverNtfsFile(currFile, parentPath, (int)RecoverFileNo);
 						}
 
-						// A failure will fail the warle operation
+						// A failure will fail the whole operation
 						if (!proceedToRecover)
 							returnValue = false;
 						

@@ -93,7 +93,7 @@ namespace DP5Engine
         /// <summary>
         /// Returns the file type at the specified index or null if not present.
         /// </summary>
-        /// <param name="index">The index in the collection of signature ata to return</param>
+        /// <param name="index">The index in the collection of signature data to return</param>
         public SupportedFileType FileTypeAtIndex(short index)
         {
             SupportedFileType retVal;
