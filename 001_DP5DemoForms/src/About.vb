@@ -10,7 +10,7 @@ Public NotInheritable Class About
         NativeMethods.DisableCloseWindowButton(Me)
 
         'CHANGED: 25/03/07 
-        'Get string from GlobalItemms function
+        'Get string from GlobalItems function
         lblCoName.Text = GlobalItems.Company
         lblPhoneNo.Text = "Tel: " & GlobalItems.PhoneNo
         lblFaxNo.Text = "Fax: " & GlobalItems.FaxNo
