@@ -81,7 +81,7 @@ namespace DP5Engine
         return drives.Count > 0 ? drives.ToArray() : null;
     }
 
-    // Reads one sector of the drive and maps the partition record at the given offset into a FPartRecType.
+    // Maps the partition record at the given offset of a sector already read into a FPartRecType.
     private static unsafe void ReadPartitionRecord(byte* sector, int offset, FPartRecType* record) {
         byte* raw = sector + offset;
         record->BootIndicator = raw[0];
