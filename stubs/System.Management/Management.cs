@@ -105,7 +105,7 @@ namespace System.Management
             return entries;
         }
 
-        private static string FileNames(int disk)
+        private static string DiskFileName(int disk)
         {
             string folder = Environment.GetEnvironmentVariable("DP5_DISKS");
             if (string.IsNullOrEmpty(folder) || !Directory.Exists(folder))
@@ -133,7 +133,7 @@ namespace System.Management
                     mbr = ReadMbr(handle);
                 CloseHandle(handle);
 
-                string model = Path.GetFileNameWithoutExtension(FileNames(n) ?? ("disk" + n));
+                string model = Path.GetFileNameWithoutExtension(DiskFileName(n) ?? ("disk" + n));
                 var row = new ManagementObject();
                 var p = row.properties;
                 p["Index"] = (uint)n;

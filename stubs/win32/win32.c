@@ -117,10 +117,10 @@ static int find_volume(int fd, int *left, int64_t *start, int64_t *count)
         if (!is_extended_type(p[4]))
             continue;
         for (guard = 0; guard < 256 && read_table(fd, at, ebr); guard++) {
-            const unsigned char *l = ebr + 446, *next = ebr + 462;
-            if (is_volume_type(l[4]) && le32(l + 12) != 0 && (*left)-- == 0) {
-                *start = at + le32(l + 8);
-                *count = le32(l + 12);
+            const unsigned char *entry = ebr + 446, *next = ebr + 462;
+            if (is_volume_type(entry[4]) && le32(entry + 12) != 0 && (*left)-- == 0) {
+                *start = at + le32(entry + 8);
+                *count = le32(entry + 12);
                 return 1;
             }
             if (!is_extended_type(next[4]) || le32(next + 8) == 0)
